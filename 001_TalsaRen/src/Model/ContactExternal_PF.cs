@@ -1,0 +1,9 @@
+namespace TalsaRen.Model
+{
+	/// <summary>
+	/// EWS-sourced contact type with no extra fields.
+	/// </summary>
+	public class ContactExternal_PF : ContactExternal_EWS
+	{
+	}
+}

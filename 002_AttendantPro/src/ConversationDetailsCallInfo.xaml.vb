@@ -1,0 +1,7 @@
+''' <summary>
+''' Code-behind adds nothing; all behaviour comes from APUserControl and the XAML.
+''' </summary>
+Public Class ConversationDetailsCallInfo
+    Inherits APUserControl
+
+End Class

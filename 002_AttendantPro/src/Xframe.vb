@@ -1,0 +1,6 @@
+''' <summary>
+''' Holds the href of the "xframe" link from the discovery reply.
+''' </summary>
+Public Class Xframe
+    Public Property href As String
+End Class
