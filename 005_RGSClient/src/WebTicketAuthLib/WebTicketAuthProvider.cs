@@ -46,6 +46,20 @@ namespace RGSClient.WebTicketAuthLib
         }
 
         /// <summary>
+        /// Create the provider with explicit credentials for the ticket request; null credentials
+        /// mean the Windows identity of the current process.
+        /// </summary>
+        public WebTicketAuthProvider(string serviceUri, NetworkCredential credential) : this(serviceUri)
+        {
+            if (credential != null)
+            {
+                userName = credential.UserName;
+                userPassword = credential.Password;
+                userAcctDomain = credential.Domain;
+            }
+        }
+
+        /// <summary>
         /// This is helper method for the Web service client to create the client instance.
         /// </summary>
         /// <typeparam name="T">Service client type</typeparam>
