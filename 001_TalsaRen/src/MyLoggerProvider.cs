@@ -8,7 +8,7 @@ namespace TalsaRen
 	/// </summary>
 	internal class MyLoggerProvider : ILoggerProvider
 	{
-		public ILogger CreateLogger(string categoryName)
+		public Microsoft.Extensions.Logging.ILogger CreateLogger(string categoryName)
 		{
 			return new EFLogger();
 		}

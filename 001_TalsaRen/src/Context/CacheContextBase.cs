@@ -38,19 +38,19 @@ namespace TalsaRen.Context
             // only ASCII letters.
             modelBuilder.Entity<ContactExternal_EWS>(e =>
             {
-                e.Property(p => p.AssistantName).ForSqliteHasColumnType("TEXT COLLATE NOCASE");
-                e.Property(p => p.Company).ForSqliteHasColumnType("TEXT COLLATE NOCASE");
-                e.Property(p => p.Department).ForSqliteHasColumnType("TEXT COLLATE NOCASE");
-                e.Property(p => p.DisplayName).ForSqliteHasColumnType("TEXT COLLATE NOCASE");
-                e.Property(p => p.EmailAddress).ForSqliteHasColumnType("TEXT COLLATE NOCASE");
-                e.Property(p => p.FirstName).ForSqliteHasColumnType("TEXT COLLATE NOCASE");
-                e.Property(p => p.JobTitle).ForSqliteHasColumnType("TEXT COLLATE NOCASE");
-                e.Property(p => p.LastName).ForSqliteHasColumnType("TEXT COLLATE NOCASE");
-                e.Property(p => p.Location).ForSqliteHasColumnType("TEXT COLLATE NOCASE");
-                e.Property(p => p.MobilePhone).ForSqliteHasColumnType("TEXT COLLATE NOCASE");
-                e.Property(p => p.Office).ForSqliteHasColumnType("TEXT COLLATE NOCASE");
-                e.Property(p => p.SipAddress).ForSqliteHasColumnType("TEXT COLLATE NOCASE");
-                e.Property(p => p.WorkPhone).ForSqliteHasColumnType("TEXT COLLATE NOCASE");
+                e.Property(p => p.AssistantName).HasColumnType("TEXT COLLATE NOCASE");
+                e.Property(p => p.Company).HasColumnType("TEXT COLLATE NOCASE");
+                e.Property(p => p.Department).HasColumnType("TEXT COLLATE NOCASE");
+                e.Property(p => p.DisplayName).HasColumnType("TEXT COLLATE NOCASE");
+                e.Property(p => p.EmailAddress).HasColumnType("TEXT COLLATE NOCASE");
+                e.Property(p => p.FirstName).HasColumnType("TEXT COLLATE NOCASE");
+                e.Property(p => p.JobTitle).HasColumnType("TEXT COLLATE NOCASE");
+                e.Property(p => p.LastName).HasColumnType("TEXT COLLATE NOCASE");
+                e.Property(p => p.Location).HasColumnType("TEXT COLLATE NOCASE");
+                e.Property(p => p.MobilePhone).HasColumnType("TEXT COLLATE NOCASE");
+                e.Property(p => p.Office).HasColumnType("TEXT COLLATE NOCASE");
+                e.Property(p => p.SipAddress).HasColumnType("TEXT COLLATE NOCASE");
+                e.Property(p => p.WorkPhone).HasColumnType("TEXT COLLATE NOCASE");
             });
         }
     }
