@@ -89,7 +89,7 @@ Public NotInheritable Class CallReportingManager
             If filtered.Count > 0 Then
                 ' Whole seconds via Math.Round's default banker's rounding. Ring times of 3, 4
                 ' and 6 seconds give 4.33, shown as 4; an exact 2.5 gives 2.
-                Return Math.Round(filtered.Average(Function(cdr) cdr.RingTime.TotalSeconds), 0)
+                Return System.Math.Round(filtered.Average(Function(cdr) cdr.RingTime.TotalSeconds), 0)
             Else
                 Return 0
             End If
@@ -104,7 +104,7 @@ Public NotInheritable Class CallReportingManager
             ' RingTime. Calls of 30 and 50 seconds with actions and one of 90 without give 40.
             Dim filtered = CDRList.Where(CallHappenedToday).Where(Function(cdr) Not String.IsNullOrEmpty(cdr.ActionTaken))
             If filtered.Count > 0 Then
-                Return Math.Round(filtered.Average(Function(cdr) cdr.CallLength.TotalSeconds), 0)
+                Return System.Math.Round(filtered.Average(Function(cdr) cdr.CallLength.TotalSeconds), 0)
             Else
                 Return 0
             End If
@@ -120,7 +120,7 @@ Public NotInheritable Class CallReportingManager
             ' of 0, 20 and 40 seconds the result is 30, not 20.
             Dim filtered = CDRList.Where(CallHappenedToday).Where(Function(cdr) cdr.HoldTime > TimeSpan.Zero)
             If filtered.Count > 0 Then
-                Return Math.Round(filtered.Average(Function(cdr) cdr.HoldTime.TotalSeconds), 0)
+                Return System.Math.Round(filtered.Average(Function(cdr) cdr.HoldTime.TotalSeconds), 0)
             Else
                 Return 0
             End If
@@ -133,7 +133,7 @@ Public NotInheritable Class CallReportingManager
                 Finish()
             Dim filtered = CDRList.Where(CallHappenedToday)
             If filtered.Count > 0 Then
-                Return Math.Round(filtered.Average(Function(cdr) cdr.CallLength.TotalSeconds), 0)
+                Return System.Math.Round(filtered.Average(Function(cdr) cdr.CallLength.TotalSeconds), 0)
             Else
                 Return 0
             End If
@@ -169,7 +169,7 @@ Public NotInheritable Class CallReportingManager
             If My.Computer.FileSystem.FileExists(CDRFilePath) Then
                 Using reader As New StreamReader(CDRFilePath)
                     Using csv As New CsvReader(reader)
-                        csv.ClearRecordCache(GetType(CallDetailReport))
+                        csv.Context.ClearCache(Caches.ReadRecord)
                         ' The file holds every day's calls, but only today's are kept in
                         ' memory for the figures.
                         CDRList = CDRList.AddRange(csv.GetRecords(Of CallDetailReport).Where(CallHappenedToday))
@@ -402,8 +402,9 @@ Public NotInheritable Class CallReportingManager
         ' Once True, the shared flag short-circuits later checks without reading the file.
         If connectColumnExists Then Return True
         Using csv As New CsvReader(New StreamReader(filePath))
+            csv.Read()
             csv.ReadHeader()
-            Dim headerList = csv.FieldHeaders.ToList()
+            Dim headerList = csv.Context.HeaderRecord.ToList()
             Return headerList.Any(Function(c) c = "Connected")
         End Using
     End Function
