@@ -139,7 +139,7 @@ Partial Public Class MainViewModel
             ' The RGS service starts only when a host is known, whether stored earlier or found
             ' now.
             If Not String.IsNullOrEmpty(My.Settings.LyncWebServicesHostName) Then
-                RGSManager.Current.Initialize()
+                RGSManager.Current.Initialize(My.Settings.LyncWebServicesHostName)
             End If
 
         Catch ex As Exception

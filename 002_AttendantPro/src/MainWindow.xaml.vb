@@ -7,7 +7,7 @@ Imports System.Windows.Media.Animation
 Imports System.Windows.Media.Effects
 Imports System.Windows.Interop
 Imports System.Windows
-Imports RGS = RGSClient
+Imports RGSClient
 Imports System.Windows.Input
 Imports System.Windows.Navigation
 Imports System.Windows.Controls
