@@ -943,6 +943,12 @@ Public Class LocalizedStrings
         End Get
     End Property
     
+    Public Shared ReadOnly Property _DeleteOldLogFiles() As String
+        Get
+            Return ResourceManager.GetString("_DeleteOldLogFiles", resourceCulture)
+        End Get
+    End Property
+    
     Public Shared ReadOnly Property _Department() As String
         Get
             Return ResourceManager.GetString("_Department", resourceCulture)
@@ -2284,6 +2290,12 @@ Public Class LocalizedStrings
     Public Shared ReadOnly Property _Redial() As String
         Get
             Return ResourceManager.GetString("_Redial", resourceCulture)
+        End Get
+    End Property
+    
+    Public Shared ReadOnly Property _RefreshPresence() As String
+        Get
+            Return ResourceManager.GetString("_RefreshPresence", resourceCulture)
         End Get
     End Property
     
