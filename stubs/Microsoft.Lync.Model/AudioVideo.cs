@@ -128,6 +128,9 @@ namespace Microsoft.Lync.Model.Conversation.AudioVideo
 
     public class IsContributingChangedEventArgs : EventArgs { public bool IsContributing { get; internal set; } }
 
-    public class StreamStateChangedEventArgs : EventArgs { public object Channel { get; internal set; } public object Direction { get; internal set; }
-        public bool IsActive { get; internal set; } }
+    public class StreamStateChangedEventArgs : EventArgs
+    {
+        public object Channel { get; internal set; } public object Direction { get; internal set; }
+        public bool IsActive { get; internal set; }
+    }
 }

@@ -24,8 +24,11 @@ namespace Microsoft.Lync.Model
         public ItemNotFoundException(string message) : base(message) { }
     }
 
-    public class Client { public ContactManager ContactManager { get; internal set; }
-        public ConversationManager ConversationManager { get; internal set; } }
+    public class Client
+    {
+        public ContactManager ContactManager { get; internal set; }
+        public ConversationManager ConversationManager { get; internal set; }
+    }
 
     public sealed class LyncClient : Client
     {
@@ -66,8 +69,11 @@ namespace Microsoft.Lync.Model
         public string Uri { get; internal set; }
     }
 
-    public class ClientStateChangedEventArgs : EventArgs { internal ClientStateChangedEventArgs(ClientState newState) { NewState = newState; }
-        public ClientState NewState { get; } }
+    public class ClientStateChangedEventArgs : EventArgs
+    {
+        internal ClientStateChangedEventArgs(ClientState newState) { NewState = newState; }
+        public ClientState NewState { get; }
+    }
 
     public class DelegatorClientCollectionEventArgs : EventArgs
     {

@@ -299,12 +299,21 @@ namespace Microsoft.Lync.Model.Group
         public ContactCollection EndGetAllMembers(IAsyncResult ar) => Op.End<ContactCollection>(ar);
     }
 
-    public class GroupCollectionChangedEventArgs : EventArgs { internal GroupCollectionChangedEventArgs(Group group) { Group = group; }
-        public Group Group { get; } }
+    public class GroupCollectionChangedEventArgs : EventArgs
+    {
+        internal GroupCollectionChangedEventArgs(Group group) { Group = group; }
+        public Group Group { get; }
+    }
 
-    public class GroupMemberChangedEventArgs : EventArgs { internal GroupMemberChangedEventArgs(Contact contact) { Contact = contact; }
-        public Contact Contact { get; } }
+    public class GroupMemberChangedEventArgs : EventArgs
+    {
+        internal GroupMemberChangedEventArgs(Contact contact) { Contact = contact; }
+        public Contact Contact { get; }
+    }
 
-    public class GroupNameChangedEventArgs : EventArgs { internal GroupNameChangedEventArgs(string newName) { NewName = newName; }
-        public string NewName { get; } }
+    public class GroupNameChangedEventArgs : EventArgs
+    {
+        internal GroupNameChangedEventArgs(string newName) { NewName = newName; }
+        public string NewName { get; }
+    }
 }

@@ -454,8 +454,11 @@ namespace Microsoft.Lync.Model.Conversation
         public ParticipantProperty Property { get; } public object Value { get; }
     }
 
-    public class ParticipantActionAvailabilityChangedEventArgs : EventArgs { public object Action { get; internal set; }
-        public bool IsAvailable { get; internal set; } }
+    public class ParticipantActionAvailabilityChangedEventArgs : EventArgs
+    {
+        public object Action { get; internal set; }
+        public bool IsAvailable { get; internal set; }
+    }
 
     public class MutedChangedEventArgs : EventArgs { }
 
