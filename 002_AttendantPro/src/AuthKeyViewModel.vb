@@ -439,7 +439,7 @@ Public Class AuthKeyViewModel
         If Not triedgettingcontactdetails Then
             If gotcontactdetails = False Then
                 triedgettingcontactdetails = True
-                Dim tempACI As New AuthcontactinfoWindow()
+                Dim tempACI As New ContactInfoDialog() With {.DataContext = New ContactInfoViewModel()}
                 gotcontactdetails = tempACI.ShowDialog()
             End If
         End If

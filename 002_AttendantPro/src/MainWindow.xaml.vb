@@ -383,6 +383,12 @@ Public Class MainWindow
         e.Handled = True
     End Sub
 
+    ''' <summary>The context menu's "open current log folder": the settings view model's command for it.</summary>
+    Private Sub OpenCurrentLogFolder_Click(sender As Object, e As RoutedEventArgs)
+        Dim cmd As ICommand = New SettingsWindowViewModel().OpenWindowsExplorer_LogFiles
+        If cmd.CanExecute(Nothing) Then cmd.Execute(Nothing)
+    End Sub
+
     ''' <summary>
     ''' Panel widths are copied into settings first, while the panel still exists, and then the
     ''' managers are shut down. Being Async Sub, the handler returns at the Await, so the close is
