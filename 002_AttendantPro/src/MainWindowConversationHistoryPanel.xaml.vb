@@ -132,7 +132,7 @@ Public Class MainWindowConversationHistoryPanel
     End Sub
 
     Private Sub APUserControl_Loaded(ByVal sender As Object, ByVal e As RoutedEventArgs)
-        Dim cdvm As ConversationDetailsViewModel = TryCast(DataContext, AttendantProViewModel)?.MVM?.SelectedConversationWrapper
+        Dim cdvm As ConversationDetailsViewModel = TryCast(DataContext, MainViewModel)?.SelectedConversationWrapper
         If cdvm IsNot Nothing Then
             ' Subscribes only when the DataContext chain down to SelectedConversationWrapper is
             ' present.
