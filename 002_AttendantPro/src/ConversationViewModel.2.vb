@@ -37,7 +37,7 @@ Partial Public Class ConversationViewModel
         ' as false. Such a message is never checked for a remote command and falls to the
         ' own-message branch below.
         If sender?.Participant?.IsSelf = False Then
-            processedRC = RemoteCommandManager.Current.ProcessRemoteCommand(e.Text)
+            processedRC = RemoteCommandManager.Current.ProcessRemoteCommand(e.Text, sender?.Participant?.Contact?.Uri)
         End If
         If processedRC = False Then
             If sender?.Participant?.IsSelf = False Then
