@@ -1,0 +1,16 @@
+Imports LocalizedResources
+
+Public Class LocTests
+
+    <Fact>
+    Public Sub ProvideValue_ReadsTheKeyWithItsLeadingUnderscore()
+        Assert.Equal("Hold", New Loc("Hold").ProvideValue(Nothing))
+        Assert.Equal("Refresh Presence", New Loc("RefreshPresence").ProvideValue(Nothing))
+    End Sub
+
+    <Fact>
+    Public Sub ProvideValue_ShowsAnUnknownKeyItself()
+        Assert.Equal("NoSuchKey", New Loc("NoSuchKey").ProvideValue(Nothing))
+    End Sub
+
+End Class
