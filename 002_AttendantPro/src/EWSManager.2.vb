@@ -14,7 +14,7 @@ Partial Public NotInheritable Class EWSManager
     ''' Tries to find the user's EWS URL and connects to it.
     ''' </summary>
     ''' <returns></returns>
-    Private Async Function FindEWSUrlAndConnectAsync(fullStopwatch As Stopwatch) As Task(Of Uri)
+    Private Async Function FindEWSUrlAndConnectAsync(fullStopwatch As StopwatchWrapper) As Task(Of Uri)
         Dim connectedEwsUrl As Uri = Nothing
         Dim skipAutodiscover As Boolean =
             My.Settings.EWS_AuthenticationMethod <> EWSAuthenticationMethod.OAuth _
@@ -41,7 +41,7 @@ Partial Public NotInheritable Class EWSManager
                 End Function).
                 Retry(2, AddressOf OnServiceRequestRetry).
                 Wrap(invalidUserRetryPolicy).
-                Execute(Function() AutodiscoverRaw.GetAutodiscoverUserSettings(adService))
+                Execute(Function() AutodiscoverRaw.GetAutodiscoverUserSettings(adService, CurrentUserEmail))
             Dim ewsServiceURI As Uri = Nothing
             Dim gotPublicFolderInfo As Boolean = False
             ' Any other error code leaves ewsServiceURI as Nothing and sets no status.
