@@ -24,7 +24,7 @@ namespace Microsoft.Lync.Model
     public enum SourceNetworkType { }
     public enum ContactSubscriptionRefreshRate { }
     public enum OrganizationStructureTypes { OrganizationalChart }
-    public enum PublishableContactInformationType { }
+    public enum PublishableContactInformationType { Availability = 1 }
     [Flags] public enum SearchFields { }
     [Flags] public enum SearchOptions { }
     public enum SearchProviders { Default }
