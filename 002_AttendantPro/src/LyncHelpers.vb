@@ -94,7 +94,10 @@ Public Module LyncHelpers
     ''' e.g. for all users without rights, is still returned).
     ''' </summary>
     Private Function GetSubFolder(ft As FolderType, name As String) As String
-        Dim folder = Path.Combine(GetBaseFolderPath(ft), name)
+        Return Created(Path.Combine(GetBaseFolderPath(ft), name))
+    End Function
+
+    Private Function Created(folder As String) As String
         Try
             Directory.CreateDirectory(folder)
         Catch ex As Exception
@@ -118,8 +121,7 @@ Public Module LyncHelpers
     ''' <summary>The RecordingsFolderPath setting, or Recordings in the local base folder.</summary>
     Public Function GetFolderPath_Recordings() As String
         If String.IsNullOrWhiteSpace(My.Settings.RecordingsFolderPath) Then Return GetSubFolder(FolderType.CurrentUserLocal, "Recordings")
-        Directory.CreateDirectory(My.Settings.RecordingsFolderPath)
-        Return My.Settings.RecordingsFolderPath
+        Return Created(My.Settings.RecordingsFolderPath)
     End Function
 #End Region
 
