@@ -39,7 +39,13 @@ Public NotInheritable Class RecordingManager
                                                      capture.Dispose()
                                                      Stopped.TrySetResult(True)
                                                  End Sub
-            capture.StartRecording()
+            Try
+                capture.StartRecording()
+            Catch
+                writer.Dispose()
+                capture.Dispose()
+                Throw
+            End Try
         End Sub
     End Class
 
