@@ -18,6 +18,7 @@ Imports System.ComponentModel
 Imports System.Timers
 Imports Polly
 
+Namespace My
 <Global.System.CodeDom.Compiler.GeneratedCodeAttribute("Microsoft.VisualStudio.Editors.SettingsDesigner.SettingsSingleFileGenerator", "14.0.0.0"),
  Global.System.ComponentModel.EditorBrowsableAttribute(Global.System.ComponentModel.EditorBrowsableState.Advanced)>
 Friend NotInheritable Class MySettings
@@ -3043,3 +3044,4 @@ Friend NotInheritable Class MySettings
     End Enum
 
 End Class
+End Namespace
