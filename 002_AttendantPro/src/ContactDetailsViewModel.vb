@@ -161,7 +161,7 @@ Public Class ContactDetailsViewModel
         e.Accepted = False
     End Sub
 
-    Public Sub RefreshViews()
+    Public Sub RefreshViews() Implements IDetailsViewModel.RefreshViews
         logger.Trace($"{NameOf(RefreshViews)}: Enter")
         ' Both views are refreshed before the event is raised, so handlers see the new
         ' pinned/unpinned split.
@@ -192,7 +192,7 @@ Public Class ContactDetailsViewModel
         Me.CVM = cvm
     End Sub
 
-    Public Function GetCollection() As List(Of DetailPanelWrapper)
+    Public Function GetCollection() As List(Of DetailPanelWrapper) Implements IDetailsViewModel.GetCollection
         logger.Trace($"{NameOf(GetCollection)}: Enter")
         ' Returns pinned panels only, sorted by Order. Each one must be a DetailPanelWrapper or
         ' the cast throws.

@@ -102,7 +102,7 @@ Public Class ConversationDetailsViewModel
     End Sub
 #End Region
 
-    Public Function GetCollection() As List(Of DetailPanelWrapper)
+    Public Function GetCollection() As List(Of DetailPanelWrapper) Implements IDetailsViewModel.GetCollection
         logger.Trace($"{NameOf(GetCollection)}: Enter")
         ' Returns pinned panels only, in Order. Each must be a DetailPanelWrapper or the cast
         ' throws.
@@ -129,7 +129,7 @@ Public Class ConversationDetailsViewModel
         e.Accepted = True
     End Sub
 
-    Public Sub RefreshViews()
+    Public Sub RefreshViews() Implements IDetailsViewModel.RefreshViews
         logger.Trace($"{NameOf(RefreshViews)}: Enter")
         _unPinnedCallDetails.View.Refresh()
         _pinnedCallDetails.View.Refresh()
