@@ -30,7 +30,7 @@ Partial Public Class ContactViewModel
 
     ''' <summary>
     ''' This overload also sets OCSContact from PhoneCapability, which the main constructor does not
-    ''' do, and it leaves mainvm unset, so CorrectTimeForContact needs the main constructor.
+    ''' do, and it leaves MVM unset, so CorrectTimeForContact needs the main constructor.
     ''' </summary>
     Public Sub New(__dispatcher As System.Windows.Threading.Dispatcher, newLyncContact As Microsoft.Lync.Model.Contact)
 
@@ -67,7 +67,6 @@ Partial Public Class ContactViewModel
 
 #End Region
 
-    Private LyncContact As Microsoft.Lync.Model.Contact
 
 
     ''' <summary>
@@ -90,35 +89,8 @@ Partial Public Class ContactViewModel
             RemoveHandler LyncContact.ContactInformationChanged, AddressOf LyncContact_ContactInformationChangedAsync
         End If
     End Sub
-    Public Sub New(contact As Microsoft.Lync.Model.Contact, ByRef mvm As ClientViewModel) 'this is the main contact constructor
-        mainvm = mvm
-        LyncContact = contact
-
-        ' Stop breaks into the debugger when there is no WPF Application object, for example when
-        ' the view model is built outside the running app.
-        If Application.Current Is Nothing Then
-            Stop
-        End If
 
 
-        _ContactInformation_Immutable = _ContactInformation_Immutable.SetItem(Microsoft.Lync.Model.ContactInformationType.Activity, LyncContact.GetContactInformation(Microsoft.Lync.Model.ContactInformationType.Activity))
-
-        'Start filling in the data on a separate thread.  Otherwise we can fetch everything up front at the beginning
-        'of the program which does complicated integrations and that makes it slow to start up.
-        _lyncContactInitialization = InitializeLyncPropertiesAsync()
-
-
-        If LyncContact.Source = "Personal" Then  'if the contact exists in your personal directory it lets you assign extensions, external contacts do not
-            IsExternalContact = False
-        End If
-
-        'can't just attach the change to the contact information or it throws an error and nothing works, same problem as "UserEnabled"
-        AttachContactChangedHandler()
-
-    End Sub
-
-
-    Private mainvm As ClientViewModel
 
 
 #Region "Public Properties"
@@ -270,9 +242,9 @@ Partial Public Class ContactViewModel
 #Region "ContactExternal"
 
 
-    Public WithEvents ContactExternal As ContactExternal
+    Private _contactExternal As ContactExternal
 
-    Private Async Sub ContactExternal_PropertyChangedAsync(ByVal sender As Object, ByVal e As System.ComponentModel.PropertyChangedEventArgs) Handles ContactExternal.PropertyChanged
+    Private Async Sub ContactExternal_PropertyChangedAsync(ByVal sender As Object, ByVal e As System.ComponentModel.PropertyChangedEventArgs)
         ' Only refreshes the xml model while ContactExternalInitialized is False, whereas
         ' PropertyChanging below refreshes every time.
         If Not ContactExternalInitialized Then
@@ -282,7 +254,7 @@ Partial Public Class ContactViewModel
 
 
 
-    Private Async Sub ContactExternal_ProperyChangingAsync() Handles ContactExternal.PropertyChanging
+    Private Async Sub ContactExternal_ProperyChangingAsync()
         Await UpdateXmlmodelAsync()
     End Sub
 
@@ -368,32 +340,6 @@ Partial Public Class ContactViewModel
 #End Region
 
 #Region "INITIALIZATION"
-    ''' <summary>
-    ''' Nothing in this class assigns Initialization, so unless a caller does, awaiting it completes
-    ''' at once and does not wait for LyncInitialization.
-    ''' </summary>
-    Public Property Initialization As Task Implements IAsyncInitialization.Initialization
-        Set(value As Task)
-            _Initialization = value
-        End Set
-        Get
-            'if someone asks for the initialization that has no real value then we will return a task
-            ' that is already completed
-            'because everything else will just return what is in _initialization
-            'if it is set that should happen
-
-            Dim _emptyreturn As Task
-            ' A missing task is replaced once with a completed one, so callers can always Await
-            ' the result without checking for Nothing.
-            If _Initialization Is Nothing Then
-                _emptyreturn = Task.FromResult(Of Object)(Nothing)
-                _Initialization = _emptyreturn
-            End If
-            Return _Initialization
-        End Get
-    End Property
-
-    Private _Initialization As Task
 
 
     Public ReadOnly Property InitializationComplete As Boolean
@@ -452,7 +398,7 @@ Partial Public Class ContactViewModel
 
     End Function
 
-    Private Async Function InitializeContactViewModel(contact As Microsoft.Lync.Model.Contact, mvm As ClientViewModel) As Task
+    Private Async Function InitializeContactViewModel(contact As Microsoft.Lync.Model.Contact, mvm As MainViewModel) As Task
         ' Replaces the contact the properties are read from; the cache is written into the same
         ' dictionary, so keys not reloaded keep their old values.
         LyncContact = contact
@@ -462,7 +408,7 @@ Partial Public Class ContactViewModel
         Await InitializeLyncPropertiesAsync()
     End Function
 
-    Private Async Function InitializeFromContactTaskAsync(contactTask As Task(Of Microsoft.Lync.Model.Contact), mvm As ClientViewModel) As Task
+    Private Async Function InitializeFromContactTaskAsync(contactTask As Task(Of Microsoft.Lync.Model.Contact), mvm As MainViewModel) As Task
         ' A faulted or cancelled contactTask ends this method here, before any property is loaded.
         Dim resolvedContact = Await contactTask
 
@@ -534,8 +480,8 @@ Partial Public Class ContactViewModel
             Dim UTCTime As DateTime = DateTime.UtcNow
 
 
-            ' Needs mainvm, which only the main constructor sets.
-            Dim myTZName As String = mainvm.Framework.Client.ContactManager.GetContactInformation(mainvm.Framework.Client.ContactManager.GetSelf, ContactInformationType.MyTimeZone)
+            ' Needs MVM, which only the main constructor sets.
+            Dim myTZName As String = MVM.client.Self.Contact.GetContactInformation(ContactInformationType.MyTimeZone)
 
             Dim CONTACTcountry = _ContactInformation_Immutable(ContactInformationType.Country)
 
@@ -591,7 +537,6 @@ Partial Public Class ContactViewModel
     Public Property ContactWithHighestRoutingPriority As Integer
 
 
-    Public WithEvents Endpoints As ImmutableList(Of ContactEndpointViewModel)
 
 
     ''' <summary>
@@ -605,17 +550,6 @@ Partial Public Class ContactViewModel
         RaisePropertyChanged(Function() Me.Endpoints)
     End Sub
 
-
-    Public Property EWSContactInSync As Boolean
-
-    Public Property EWSContactNote As String
-        Get
-            Return _ewsContactNote
-        End Get
-        Set(value As String)
-            _ewsContactNote = value
-        End Set
-    End Property
 
     Public Property EWSContactNote_Updated As String
         Get
@@ -637,7 +571,6 @@ Partial Public Class ContactViewModel
     Public Property EWSContactPendingChanges As Boolean
 
 
-    Private _ewsContactNote As String = ""
 
 #Region "GetContactNotes"
 
@@ -874,22 +807,6 @@ Partial Public Class ContactViewModel
 
 #Region "IcomparableCode"
 
-    ''' <summary>
-    ''' Orders by Uri descending, since the other contact's Uri is compared against this one;
-    ''' anything that is not a ContactViewModel, including Nothing, gives -1.
-    ''' </summary>
-    Public Function CompareTo(obj As Object) As Integer Implements IComparable.CompareTo
-        Dim otherContact As ContactViewModel
-        otherContact = TryCast(obj, ContactViewModel)
-
-        If otherContact Is Nothing Then
-            Return -1
-        Else
-            Return otherContact.LyncContact.Uri.CompareTo(LyncContact.Uri)
-
-        End If
-
-    End Function
 
 #End Region
 
@@ -900,7 +817,7 @@ Partial Public Class ContactViewModel
     ''' types written by the initial load or the Activity updates can be read that way. Every update
     ''' makes a new dictionary, so readers holding the old one never see a half-written change.
     ''' </summary>
-    Private _ContactInformation_Immutable As ImmutableDictionary(Of ContactInformationType, Object) = New Dictionary(Of Microsoft.Lync.Model.ContactInformationType, Object).ToImmutableDictionary
+    Private _ContactInformation_Immutable As ImmutableDictionary(Of ContactInformationType, Object) = (New Dictionary(Of Microsoft.Lync.Model.ContactInformationType, Object)).ToImmutableDictionary
 #End Region
 
 #Region "Dispatcher"

@@ -22,16 +22,6 @@ Partial Public Class ContactViewModel
 
 #Region "Properties"
 
-    Public ReadOnly Property MVM As MainViewModel
-        Get
-            Return _mvm
-        End Get
-    End Property
-
-    Public ReadOnly Property Uri As String
-
-    Public ReadOnly Property DisplayName As String
-    Public ReadOnly Property PrimaryEmail As String
 
 #End Region
 

@@ -15,7 +15,6 @@ Partial Public Class ContactViewModel
     Private _ContactCardInformation As String
     Private disposed As Boolean
     Private _ContactInformation As Dictionary(Of ContactInformationType, Object)
-    Private _ContactInformation_Immutable As ImmutableDictionary(Of ContactInformationType, Object)
 
     Private _mvm As MainViewModel
     Private _t1 As Threading.Timer

@@ -386,7 +386,6 @@ Partial Public Class ConversationViewModel
         RepresentedByType = RepresentationEnum.None
         RepresentedByURI = Nothing
     End Sub
-    Private ReadOnly Property _mutex As AsyncLock
 
     Private Sub UpdateMainParticipant()
         Dim qq = From p In LyncConversation.Participants Where p.IsSelf = False

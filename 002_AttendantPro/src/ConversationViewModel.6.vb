@@ -50,7 +50,7 @@ Partial Public Class ConversationViewModel
             TotalCallSecondsElapsed = DateDiff(DateInterval.Second, _TimeStartCall, Now)
 
             ' Hold alerts are checked only while audio is connected or the call is parked.
-            If (AVModality.State = ModalityState.Connected OrElse LyncConversation.State = Conversation.ConversationState.Parked) Then
+            If (AVModality.State = ModalityState.Connected OrElse LyncConversation.State = Microsoft.Lync.Model.Conversation.ConversationState.Parked) Then
                 'Fire Hold Warning Timer
                 If SecondsElapsed = My.Settings.HoldTimeAlertWarningSeconds Then
                     If My.Settings.HoldTimeAlertEnabled Then
@@ -90,7 +90,7 @@ Partial Public Class ConversationViewModel
                 ' Ended conversations still update the holding caption and flash, re-arm the timer
                 ' and exit, skipping the in-call caption and trial check below.
                 Select Case LyncConversation.State
-                    Case Conversation.ConversationState.Invalid, Conversation.ConversationState.Inactive, Conversation.ConversationState.Terminated
+                    Case Microsoft.Lync.Model.Conversation.ConversationState.Invalid, Microsoft.Lync.Model.Conversation.ConversationState.Inactive, Microsoft.Lync.Model.Conversation.ConversationState.Terminated
                         Try
                             If Not String.IsNullOrWhiteSpace(Me.FriendlyOrbit) Then
                                 Me.CallTimeCaption = LocalizedResources.LocalizedStrings._CallStatus_Parked
@@ -118,7 +118,7 @@ Partial Public Class ConversationViewModel
                     Case Else
 
                         Dim callState As String = String.Empty
-                        If Me.LyncConversation.State = Conversation.ConversationState.Parked Then
+                        If Me.LyncConversation.State = Microsoft.Lync.Model.Conversation.ConversationState.Parked Then
                             callState = LocalizedResources.LocalizedStrings._CallStatus_Parked
                         Else
                             callState = LocalizedResources.LocalizedStrings._CallStatus_Holding

@@ -18,7 +18,7 @@ Partial Public NotInheritable Class EWSManager
     Implements IAsyncInitialization
 
 #Disable Warning IDE0060 ' Remove unused parameter
-    Private Async Function GetAllPersonalContactFolders() As Task(Of List(Of EWSPersonalContactFolder))
+    Private Async Function GetPersonalContactFoldersAsync() As Task(Of List(Of EWSPersonalContactFolder))
         Dim findFolderResults As FindFoldersResults = Nothing
 
         Try

@@ -121,7 +121,7 @@ Partial Public NotInheritable Class EWSManager
     End Function
 
     'Create list of Public Folders available to the User
-    Private Async Function GetAllPFContactFolders() As Task(Of List(Of EWSContactPublicFolder))
+    Private Async Function GetAllPFContactFoldersOffUI() As Task(Of List(Of EWSContactPublicFolder))
         'Public Folder Guide for Developers PDF: http://download.microsoft.com/download/4/B/6/4B6DAAB5-02D2-43F0-AC74-55B6CE542B64/ImplementingEWS.pdf
         'PF Cross Org Info and Example: http://blogs.msdn.com/b/exchangedev/archive/2010/12/08/public-folder-access-in-a-cross-site-or-cross-forest-environment-using-ews-in-exchange-2010.aspx
         Try

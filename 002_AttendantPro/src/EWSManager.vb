@@ -532,35 +532,6 @@ Partial Public NotInheritable Class EWSManager
         End If
     End Function
 
-    Private Function RetrieveOutlookContact(contacturi As String) As Task(Of Contact)
-        Return System.Threading.Tasks.Task.Run(Function() As Task(Of Contact)
-                                                   ' generate ews url from smtp address in sip uri of cache pc
-                                                   Dim EWSContactUrl As String = Microsoft.Lync.Utilities.SipUtilities.GetSmtpFromSip(contacturi)
-
-                                                   ' The converted address can still carry the sip:
-                                                   ' prefix, which is removed before the lookup.
-                                                   Return GetContact(EWSContactUrl.Replace("sip:", ""))
-                                               End Function)
-    End Function
-
-    Private Function LoadOutlookContactNote(contact As Contact) As Task(Of Contact)
-        logger.Trace("EWSManager-LoadOutlookContactNote: Enter")
-
-        Dim contact_ews As Contact = contact
-
-        ' Notes are read only once the _AP_Contacts folder has been found. Otherwise a
-        ' completed task with Nothing is returned.
-        If contact_ews IsNot Nothing AndAlso APContactsFolder IsNot Nothing Then
-
-            Return System.Threading.Tasks.Task.Run(Function() As Task(Of Contact)
-
-                                                       Return contact_ews.LoadNote(hostEwsServiceUri:=EWS_URL)
-                                                   End Function)
-        End If
-
-        Return System.Threading.Tasks.Task.FromResult(Of Contact)(Nothing)
-    End Function
-
     Private Function GetContactNote(contact As Contact) As String
         Return contact.TextBody.ToString()
     End Function

@@ -42,7 +42,7 @@ Module LoggingHelper
     End Sub
 
 
-    Public Sub LogToNLog(log As Logger, message As String, itemid As String, ll As LogLevel, ls As LogSource)
+    <Extension> Public Sub LogToNLog(log As Logger, message As String, itemid As String, ll As LogLevel, ls As LogSource)
         LogToNLog(log, message, itemid, ll, ls, Nothing)
     End Sub
 
@@ -50,7 +50,7 @@ Module LoggingHelper
     ''' Source and ItemId always go in as event properties; the exception is attached only when one
     ''' is given.
     ''' </summary>
-    Public Sub LogToNLog(log As Logger, message As String, itemid As String, ll As LogLevel, ls As LogSource, ex As Exception)
+    <Extension> Public Sub LogToNLog(log As Logger, message As String, itemid As String, ll As LogLevel, ls As LogSource, ex As Exception)
         Try
             Dim theLogEvent As New LogEventInfo(ll, log.Name, message)
             theLogEvent.Properties("Source") = ls.ToString

@@ -61,7 +61,7 @@ Friend Module LyncClientAsyncExtensionMethods
     ''' returns.
     ''' </summary>
     <System.Runtime.CompilerServices.Extension>
-    Public Function MoveToGroupAsync(ByVal contact As Contact, ByVal togroup As Group.Group, ByVal fromgroup As Group.Group)
+    Public Function MoveToGroupAsync(ByVal contact As Contact, ByVal togroup As Microsoft.Lync.Model.Group.Group, ByVal fromgroup As Microsoft.Lync.Model.Group.Group)
         Return Task.Factory.FromAsync(contact.BeginMoveToGroup(togroup, fromgroup, Nothing, contact), AddressOf contact.EndMoveToGroup)
     End Function
 
@@ -168,12 +168,12 @@ Friend Module LyncClientAsyncExtensionMethods
     End Function
 
     <System.Runtime.CompilerServices.Extension>
-    Public Function AddContactAsync(ByVal grp As Group.Group, ByVal contact As Contact)
+    Public Function AddContactAsync(ByVal grp As Microsoft.Lync.Model.Group.Group, ByVal contact As Contact)
         Return Task.Factory.FromAsync(grp.BeginAddContact(contact, Nothing, grp), AddressOf grp.EndAddContact)
     End Function
 
     <System.Runtime.CompilerServices.Extension>
-    Public Function RemoveContactAsync(ByVal grp As Group.Group, ByVal contact As Contact)
+    Public Function RemoveContactAsync(ByVal grp As Microsoft.Lync.Model.Group.Group, ByVal contact As Contact)
         Return Task.Factory.FromAsync(grp.BeginRemoveContact(contact, Nothing, grp), AddressOf grp.EndRemoveContact)
     End Function
 
@@ -182,12 +182,12 @@ Friend Module LyncClientAsyncExtensionMethods
     ''' contacts.
     ''' </summary>
     <System.Runtime.CompilerServices.Extension>
-    Public Function ExpandAsync(ByVal grp As Group.DistributionGroup) As Task
+    Public Function ExpandAsync(ByVal grp As Microsoft.Lync.Model.Group.DistributionGroup) As Task
         Return Task.Factory.FromAsync(grp.BeginExpand(Nothing, grp), AddressOf grp.EndExpand)
     End Function
 
     <System.Runtime.CompilerServices.Extension>
-    Public Function GetAllMembersAsync(ByVal grp As Group.DistributionGroup) As Task(Of ContactCollection)
+    Public Function GetAllMembersAsync(ByVal grp As Microsoft.Lync.Model.Group.DistributionGroup) As Task(Of ContactCollection)
         Return Task(Of ContactCollection).Factory.FromAsync(grp.BeginGetAllMembers(Nothing, grp), AddressOf grp.EndGetAllMembers)
     End Function
 

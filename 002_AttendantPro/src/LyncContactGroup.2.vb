@@ -8,7 +8,7 @@ Imports System.Runtime.CompilerServices
 Imports InplaceEditBoxLib
 
 Partial Public Class LyncContactGroup
-    Inherits InplaceEditBoxLib.ViewModels.EditInPlaceViewModel
+    Inherits ContactGroupBase
     Implements IComparable
 
 End Class

@@ -117,7 +117,7 @@ Public Class LyncContactGroup : Inherits ContactGroupBase
     Private Sub GroupNameChanged(sender As Object, e As GroupNameChangedEventArgs)
         ' The event may arrive off the UI thread. Invoke runs the update on the UI thread and
         ' blocks until it is done.
-        App.Current.Dispatcher.Invoke(Sub() GroupName = e.NewName)
+        Application.Current.Dispatcher.Invoke(Sub() GroupName = e.NewName)
     End Sub
 
     ''' <summary>

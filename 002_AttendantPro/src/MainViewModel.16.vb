@@ -148,27 +148,6 @@ Partial Public Class MainViewModel
 
     End Sub
 
-    Private Async Sub InitializeEWSConnection()
-        logger.Trace("InitializeEWSConnection: Enter")
-
-        Dim ewsSubscriptionInitialized As Boolean = False
-
-        logger.Trace("InitializeEWSConnection: EWS Initialized-{0}; EWS Subscription Initialized-{1}", EWSInitialized, ewsSubscriptionInitialized)
-
-        EWSInitialized = Await EWSManager.Current.Initialize(CurrentUserPrimaryEmail)
-
-        logger.Trace("InitializeEWSConnection: EWS Initialized-{0}; EWS Subscription Initialized-{1}", EWSInitialized, ewsSubscriptionInitialized)
-
-        ' Subscriptions are created or refreshed after initialization finishes, whatever its
-        ' result.
-        ewsSubscriptionInitialized = Await EWSManager.Current.CreateOrRefreshEWSSubscriptions
-
-        logger.Trace("InitializeEWSConnection: EWS Initialized-{0}; EWS Subscription Initialized-{1}", EWSInitialized, ewsSubscriptionInitialized)
-
-
-        logger.Trace("InitializeEWSConnection: Exit")
-    End Sub
-
     Private Async Sub LoadContactsAsync()
         Dim tasks As New List(Of Threading.Tasks.Task)
         ' Current-user contacts are queued before all-users contacts; missing folders are skipped.

@@ -465,7 +465,7 @@ Partial Public NotInheritable Class MainViewModel
         End Get
     End Property
 
-    Private Property BuildTeamsContactGroupsTask As Threading.Tasks.Task
+    Private Property BuildTeamsContactGroupsTask As System.Threading.Tasks.Task
 #End Region
 
 #Region "Constructor"
@@ -733,7 +733,7 @@ Partial Public NotInheritable Class MainViewModel
         Dim innerParaneter As ParameterExpression = chainedAndAlso.Parameters(0)
         Dim v As New SubstExpressionVisitor
         v.subst(current.Parameters(0)) = innerParaneter
-        chainedAndAlso = Expression.Lambda(Of Func(Of T, Boolean))(Expression.AndAlso(chainedAndAlso.Body, v.Visit(current.Body)), chainedAndAlso.Parameters(0))
+        chainedAndAlso = Expressions.Expression.Lambda(Of Func(Of T, Boolean))(Expressions.Expression.AndAlso(chainedAndAlso.Body, v.Visit(current.Body)), chainedAndAlso.Parameters(0))
         Return chainedAndAlso
     End Function
 #End Region

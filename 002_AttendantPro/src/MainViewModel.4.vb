@@ -100,7 +100,7 @@ Partial Public NotInheritable Class MainViewModel
         End If
     End Sub
 
-    Friend Function SearchForUnknownSourceContacts(searchterm As String, token As Threading.CancellationToken) As Task(Of List(Of ContactViewModel))
+    Friend Function SearchForUnknownSourceContacts(searchterm As String, token As System.Threading.CancellationToken) As Task(Of List(Of ContactViewModel))
         ' Task.Run unwraps the inner task, so the result completes when OnSearchComplete sets the
         ' completion source. The token only stops the work from starting; it does not end a search
         ' already begun.
@@ -126,7 +126,7 @@ Partial Public NotInheritable Class MainViewModel
         End Get
     End Property
 
-    Friend Function SearchForContact_AdvancedV2(ByVal ls As ContactSearchAdvanced, canceltoken As Threading.CancellationToken, Optional skipCount As Int32 = 0, Optional toReturn As Int32 = 20) As Task(Of List(Of ContactViewModel))
+    Friend Function SearchForContact_AdvancedV2(ByVal ls As ContactSearchAdvanced, canceltoken As System.Threading.CancellationToken, Optional skipCount As Int32 = 0, Optional toReturn As Int32 = 20) As Task(Of List(Of ContactViewModel))
         Dim lstr_SearchTerm = ls.SearchValue
         logger.Trace("Advanced Search: Begin   {0}", lstr_SearchTerm)
         Try
@@ -257,7 +257,7 @@ Partial Public NotInheritable Class MainViewModel
     ''' <summary>
     ''' This function returns if the message that came in is an IMConsolt and its updated message after replies are stripped
     ''' </summary>
-    Friend Function HandleIMConsultTransferResponse(immodality As Conversation.InstantMessageModality, messageText As String) As Tuple(Of Boolean, String)
+    Friend Function HandleIMConsultTransferResponse(immodality As Microsoft.Lync.Model.Conversation.InstantMessageModality, messageText As String) As Tuple(Of Boolean, String)
         Dim lbIsIMConsult As Boolean = False
         Dim lstrAction As String = Nothing
 
@@ -362,12 +362,12 @@ Partial Public NotInheritable Class MainViewModel
         End If
     End Sub
 
-    Public Sub OpenIMPanel(conv As Conversation.Conversation, Optional ShouldOpenIMPanel As Boolean = False)
+    Public Sub OpenIMPanel(conv As Microsoft.Lync.Model.Conversation.Conversation, Optional ShouldOpenIMPanel As Boolean = False)
         Dim cw = GetConversationWindowFromConversation(conv)
         OpenIMPanel(cw, ShouldOpenIMPanel)
     End Sub
 
-    Public Function GetConversationWindowFromConversation(conv As Conversation.Conversation) As Extensibility.ConversationWindow
+    Public Function GetConversationWindowFromConversation(conv As Microsoft.Lync.Model.Conversation.Conversation) As Extensibility.ConversationWindow
         Return _automation.GetConversationWindow(conv)
     End Function
 
