@@ -676,8 +676,7 @@ Partial Public Class ContactViewModel
                             'we are getting this information from exchange
                             galContact = Await EWSManager.Current.GetEWSPersona(galContact)
                             galContact.PersonaFilled = True
-                            ' ContactExternal is WithEvents, so assigning the filled persona moves
-                            ' the PropertyChanged and PropertyChanging handlers to the new object.
+                            ' The property's setter tells the views of the filled persona.
                             ContactExternal = galContact
 
                         End If
