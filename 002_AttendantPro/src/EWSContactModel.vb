@@ -25,6 +25,10 @@ End Class
 ''' </summary>
 Public Class RecentTransferor
     Public Property sip As String
+    ''' <summary>
+    ''' Only enabled transferors are offered by the transfer adviser; a new one is enabled.
+    ''' </summary>
+    Public Property Enabled As Boolean = True
     Public Property lasttransferred As Date
     Public Property transfercount As Integer
 End Class

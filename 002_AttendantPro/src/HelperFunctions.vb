@@ -725,7 +725,7 @@ Module HelperFunctions
         Return desiredcalltype
     End Function
 
-    Private Function Translate_ContactDoubleClickActionSetting_to_ContactCallType(ContactDoubleClickActionSetting As String) As ContactCallType
+    Friend Function Translate_ContactDoubleClickActionSetting_to_ContactCallType(ContactDoubleClickActionSetting As String) As ContactCallType
         Dim _ContactCallType As ContactCallType
 
         ' Matching is exact and case-sensitive. Unknown text maps to Smart.

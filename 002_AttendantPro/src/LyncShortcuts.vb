@@ -42,6 +42,27 @@ Public MustInherit Class LyncShortcuts
         End Set
     End Property
 
+    ''' <summary>The kinds of action a shortcut can hold (ActionWhich).</summary>
+    Public Enum ContactType
+        None
+        ExecuteURLorEXE
+        CallContact
+        ChangeCallForwarding
+        ChangePresence
+        SavedConversation
+        SavedSearch
+        GroupVoicemail
+    End Enum
+
+    ''' <summary>The kind of the shortcut's action, named after its class; None without one.</summary>
+    Public ReadOnly Property ActionWhich As ContactType
+        Get
+            Dim kind As ContactType = ContactType.None
+            If Action IsNot Nothing Then [Enum].TryParse(Action.GetType().Name, kind)
+            Return kind
+        End Get
+    End Property
+
     Private _action As LyncAction
     Public Property Action() As LyncAction
         Get

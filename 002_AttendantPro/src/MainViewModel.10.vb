@@ -54,12 +54,12 @@ Partial Public NotInheritable Class MainViewModel : Inherits ObservableObject
         ' Materializing into a List means the same view model instances are initialized and
         ' then added. A deferred query would build new, uninitialized objects on each
         ' enumeration.
-        Dim dcVmList As List(Of DelegatorClientViewModel) = New List(Of DelegatorClientViewModel)(From d In dcLst Select New DelegatorClientViewModel(d))
+        Dim dcVmList As List(Of DelegatorClientViewModel) = New List(Of DelegatorClientViewModel)(From d In dcLst Select New DelegatorClientViewModel(d, Me))
 
-        ' ToList starts every InitializeAsync at once so they run concurrently. If any of them
-        ' faults, the Await throws, no view model is added and no delegator conversation
-        ' handlers are registered.
-        Await Task.WhenAll((From dc As DelegatorClientViewModel In dcVmList Select dc.InitializeAsync()).ToList)
+        ' Each view model started its initialization when built, so they run concurrently. If
+        ' any of them faults, the Await throws, no view model is added and no delegator
+        ' conversation handlers are registered.
+        Await Task.WhenAll((From dc As DelegatorClientViewModel In dcVmList Select dc.Initialization).ToList)
 
         ' Perform additions to the list at the end on the UI thread 
         For Each dc As DelegatorClientViewModel In dcVmList

@@ -162,7 +162,7 @@ Partial Public NotInheritable Class MainViewModel
 
                                                  Await UpdateExternalContactListAndUpdateSearchFilterProperties(
                                                        From ce In contacts Where InitialRecentCallContactFilter(Of T)(ce)
-                                                                    Select New ContactViewModel(Of T)(ce, _ccp))
+                                                                    Select New ContactViewModel(ce, Me))
 
                                                  ' The raw chunk size is returned, not the filtered
                                                  ' count, so rows dropped by

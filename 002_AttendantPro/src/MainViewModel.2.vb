@@ -668,7 +668,7 @@ Partial Public NotInheritable Class MainViewModel
         ' A Nothing setting means no saved filters, which leads to the match-all predicate below.
         If My.Settings.Search_DbSearchFilter IsNot Nothing Then
             For Each DbSearch In My.Settings.Search_DbSearchFilter
-                Dim SearchString As String = DecodeSearchString(DbSearch).Item2
+                Dim SearchString As Dictionary(Of String, String) = DecodeSearchString(DbSearch).Item2
                 Dim asf = BuildAdvancedSearchFilters(SearchString)
                 ' A saved search with no known filter fields adds no block, so it cannot widen the
                 ' OR to everything.

@@ -34,10 +34,10 @@ Partial Public NotInheritable Class MainViewModel
                                       'set critical error reporting limit
                                       If FabricLoadRecords.Count > 0 AndAlso filteredlistofcontacts.Count > 0 AndAlso
                                       filteredlistofcontacts.Count > FabricLoadRecords.Count Then
-                                          LogEvent(LocalizedResources.MainViewModel_FabricLoadError,
-                                                LocalizedResources.MainViewModel_DeltaSearch &
+                                          LogEvent("FabricLoadError",
+                                                "DeltaSearch" &
                                                 ": Master List Count=" & FabricLoadRecords.Count & " no longer matches search list (" & filteredlistofcontacts.Count &
-                                                " toregister). Error Reporting Limit Reset.", EventLogEntryType.Error)
+                                                " toregister). Error Reporting Limit Reset.", NLog.LogLevel.Error)
                                           EwsErrorLimitExceeded = False
                                       End If
 
@@ -143,6 +143,9 @@ Partial Public NotInheritable Class MainViewModel
 #End Region
 
 #Region "CERTIFICATION Hat"
+    ' Another version's handler for its certification services (_lccertificationservice,
+    ' _adcertificationservice and the counts it shows); this program has none, so it stays out.
+#If CertificationServices Then
 
     ''' <summary>
     ''' Handles all Property Changed Events
@@ -169,6 +172,7 @@ Partial Public NotInheritable Class MainViewModel
         End Try
 
     End Sub
+#End If
 
 #End Region
 
@@ -475,7 +479,7 @@ Partial Public NotInheritable Class MainViewModel
         CurrentCallTimeCaption = CallTimeCaption
     End Sub
 
-    Private Sub Conversation_ViewStatusChanged(cvm As ConversationViewModel)
+    Private Sub Conversation_ViewStatusChanged(cvm As ConversationViewModel, e As ConversationViewStatusChangedEventArgs)
         RefreshSingleConversation(cvm)
     End Sub
 

@@ -143,10 +143,8 @@ Partial Public NotInheritable Class MainViewModel
             ' Cancellation or failure inside this body is reported through the returned task
             ' rather than through the handlers below, which only see errors raised while setting
             ' it up.
-            Return Task.Run(Function() As List(Of ContactViewModel)
-                                'usage:  search for contact name "LastName, FirstName" or Email = "EmailAddress" or PhoneNumberMobile is "Number" or ??...
-                                Return client.ContactManager.Search(ls).Results.Select(Function(c) New ContactViewModel(New LyncContact(c), Me)).ToList
-                            End Function, canceltoken) 'we should pass in the cancellation token to the task. This needs to be done to handle OperationCancelledExceptions from the task. Not just cancel the outer task. 
+            'usage:  search for contact name "LastName, FirstName" or Email = "EmailAddress" or PhoneNumberMobile is "Number" or ??...
+            Return GenericSearchForContactAdvanced(ls, lstr_SearchTerm, canceltoken)
         Catch ae As AggregateException
             For Each ex As Exception In ae.InnerExceptions
                 If TypeOf ex Is OperationCanceledException Then
@@ -172,11 +170,11 @@ Partial Public NotInheritable Class MainViewModel
             Dim fc As Func(Of ConversationViewModel, Boolean) = Nothing
             Select Case cs
                 Case ConsultState.AnyTransferState
-                    fc = Function(c) c.ConversationTransferState <> ConversationTransferStateEnum.NotInConsult
+                    fc = Function(c) c.ConversationTransferState <> ConversationTransferStateEnum.None
                 Case ConsultState.JustConsult
                     fc = Function(c) c.ConversationTransferState = ConversationTransferStateEnum.ConsultativeTransfer
                 Case ConsultState.OtherThanConsult
-                    fc = Function(c) c.ConversationTransferState <> ConversationTransferStateEnum.NotInConsult _
+                    fc = Function(c) c.ConversationTransferState <> ConversationTransferStateEnum.None _
                         AndAlso c.ConversationTransferState <> ConversationTransferStateEnum.ConsultativeTransfer
             End Select
             If fc IsNot Nothing Then

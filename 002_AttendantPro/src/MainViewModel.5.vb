@@ -76,7 +76,7 @@ Partial Public NotInheritable Class MainViewModel
 
                 ' If participants cannot be added, the new conversation is left without
                 ' participants, nothing connects and the debounce time is not stamped.
-                If pendingMainVM.LyncConversation.CanInvoke(ConversationAction.AddParticipant) Then
+                If pendingMainVM.LyncConversation.CanInvoke(Microsoft.Lync.Model.Conversation.ConversationAction.AddParticipant) Then
 
                     For Each tup As Tuple(Of ContactEndpoint, ContactViewModel) In endpoints
                         pendingMainVM.LyncConversation.AddParticipant(tup.Item1)
@@ -319,7 +319,7 @@ Partial Public NotInheritable Class MainViewModel
             client.Self.BeginPublishContactInformation(publishData,
                Sub(ar As IAsyncResult)
                    If ar.IsCompleted Then
-                       CType(ar.AsyncState, Self).EndPublishContactInformation(ar)
+                       CType(ar.AsyncState, Microsoft.Lync.Model.Self).EndPublishContactInformation(ar)
                    End If
                End Sub,
                state
@@ -616,11 +616,12 @@ Partial Public NotInheritable Class MainViewModel
     ''' </summary>
     Private Sub LogEvent(
                 ByVal eventname As String,
-                ByVal message As String)
+                ByVal message As String,
+                Optional ll As NLog.LogLevel = Nothing)
 
         LogMVMToNLog(
             $"{eventname.PadRight(50)} {message}",
-            NLog.LogLevel.Info,
+            If(ll, NLog.LogLevel.Info),
             LoggingHelper.LogSource.Event)
 
     End Sub
@@ -687,7 +688,7 @@ Partial Public NotInheritable Class MainViewModel
                 If SelectedGroup Is Nothing OrElse
                         TypeOf SelectedGroup IsNot SavedSearchContactGroup OrElse
                         (TypeOf SelectedGroup Is SavedSearchContactGroup AndAlso CType(SelectedGroup, SavedSearchContactGroup).SearchString.IndexOf("_transferadviser") = -1) Then
-                    ContactSearch = $"{NameOf(SearchField._transferadviser)}:()"
+                    ContactSearch = $"{"_transferadviser"}:()"
                 End If
             End If
             ' Setting False then True makes the property change even when it is already True, so

@@ -201,7 +201,7 @@ Partial Public NotInheritable Class MainViewModel
 
 
             ' Any term without the sip: prefix is treated as a directory search term.
-            contact = Await SearchForSingleContact(searchterm)
+            contact = Await SearchForSingleContactBasic(searchterm)
 
 
         End If
