@@ -302,7 +302,7 @@ Partial Public Class ConversationViewModel
             ' assignment. Any mode other than None moves focus to the search box, which needs _mvm
             ' to be set.
             _convTransferState = value
-            RaiseEvent TransferModeChanged()
+            RaiseEvent TransferModeChanged(Me, New TransferModeChangedEventArgs)
             RaiseConvTransStatesChanged()
             If value <> ConversationTransferStateEnum.None Then
                 Me._mvm.SetFocusOnSearchBox()

@@ -424,7 +424,7 @@ Partial Public Class ConversationViewModel
                     StartInactiveWindowClosingCountdown()
                 End If
                 RaisePropertyChanged(NameOf(CallParkOrbit))
-                RaiseEvent ViewStatusChanged(Me)
+                RaiseEvent ViewStatusChanged(Me, New ConversationViewStatusChangedEventArgs)
             Case Else
         End Select
     End Sub

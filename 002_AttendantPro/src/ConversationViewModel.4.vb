@@ -57,7 +57,7 @@ Partial Public Class ConversationViewModel
         ' Only the media-flowing states raise ViewStatusChanged. Notified and None do not.
         Select Case e.NewState
             Case ChannelState.Send, ChannelState.Receive, ChannelState.SendReceive
-                RaiseEvent ViewStatusChanged(Me)
+                RaiseEvent ViewStatusChanged(Me, New ConversationViewStatusChangedEventArgs)
         End Select
     End Sub
 

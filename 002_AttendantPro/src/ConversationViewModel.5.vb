@@ -172,7 +172,7 @@ Partial Public Class ConversationViewModel
         AllowedToBeRemoved = False
         ' A period of 0 makes the timer fire once, 2200 ms later by default.
         allowedToCloseTimer = New Threading.Timer(AddressOf AllowedToCloseCallback, Nothing, milliseconds, 0)
-        RaiseEvent ViewStatusChanged(Me)
+        RaiseEvent ViewStatusChanged(Me, New ConversationViewStatusChangedEventArgs)
     End Sub
     Private Sub AllowedToCloseCallback(state As Object)
         AllowedToBeRemoved = True

@@ -43,7 +43,7 @@ Partial Public Class ConversationViewModel
             If My.Settings.SuppressCallWindow Then
                 Try
                     If IsItOnlyAudioCall(LyncConversation) Then
-                        Dim cw As ConversationWindow = _mvm.GetConversationWindowFromConversation(LyncConversation)
+                        Dim cw As Extensibility.ConversationWindow = _mvm.GetConversationWindowFromConversation(LyncConversation)
                         If Not cw Is Nothing Then
                             Dim ch As IntPtr = cw.Handle
                             If ch <> IntPtr.Zero Then
@@ -96,7 +96,7 @@ Partial Public Class ConversationViewModel
                     If Not mainwindowalreadyfocused Then
                         If My.Settings.FocusOnIncomingCall Then
                             mainwindowalreadyfocused = True
-                            Application.Current.Dispatcher.Invoke((Sub() SetFocusToMainWindow()))
+                            Application.Current.Dispatcher.Invoke(Sub() SetFocusToMainWindow())
                         End If
                     End If
                 End If
@@ -105,7 +105,7 @@ Partial Public Class ConversationViewModel
             Case ModalityState.Disconnected
                 ' The window is reactivated only for audio calls that rang and were never
                 ' answered.
-                If mainWindowActiveOnIncomingCall AndAlso IsItOnlyAudioCall(LyncConversation) AndAlso (Not callWasConnected) Then Application.Current.Dispatcher.Invoke((Sub() ActivateWindow()))
+                If mainWindowActiveOnIncomingCall AndAlso IsItOnlyAudioCall(LyncConversation) AndAlso (Not callWasConnected) Then Application.Current.Dispatcher.Invoke(Sub() ActivateWindow())
                 If incomingcall Then _mvm.ClearConsultTransfers_AllCalls()
 
             Case ModalityState.Connecting
@@ -154,7 +154,7 @@ Partial Public Class ConversationViewModel
                     cdr.HoldTime += HoldingStopWatch.Elapsed
                     HoldingStopWatch.Stop()
                 End If
-                Application.Current.Dispatcher.Invoke((Sub() PlayTimeSound(True)))
+                Application.Current.Dispatcher.Invoke(Sub() PlayTimeSound(True))
                 If Not String.IsNullOrEmpty(DTMF_SendOnConnect) Then
                     LogUserAction($"Send DTMF on Connect   {DTMF_SendOnConnect}")
                     SendDTMF(DTMF_SendOnConnect)
@@ -170,7 +170,7 @@ Partial Public Class ConversationViewModel
                 _TimeStartHold = Date.Now
                 HoldBrush = Brushes.White
                 HoldTimerStatus = HoldTimerStates.Normal
-                Application.Current.Dispatcher.Invoke((Sub() StartHoldWarningTimer()))
+                Application.Current.Dispatcher.Invoke(Sub() StartHoldWarningTimer())
 
 
             Case ModalityState.Disconnecting
@@ -211,7 +211,7 @@ Partial Public Class ConversationViewModel
                 DisconnectCall()
 
         End Select
-        RaiseEvent ViewStatusChanged(Me)
+        RaiseEvent ViewStatusChanged(Me, New ConversationViewStatusChangedEventArgs)
     End Sub
 
     Private Async Sub StartStopVideoExecute()

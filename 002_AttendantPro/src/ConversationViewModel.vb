@@ -39,7 +39,7 @@ Partial Public Class ConversationViewModel
     Friend mainWindowActiveOnIncomingCall As Boolean
     Private _mvm As MainViewModel
     Private _callparkorbit As CallParkOrbit
-    Private logger As Logger = LogManager.GetCurrentClassLogger()
+    Private Shared logger As Logger = LogManager.GetCurrentClassLogger()
     Private callconnected As Boolean = False
     Private incomingcall As Boolean = False
     Private _countdownToClose As Boolean
