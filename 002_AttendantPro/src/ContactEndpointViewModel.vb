@@ -47,4 +47,25 @@ Public Class ContactEndpointViewModel
 
     Public Property IsSipAddress As Boolean
 
+    ''' <summary>
+    ''' The call type that reaches this endpoint; conferencing and other endpoints count as Other.
+    ''' </summary>
+    Public Function GetEndpointType() As ContactCallType
+        Select Case Type
+            Case Lync.ContactEndpointType.Lync : Return ContactCallType.Lync
+            Case Lync.ContactEndpointType.WorkPhone : Return ContactCallType.Work
+            Case Lync.ContactEndpointType.MobilePhone : Return ContactCallType.Mobile
+            Case Lync.ContactEndpointType.HomePhone : Return ContactCallType.Home
+            Case Lync.ContactEndpointType.VoiceMail : Return ContactCallType.Voicemail
+            Case Else : Return ContactCallType.Other
+        End Select
+    End Function
+
+    ''' <summary>
+    ''' True when a call of this type goes to this endpoint; a smart call may go to any endpoint.
+    ''' </summary>
+    Public Function CanStartCall(callType As ContactCallType) As Boolean
+        Return callType = ContactCallType.Smart OrElse GetEndpointType() = callType
+    End Function
+
 End Class

@@ -48,7 +48,7 @@ Partial Public Class ContactViewModel
 
         ' Only False is ever assigned here, so the setter's branch that clears OCSContact and
         ' fetches external details does not run from a constructor.
-        If LyncContact.Source = "Personal" Then  'if the contact exists in your personal directory it lets you assign extensions, external contacts do not
+        If LyncContact.CustomGroups.Count > 0 Then  'if the contact exists in your personal directory it lets you assign extensions, external contacts do not
             IsExternalContact = False
         End If
 
@@ -139,9 +139,7 @@ Partial Public Class ContactViewModel
         'seems to solve the problem more or less
         Select Case changedType
             Case ContactInformationType.State
-                ' Because this is awaited, the Activity cache below is only written once the
-                ' availability request has completed.
-                Await _delegatorClient.ParentClient.RequestAvailabilityUpdateAsync
+                MVM.RefreshContactSubscription()
 
             Case ContactInformationType.ApplicationData
 
@@ -150,7 +148,7 @@ Partial Public Class ContactViewModel
                 Await PopulateExternalContactAsync()
 
             Case Else
-                Await _delegatorClient.ParentClient.RequestAvailabilityUpdateAsync
+                MVM.RefreshContactSubscription()
         End Select
 
 
@@ -194,7 +192,7 @@ Partial Public Class ContactViewModel
         'seems to solve the problem more or less
         Select Case changedType
             Case ContactInformationType.State
-                _delegatorClient.ParentClient.RequestAvailabilityUpdateAsync()
+                MVM.RefreshContactSubscription()
 
             Case ContactInformationType.ApplicationData
 
@@ -203,7 +201,7 @@ Partial Public Class ContactViewModel
                 PopulateExternalContactAsync()
 
             Case Else
-                _delegatorClient.ParentClient.RequestAvailabilityUpdateAsync()
+                MVM.RefreshContactSubscription()
         End Select
 
 
@@ -674,7 +672,7 @@ Partial Public Class ContactViewModel
                         If Not galContact.PersonaFilled Then
 
                             'we are getting this information from exchange
-                            galContact = Await EWSManager.Current.GetEWSPersona(galContact)
+                            galContact = Await EWSManager.Current.GetEWSPersona(galContact, CancellationToken.None)
                             galContact.PersonaFilled = True
                             ' The property's setter tells the views of the filled persona.
                             ContactExternal = galContact

@@ -128,9 +128,9 @@ Partial Public Class ContactViewModel
 
             If EWSContactDBVM.IsNotCompleted Then Await EWSContactDBVM.TaskCompleted
 
-            ' This query is lazy, so the filter and CanISeeThisSipUri run again on every
+            ' This query is lazy, so the filter and GetContactByUri run again on every
             ' enumeration: Count, then each of the two queries below.
-            Dim recenttransferorsindb = EWSContactDBVM.Result?.RecentTransferors?.Where(Function(r) r.sip IsNot Nothing AndAlso r.Enabled AndAlso LyncClient.GetInstance.CanISeeThisSipUri(r.sip))
+            Dim recenttransferorsindb = EWSContactDBVM.Result?.RecentTransferors?.Where(Function(r) r.sip IsNot Nothing AndAlso r.Enabled AndAlso LyncClient.GetClient.ContactManager.GetContactByUri(r.sip) IsNot Nothing)
 
             ' A failed or faulted load yields an empty list, never Nothing.
             If EWSContactDBVM.IsSuccessfullyCompleted Then

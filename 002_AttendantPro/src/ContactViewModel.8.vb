@@ -77,7 +77,7 @@ Partial Public Class ContactViewModel
 
                 Dim uris = GetContactInformation(ContactInformationType.ConferencingUris)
                 If uris IsNot Nothing Then
-                    For Each uri In uris
+                    For Each uri As Object In uris
                         Dim ce = TryCast(uri, ContactEndpoint)
                         If ce IsNot Nothing Then
                             Select Case ce.Type
@@ -95,7 +95,7 @@ Partial Public Class ContactViewModel
 
                 Dim uris = GetContactInformation(ContactInformationType.ConferencingUris)
                 If uris IsNot Nothing Then
-                    For Each uri In uris
+                    For Each uri As Object In uris
                         Dim ce = TryCast(uri, ContactEndpoint)
                         If ce IsNot Nothing Then
                             ' Non-external contacts keep every conferencing endpoint regardless of

@@ -21,9 +21,9 @@ Partial Public Class ContactViewModel
     Private _contextMenuItems As ObservableCollection(Of ContextMenuItemViewModel)
 
     Private Const ContactPropertyRetrievalMethod As ContactPropertyRetrievalType = ContactPropertyRetrievalType.LocalCache_SingleMode
-    Private logger As Logger
+    Private logger As Logger = LogManager.GetCurrentClassLogger()
 
-    Protected ReadOnly myNotificationChainManager As NotificationChainManager
+    Protected ReadOnly myNotificationChainManager As New NotificationChainManager
 
 #Region "Constructors"
 
@@ -77,12 +77,12 @@ Partial Public Class ContactViewModel
 #Region "Calendar Presence"
     Private TimeContactAvailabilityLastRetrieved As Date
     Private _contactAvailabilityList As INotifyTaskCompletion(Of List(Of EWSContactAvailability))
-    Private ReadOnly _mutex As AsyncLock
+    Private ReadOnly _mutex As New AsyncLock
 #End Region
 
 #Region "MainWindow Observable Collections"
 
-    Private listofContactExternalFields As List(Of ContactInformationType)
+    Private listofContactExternalFields As New List(Of ContactInformationType) From {ContactInformationType.DisplayName, ContactInformationType.FirstName, ContactInformationType.LastName, ContactInformationType.EmailAddresses, ContactInformationType.JobTitle, ContactInformationType.Department, ContactInformationType.Company, ContactInformationType.Location, ContactInformationType.Office}
     Private _buildContactEndpointVMListTask As Task
 
 #End Region

@@ -52,6 +52,13 @@ namespace TalsaRen.Model
 		[NotMapped]
 		public bool UpToDate { get; set; } = false;
 
+		/// <summary>
+		/// True for contacts read from Exchange (GAL, public folder, personal), the kinds the contact
+		/// sync keeps in step with their source.
+		/// </summary>
+		[NotMapped]
+		public bool IsTypeCSS => this is ContactExternal_EWS;
+
 		private Dictionary<string, string>? propertyBag;
 		/// <summary>
 		/// Returns null while no property has ever been set; a name that was never set once the bag
