@@ -106,6 +106,16 @@ Public MustInherit Class ContactGroupBase
     Public MustOverride ReadOnly Property ContactListNoRefresh As ContactListViewModelBase
 
     ''' <summary>
+    ''' The Lync group or saved-search shortcut this group shows; Nothing for groups of other
+    ''' sources.
+    ''' </summary>
+    Public Overridable ReadOnly Property LyncContactGroup As Object
+        Get
+            Return Nothing
+        End Get
+    End Property
+
+    ''' <summary>
     ''' The base builds no menu and returns False; derived classes override this.
     ''' </summary>
     Public Overridable Function BuildContextMenu() As Boolean

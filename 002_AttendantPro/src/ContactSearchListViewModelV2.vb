@@ -77,7 +77,7 @@ Public Class ContactSearchListViewModelV2
         ' Only the first property key found among the special terms decides the search type.
         ' Transfer-adviser searches start no search here. When there are no properties, the key is
         ' Nothing and the standard search runs.
-        Select Case _searchProperties?.FirstOrDefault(Function(sf) specialsearchterms.Contains(sf.Key))?.Key
+        Select Case _searchProperties?.FirstOrDefault(Function(sf) specialsearchterms.Contains(sf.Key)).Key
             Case "_transferadviser"
                 _SearchType = SearchType.TransferAdviser
             Case Else
@@ -149,7 +149,7 @@ Public Class ContactSearchListViewModelV2
                 If If(c?.Settings?(CType(805306371, ContactSetting)), Nothing) = CType(0, ContactSourceTypes) Then
                     temp.Add(c)
                 Else
-                    For Each filter In sif
+                    For Each filter As KeyValuePair(Of ContactInformationType, String) In sif
                         Dim infoValue As Object = c.GetContactInformationSafe(filter.Key)
                         If infoValue IsNot Nothing AndAlso
                             (infoValue.ToString().IndexOf(filter.Value, StringComparison.OrdinalIgnoreCase) >= 0) Then

@@ -2,6 +2,7 @@ Imports System.Collections.ObjectModel
 Imports System.Windows.Data
 Imports System.Windows.Threading
 Imports LocalizedResources
+Imports LocalizedResources.LocalizedStrings
 Imports LyncClientAsyncExtensionMethods
 Imports Microsoft.Lync.Model
 Imports Microsoft.Lync.Model.Group
@@ -24,6 +25,12 @@ Public Class LyncContactGroup : Inherits ContactGroupBase
     End Property
 
     Private _group As Microsoft.Lync.Model.Group.Group
+
+    Public Overrides ReadOnly Property LyncContactGroup As Object
+        Get
+            Return _group
+        End Get
+    End Property
 
     Public Property GroupName As String
         Get

@@ -75,6 +75,12 @@ Friend Class SavedSearchContactGroup
         End Set
     End Property
 
+    Public Overrides ReadOnly Property LyncContactGroup As Object
+        Get
+            Return _savedSearch
+        End Get
+    End Property
+
     Public ReadOnly Property SearchString As String
         Get
             Return _savedsearchaction?.SearchString
