@@ -335,6 +335,8 @@ Partial Public NotInheritable Class MainViewModel
         Try
             Dim contacts As New List(Of ContactExternal_CSV)
             Using reader As New StreamReader(file), csv As New CsvHelper.CsvReader(reader)
+                ' A short row leaves its missing columns Nothing.
+                csv.Configuration.MissingFieldFound = Nothing
                 csv.Read()
                 csv.ReadHeader()
                 Dim headers = csv.Context.HeaderRecord.Select(Function(h) h.Trim()).ToArray()
