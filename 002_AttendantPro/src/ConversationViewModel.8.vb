@@ -66,9 +66,7 @@ Partial Public Class ConversationViewModel
     End Sub
 
     Private Sub ConfigureTransferToCurrentChain(chain As NotificationChain)
-        ' _mvm is not set yet when the chains are configured, so the current conversation is
-        ' followed on the shared main view model.
-        chain.On(Function() IsTransferAvailable).On(Of MainViewModel, ConversationViewModel)(Function() MainViewModel.Current, Function(m) m.CurrentConversation)
+        chain.On(Function() IsTransferAvailable).On(Of MainViewModel, ConversationViewModel)(Function() _mvm, Function(m) m.CurrentConversation)
     End Sub
 
     Private Sub ConfigureCanStartVideoChain(chain As NotificationChain)

@@ -392,6 +392,7 @@ Partial Public Class ConversationViewModel
     Sub New(ByRef conversation As Microsoft.Lync.Model.Conversation.Conversation, ByRef client As LyncClient, ByRef parentviewmodel As MainViewModel)
 
         Dim swParent As StopwatchWrapper = StopwatchWrapper.StartNew(logger)
+        _mvm = parentviewmodel
         InitializeNotificationChainer()
         _transferAdviserContacts = New ObservableCollection(Of ContactViewModel)
         _CvsTransferAdviserContacts = New CollectionViewSource
