@@ -136,7 +136,7 @@ Partial Public NotInheritable Class MainViewModel
 
                         ' This query is lazy. Each of the four uses below re-runs both filters
                         ' over ContactsFromExchange.
-                        Dim ContactsFromExchangeFiltered = ContactsFromExchange.Where(Function(a) Not String.IsNullOrEmpty(a.LyncSipAddress)).Where(Function(c) searchPredicate(c))
+                        Dim ContactsFromExchangeFiltered = ContactsFromExchange.Where(Function(a) a.IsTypeCSS = True).Where(Function(c) searchPredicate(c))
 
                         Await AddExternalContactsToSearchList(ContactsFromExchangeFiltered)
                         logger.Debug("Filtered GAL List to only those with valid Lync Addresses; Got {0} contacts", ContactsFromExchangeFiltered.Count)
@@ -193,7 +193,7 @@ Partial Public NotInheritable Class MainViewModel
                 Dim contacts = Await EWSManager.Current.GetPersonalContactsList()
                 ' ToList materialises the filtered contacts once, so the same list goes to the
                 ' search list and to the caller.
-                personalContacts = contacts.Where(Function(a) Not String.IsNullOrEmpty(a.LyncSipAddress)).ToList
+                personalContacts = contacts.Where(Function(a) a.IsTypeCSS = True).ToList
                 Await AddExternalContactsToSearchList(personalContacts)
             End If
 
@@ -214,7 +214,7 @@ Partial Public NotInheritable Class MainViewModel
 
             If My.Settings.SearchSource_EWSPublicFolderDownload Then
                 Dim contacts = Await EWSManager.Current.GetPFContactsList()
-                PFContacts = contacts.Where(Function(a) Not String.IsNullOrEmpty(a.LyncSipAddress)).ToList
+                PFContacts = contacts.Where(Function(a) a.IsTypeCSS = True).ToList
                 Await AddExternalContactsToSearchList(PFContacts)
             End If
 
