@@ -9,7 +9,9 @@ using System.Linq;
 
 namespace Microsoft.Exchange.WebServices.Data
 {
-    public enum WellKnownFolderName { Contacts = 1, MsgFolderRoot, PublicFoldersRoot, Root, VoiceMail }
+    public enum WellKnownFolderName { Contacts = 1, MsgFolderRoot, PublicFoldersRoot, Root, VoiceMail, Calendar }
+    public enum BodyType { HTML, Text }
+    public enum ConflictResolutionMode { NeverOverwrite, AutoResolve, AlwaysOverwrite }
     public enum FolderTraversal { Shallow, Deep }
     public enum BasePropertySet { IdOnly, FirstClassProperties }
     public enum LogicalOperator { And, Or }
@@ -41,6 +43,13 @@ namespace Microsoft.Exchange.WebServices.Data
             return o;
         }
 
+        public bool TryGetProperty<T>(PropertyDefinitionBase propertyDefinition, out T propertyValue)
+        {
+            if (propertyDefinition.ValueOf(this) is T v) { propertyValue = v; return true; }
+            propertyValue = default(T);
+            return false;
+        }
+
         public void Load(PropertySet propertySet)
         {
             Service.Request(this is Item ? "GetItem" : "GetFolder");
@@ -61,6 +70,7 @@ namespace Microsoft.Exchange.WebServices.Data
         public FolderId Id => Node == null ? null : new FolderId(Node.UniqueId);
         public string DisplayName { get => Get<string>("DisplayName"); set => Set("DisplayName", value); }
         public int TotalCount => Get<int>("TotalCount");
+        public int UnreadCount => Get<int>("UnreadCount");
         public EffectiveRights EffectiveRights => Get<EffectiveRights>("EffectiveRights");
         public WellKnownFolderName? WellKnownFolderName => Get<WellKnownFolderName?>("WellKnownFolderName");
 
@@ -80,17 +90,31 @@ namespace Microsoft.Exchange.WebServices.Data
     {
         internal Item(ExchangeService service) : base(service) { }
         public ItemId Id => Node == null ? null : new ItemId(Node.UniqueId);
+        // The server keeps a text copy of the body, which TextBody reads.
+        public MessageBody Body { get => Get<MessageBody>("Body"); set { Set("Body", value); Set("TextBody", value?.Text); } }
+        public bool IsRead { get => Get<bool>("IsRead"); set => Set("IsRead", value); }
 
         public void Save(FolderId parentFolderId)
         {
             Service.Request("CreateItem");
             Store.Create(this, parentFolderId);
         }
+
+        public void Update(ConflictResolutionMode conflictResolutionMode)
+        {
+            Service.Request("UpdateItem");
+            Store.Update(this);
+        }
     }
 
     public class Contact : Item
     {
         public Contact(ExchangeService service) : base(service) { }
+        public static Contact Bind(ExchangeService service, ItemId id)
+        {
+            service.Request("GetItem");
+            return Store.BindItem<Contact>(service, id);
+        }
         public string DisplayName { get => Get<string>("DisplayName"); set => Set("DisplayName", value); }
         public string GivenName { get => Get<string>("GivenName"); set => Set("GivenName", value); }
         public string Surname { get => Get<string>("Surname"); set => Set("Surname", value); }
@@ -103,6 +127,23 @@ namespace Microsoft.Exchange.WebServices.Data
         public ImAddressDictionary ImAddresses => GetOrAdd<ImAddressDictionary>("ImAddresses");
         public PhoneNumberDictionary PhoneNumbers => GetOrAdd<PhoneNumberDictionary>("PhoneNumbers");
         public TextBody TextBody => new TextBody(Get<string>("TextBody") ?? "");
+    }
+
+    public class Appointment : Item
+    {
+        public Appointment(ExchangeService service) : base(service) { }
+        public DateTime Start { get => Get<DateTime>("Start"); set => Set("Start", value); }
+        public DateTime End { get => Get<DateTime>("End"); set => Set("End", value); }
+        public string Subject { get => Get<string>("Subject"); set => Set("Subject", value); }
+        public LegacyFreeBusyStatus LegacyFreeBusyStatus { get => Get<LegacyFreeBusyStatus>("LegacyFreeBusyStatus"); set => Set("LegacyFreeBusyStatus", value); }
+    }
+
+    public sealed class MessageBody
+    {
+        public MessageBody(BodyType bodyType, string text) { BodyType = bodyType; Text = text; }
+        public BodyType BodyType { get; }
+        public string Text { get; }
+        public override string ToString() => Text;
     }
 
     public sealed class TextBody

@@ -58,7 +58,7 @@ namespace Microsoft.Exchange.WebServices.Data
         public string VersionString { get; }
     }
 
-    public sealed class ExchangeService : ExchangeServiceBase
+    public sealed partial class ExchangeService : ExchangeServiceBase
     {
         public ExchangeService(ExchangeVersion requestedServerVersion) { }
         public Uri Url { get; set; }

@@ -54,7 +54,8 @@ namespace Microsoft.Exchange.WebServices.Data
                 Node root = WellKnown(null, new Folder(null), WellKnownFolderName.Root, mailbox);
                 Node top = WellKnown(root, new Folder(null), WellKnownFolderName.MsgFolderRoot, mailbox);
                 mailboxes[mailbox] = m = new[] { root, top, WellKnown(top, new ContactsFolder(null), WellKnownFolderName.Contacts, mailbox),
-                                                 WellKnown(root, new Folder(null), WellKnownFolderName.VoiceMail, mailbox) };
+                                                 WellKnown(root, new Folder(null), WellKnownFolderName.VoiceMail, mailbox),
+                                                 WellKnown(top, new Folder(null), WellKnownFolderName.Calendar, mailbox) };
             }
             return m.First(n => ((Folder)n.Master).WellKnownFolderName == id.FolderName);
         }
@@ -64,7 +65,11 @@ namespace Microsoft.Exchange.WebServices.Data
         private static T Snapshot<T>(Node n, ExchangeService service) where T : ServiceObject
         {
             var o = n.Master.Copy(service, n);
-            if (o is Folder) o.Set("TotalCount", n.Items.Count);
+            if (o is Folder)
+            {
+                o.Set("TotalCount", n.Items.Count);
+                o.Set("UnreadCount", n.Items.Count(i => !i.Master.Get<bool>("IsRead")));
+            }
             return (T)o;
         }
 
@@ -100,6 +105,32 @@ namespace Microsoft.Exchange.WebServices.Data
                 o.Node = n;
             }
             if (o is Item) Changed?.Invoke(parent, n, EventType.Created);
+        }
+
+        internal static T BindItem<T>(ExchangeService service, ItemId id) where T : Item
+        {
+            lock (gate)
+                return id?.UniqueId != null && ids.TryGetValue(id.UniqueId, out Node n) && n.Master is T ? Snapshot<T>(n, service) : throw NotFound();
+        }
+
+        internal static void Update(ServiceObject o)
+        {
+            Node parent;
+            lock (gate)
+            {
+                if (o.Node == null || !ids.ContainsKey(o.Node.UniqueId)) throw NotFound();
+                o.Node.Master.Props = o.Copy(null, null).Props;
+                parent = ids.Values.First(f => f.Items.Contains(o.Node));
+            }
+            Changed?.Invoke(parent, o.Node, EventType.Modified);
+        }
+
+        // Appointments of the mailbox's calendar that overlap the window.
+        internal static List<Appointment> Calendar(string mailbox, DateTime start, DateTime end)
+        {
+            lock (gate)
+                return Resolve(new FolderId(WellKnownFolderName.Calendar, mailbox)).Items.Select(n => n.Master).OfType<Appointment>()
+                    .Where(a => a.Start < end && a.End > start).OrderBy(a => a.Start).ToList();
         }
 
         internal static void Reload(ServiceObject o)
