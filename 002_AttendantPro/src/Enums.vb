@@ -71,9 +71,10 @@ Public Enum IMConsultStates
     Timeout
 End Enum
 
+''' <summary>The digit the consulted person replies with (a bare 0 or 2 answers every consult).</summary>
 Public Enum IMConsultTransferResponse
-    Accepted
     Denied
+    Accepted
     Voicemail
 End Enum
 

@@ -1319,7 +1319,7 @@ Friend NotInheritable Class MySettings
     End Property
 
     <UserScopedSetting>
-    <DefaultSettingValue("Auto")>
+    <DefaultSettingValue("Automatic")>
     <SettingsManageability(SettingsManageability.Roaming)>
     Public Property EWS_AuthenticationMethod() As EWSAuthenticationMethod
         Get
