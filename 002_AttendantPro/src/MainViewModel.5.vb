@@ -668,7 +668,7 @@ Partial Public NotInheritable Class MainViewModel
             End If
         Next
         If Not es Then
-            value = New SettingsWindow()
+            value = New SettingsWindow() With {.DataContext = New SettingsWindowViewModel()}
             value.Show()
         End If
 
