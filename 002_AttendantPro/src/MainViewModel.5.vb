@@ -168,7 +168,7 @@ Partial Public NotInheritable Class MainViewModel
     End Sub
 
     Public Sub EmailCallBackReminder(contactvm As ContactViewModel, panel As APPanel)
-        If panel = APPanel.Conversations Then
+        If panel = APPanel.Person Then
             Dim vm As ConversationViewModel = Me.CurrentConversation
             ' This path stamps the reminder with the current date and time. The history path below
             ' uses the recorded call time.
@@ -202,7 +202,7 @@ Partial Public NotInheritable Class MainViewModel
     ''' </summary>
     Public Function CanEmailCallBackReminderExecute(contactVm As ContactViewModel, panel As APPanel) As Boolean
 
-        If panel = APPanel.Conversations Then
+        If panel = APPanel.Person Then
             Return Not String.IsNullOrWhiteSpace(contactVm.PrimaryEmail) AndAlso Me.CurrentConversation IsNot Nothing
         ElseIf panel = APPanel.ConversationHistory Then
             Return Me.MySelectedContactHistory IsNot Nothing

@@ -455,7 +455,7 @@ Public Class MainWindow
 
 #End Region
 
-    Private Sub MainWindow_SizeChanged(sender As Object, e As SizeChangedEventArgs)
+    Private Sub MainWindow_SizeChanged(sender As Object, e As SizeChangedEventArgs) Handles Me.SizeChanged
         Try
             ' Views are refreshed only for width changes while the contact details panel is shown.
             ' Height-only resizes are ignored.
