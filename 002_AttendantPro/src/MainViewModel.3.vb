@@ -391,11 +391,13 @@ Partial Public NotInheritable Class MainViewModel
 #Region "ContactManager Events"
     Private Sub ContactManager_GroupAdded(sender As Object, e As GroupCollectionChangedEventArgs)
         Application.Current.Dispatcher.Invoke(Sub()
+                                                  AddGroups({e.Group})
                                               End Sub)
 
     End Sub
     Private Sub ContactManager_GroupRemoved(sender As Object, e As GroupCollectionChangedEventArgs)
         Application.Current.Dispatcher.Invoke(Sub()
+                                                  RemoveGroups({e.Group})
                                               End Sub)
     End Sub
 
@@ -467,7 +469,7 @@ Partial Public NotInheritable Class MainViewModel
 #End Region
 
 #Region "Detail Panel Elements"
-    Private Sub TransferModeChanged()
+    Private Sub TransferModeChanged(sender As ConversationViewModel, e As TransferModeChangedEventArgs)
         Application.Current.Dispatcher.Invoke(
             Sub()
                 SetKeypadMode()
