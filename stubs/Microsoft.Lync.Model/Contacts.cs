@@ -34,6 +34,8 @@ namespace Microsoft.Lync.Model
             information[ContactInformationType.DisplayName] = name;
             information[ContactInformationType.Availability] = ContactAvailability.None;
             information[ContactInformationType.ContactEndpoints] = new List<object> { new ContactEndpoint(uri, manager.EndpointType(uri), name) };
+            // The program builds a contact's endpoint list from its ConferencingUris item, so that item holds the same endpoints.
+            information[ContactInformationType.ConferencingUris] = information[ContactInformationType.ContactEndpoints];
             if (!phone)
             {
                 information[ContactInformationType.EmailAddresses] = new List<object> { address };
@@ -92,6 +94,11 @@ namespace Microsoft.Lync.Model
 
         // No directory stands behind the client, so the organization lookup completes with nothing to add.
         public IAsyncResult BeginGetOrganizationInformation(OrganizationStructureTypes t, AsyncCallback callback, object state) => Op.Do(() => { }, callback, state);
+        public void EndGetOrganizationInformation(out ContactCollection managers, out ContactCollection peers, out ContactCollection directReports, IAsyncResult ar)
+        {
+            Op.End<object>(ar);
+            managers = peers = directReports = new ContactCollection(new List<Contact>());
+        }
     }
 
     public class ContactInformationChangedEventArgs : EventArgs
