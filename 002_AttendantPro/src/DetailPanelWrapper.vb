@@ -318,7 +318,7 @@ Public Class DetailPanelItem
         End Get
         Set
             _order = Value
-            RaisePropertyChanged("Pinned")
+            RaisePropertyChanged("Order")
         End Set
     End Property
 
