@@ -483,6 +483,8 @@ Partial Public Class ConversationViewModel
         ' of 10:03:30 give 00:03:30.
         Me.cdr.CallLength = Me.cdr.EndDateTime - Me.cdr.StartDateTime
 
+        ' A recording of this call ends with it.
+        StopRecordingThisCall(False, True, cdr.CallDetailRecordId)
         Me.cdr.RecordingFileName = Me.RecordingFileName
         ' This copy is built field by field and handed to reporting, so later changes to cdr do
         ' not reach it. Any new CallDetailRecord field must also be added here, or it will be
