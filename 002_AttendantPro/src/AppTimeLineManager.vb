@@ -179,8 +179,10 @@ Public NotInheritable Class AppTimeLineManager
                     If newFile Then
                         logger.Debug("AppTimeline: Writing header to App Timeline csv file at {0}.", filePath)
                         csvWrtr.WriteHeader(Of AppTimelineDto)()
+                        csvWrtr.NextRecord()
                     End If
                     csvWrtr.WriteRecord(_AppTimeLineCsvWriteData)
+                    csvWrtr.NextRecord()
                     logger.Info($"AppTimeline: Successfully wrote to App Timeline csv file. UserId - {_AppTimeLineCsvWriteData.UserSipAddress} Path - {filePath}")
                     ' Returning inside the Using blocks still disposes both writers, which flushes
                     ' the row to disk before the caller deletes the database record.

@@ -386,8 +386,10 @@ Public NotInheritable Class CallReportingManager
                     If writeHeader Then
                         logger.Debug("Writing header to CDR csv file at {0}.", filePath)
                         csv.WriteHeader(Of CallDetailReport)()
+                        csv.NextRecord()
                     End If
                     csv.WriteRecord(cdr)
+                    csv.NextRecord()
                     logger.Trace($"Successfully wrote to CDR csv file. Call Id - {cdr.CallID} Path - {filePath}")
                     Return True
                 End Using

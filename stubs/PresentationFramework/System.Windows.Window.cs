@@ -1,0 +1,5 @@
+// Part of the test-only PresentationFramework stand-in: System.Windows.Window, the base of the program's windows.
+namespace System.Windows
+{
+    public class Window : System.Windows.Controls.ContentControl { }
+}
