@@ -69,4 +69,24 @@ Public Class SettingsTests
         End Try
     End Sub
 
+    <Theory>
+    <InlineData("+442071234567", "02071234567")>
+    <InlineData("+15551234567", "No matches.")>
+    <InlineData("", "")>
+    Public Sub SettingsWindowTester_ShowsTheTranslatedNumber(number As String, shown As String)
+        Dim settings = AttendantPro.My.MySettings.Default
+        Dim saved = {settings.PhoneNumberPattern, settings.PhoneNumberTranslation, settings.PhoneNumberTest}
+        Dim vm = CType(FormatterServices.GetUninitializedObject(GetType(AttendantPro.SettingsWindowViewModel)), AttendantPro.SettingsWindowViewModel)
+        Try
+            vm.PhoneNumberPattern = "^\+44(\d+)$"
+            vm.PhoneNumberTranslation = "0$1"
+            vm.PhoneNumberTest = number
+            Assert.Equal(shown, vm.PhoneNumberTestTranslated)
+        Finally
+            settings.PhoneNumberPattern = saved(0)
+            settings.PhoneNumberTranslation = saved(1)
+            settings.PhoneNumberTest = saved(2)
+        End Try
+    End Sub
+
 End Class
