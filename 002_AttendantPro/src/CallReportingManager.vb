@@ -192,6 +192,8 @@ Public NotInheritable Class CallReportingManager
         Else
             Try
                 Dim databaseTask As Task = Task.Run(AddressOf LoadDatabaseCallLogsTask)
+                ' Waited for, so the call LogCall is storing is not also loaded back as unsaved and queued twice.
+                databaseTask.Wait()
                 ' The continuation runs whether loading succeeded or failed. The writer starts
                 ' only after the unsaved records are back in CallLogs, so they are included in
                 ' its first pass.
@@ -401,8 +403,6 @@ Public NotInheritable Class CallReportingManager
     End Function
 
     Private Shared Function DoesConnectedColumnExist(filePath As String) As Boolean
-        ' Once True, the shared flag short-circuits later checks without reading the file.
-        If connectColumnExists Then Return True
         Using csv As New CsvReader(New StreamReader(filePath))
             csv.Read()
             csv.ReadHeader()
