@@ -1,0 +1,167 @@
+Imports System.Reflection
+Imports AttendantPro
+Imports Microsoft.Lync.Model
+Imports Microsoft.Lync.Model.Group
+Imports TalsaRen.Model
+
+''' <summary>Settings named here get their values back on Dispose.</summary>
+Friend NotInheritable Class KeptSettings
+    Implements IDisposable
+    Private ReadOnly _saved As Dictionary(Of String, Object)
+
+    Sub New(ParamArray names() As String)
+        _saved = names.ToDictionary(Function(n) n, AddressOf Read)
+    End Sub
+
+    ''' <summary>Mono cannot make a list setting's empty default (.NET reads it as Nothing).</summary>
+    Private Shared Function Read(name As String) As Object
+        Try
+            Return AttendantPro.My.Settings(name)
+        Catch ex As MissingMethodException
+            Return Nothing
+        End Try
+    End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        For Each kv In _saved
+            AttendantPro.My.Settings(kv.Key) = kv.Value
+        Next
+    End Sub
+End Class
+
+<Collection("AttendantPro.Application")>
+Public Class ContactTests
+    Private Const Flags = BindingFlags.Instance Or BindingFlags.NonPublic
+    Private Shared ReadOnly ExternalList As FieldInfo = GetType(MainViewModel).GetField("_listexternalcontactsV2", Flags)
+
+    ''' <summary>Types the search box's text and waits for the search it starts (after the typing pause) to show its results.</summary>
+    Private Shared Async Function Search(main As MainViewModel, text As String) As Task(Of String())
+        main.ContactSearchListV2 = Nothing
+        main.ContactSearch = text
+        Try
+            Await TempStore.WaitFor(Function() main.ContactSearchListV2 IsNot Nothing AndAlso Not main.ContactSearchListV2.IsSearching)
+            Return main.ContactSearchListV2.ContactList.Cast(Of ContactViewModel)().Select(Function(c) If(c.ContactExternal?.DisplayName, c.Uri)).OrderBy(Function(n) n).ToArray()
+        Finally
+            main.ContactSearch = Nothing
+        End Try
+    End Function
+
+    ' The address-book cache loads only the contacts a saved search filter takes (fields of one filter together, any of the
+    ' filters); the advanced search then matches each word in any field and each field:(value) in its field, ignoring case,
+    ' with the search prefilter added to what is typed.
+    <Theory>
+    <InlineData("smith", "", "Ann Smith")>
+    <InlineData("title:(LEAD)", "", "Ann Smith")>
+    <InlineData("hq", "department:(support)", "Bob Jones")>
+    <InlineData("young", "", "")>
+    Public Async Function AdvancedSearch_FindsTheCachedContactsTheSavedFiltersLoad(text As String, prefilter As String, found As String) As Task
+        Dim Gal = Function(name As String, dept As String, title As String, office As String) New ContactExternal_GAL With {
+            .EWSId = Guid.NewGuid().ToString("N"), .PersonaFilled = True, .DisplayName = name, .Department = dept, .JobTitle = title, .Office = office,
+            .SipAddress = $"sip:{Guid.NewGuid():N}@example.test"}
+        Using store As New TempStore(), kept As New KeptSettings("Search_SearchType", "Search_SearchPrefilter", "Search_DbSearchFilter", "SearchSource_CSVTextFileImport",
+                "SearchSource_EWSAddressBookDownload", "SearchSource_EWSPersonalContactsDownload", "SearchSource_EWSPublicFolderDownload", "EWSGALLastDownloaded")
+            Dim main = store.Main, was = ExternalList.GetValue(main), s = AttendantPro.My.Settings
+            Try
+                Await store.Repo.SyncExtContactsToDb(New List(Of ContactExternal) From {Gal("Ann Smith", "Sales", "Sales Lead", "Branch"),
+                    Gal("Bob Jones", "Support", "Engineer", "HQ"), Gal("Cy Young", "Support", "Engineer", "Branch"), Gal("Dee Long", "Marketing", "Lead", "HQ")}, False)
+                s.Search_SearchType = "Advanced"
+                s.Search_SearchPrefilter = prefilter
+                s.Search_DbSearchFilter = {"department:(Sales)", "department:(Support) office:(HQ)"}
+                s.SearchSource_CSVTextFileImport = False
+                s.SearchSource_EWSAddressBookDownload = True
+                s.SearchSource_EWSPersonalContactsDownload = False
+                s.SearchSource_EWSPublicFolderDownload = False
+                s.EWSGALLastDownloaded = Date.UtcNow ' the address book itself is not due for download
+                Await CType(GetType(MainViewModel).GetMethod("InitializeAndImportExternalContacts", Flags).Invoke(main, {Task.CompletedTask}), Task)
+                Assert.Equal({"Ann Smith", "Bob Jones"}, main.List_OfExternalContactsV2.Select(Function(c) c.ContactExternal.DisplayName).OrderBy(Function(n) n))
+                Assert.Equal(If(found = "", New String() {}, {found}), Await Search(main, text))
+            Finally
+                ExternalList.SetValue(main, was)
+            End Try
+        End Using
+    End Function
+
+    ' The basic search asks the Lync client, which searches the contacts it knows.
+    <Theory>
+    <InlineData(True)>
+    <InlineData(False)>
+    Public Async Function BasicSearch_ListsTheContactsTheLyncClientFinds(known As Boolean) As Task
+        Dim name = $"frontdesk.{Guid.NewGuid():N}"
+        Using store As New TempStore(), kept As New KeptSettings("Search_SearchType")
+            AttendantPro.My.Settings.Search_SearchType = "Basic"
+            If known Then LyncClient.GetClient().ContactManager.GetContactByUri($"sip:{name}@example.test")
+            Assert.Equal(If(known, {$"sip:{name}@example.test"}, New String() {}), Await Search(store.Main, name))
+            Assert.Equal(If(known, 1, 0), store.Main.ContactSearchListV2.ListofContactViewModels.Count)
+        End Using
+    End Function
+
+    ' A Lync contact's card lists the endpoints the client gives it; its phone and Lync entries read from that list.
+    <Theory>
+    <InlineData("sip:card.{0}@example.test", ContactEndpointType.Lync, "")>
+    <InlineData("tel:+1555{0}", ContactEndpointType.OtherPhone, "+1555{0}")>
+    Public Async Function LyncContactCard_ShowsItsEndpoints(uriFormat As String, type As ContactEndpointType, otherPhone As String) As Task
+        Dim n = Environment.TickCount And &HFFFF, uri = String.Format(uriFormat, n)
+        Using store As New TempStore()
+            Dim card As New ContactViewModel(LyncClient.GetClient().ContactManager.GetContactByUri(uri), store.Main)
+            Await card.Initialization
+            Assert.Equal({type.ToString()}, card.Endpoints.Select(Function(e) e.Type.ToString()))
+            Assert.Equal(uri, (Await card.GetContactEndpointAsync(ContactCallType.Smart)).Uri)
+            Assert.Equal(If(type = ContactEndpointType.Lync, uri, Nothing), card.LyncEndpoint?.Uri)
+            Assert.Equal(String.Format(otherPhone, n), card.OtherPhoneDisplay)
+            card.RemoveEventHandlers()
+        End Using
+    End Function
+
+    ' A contact from an outside list calls at its work and mobile numbers, a smart call at work.
+    <Fact>
+    Public Async Function ExternalContactCard_ShowsItsWorkAndMobileNumbers() As Task
+        Using store As New TempStore()
+            Dim card As New ContactViewModel(New ContactExternal_CSV With {.DisplayName = "Eve", .SipAddress = $"sip:{Guid.NewGuid():N}@example.test",
+                                                                           .WorkPhone = "+1 555 0100", .MobilePhone = "+1 555 0199"}, store.Main)
+            card.InitializeLyncContactAndPropertiesFromContactExternal(Threading.CancellationToken.None)
+            Await card.Initialization
+            Dim smart = Await card.GetContactEndpointAsync(ContactCallType.Smart)
+            Assert.Equal({"WorkPhone", "MobilePhone"}, card.Endpoints.Select(Function(e) e.Type.ToString()))
+            Assert.Equal({"tel:+15550100", "tel:+15550199", "tel:+15550100"}, {card.WorkPhone, card.MobilePhone, smart.Uri})
+            card.RemoveEventHandlers()
+        End Using
+    End Function
+
+    ' The group menu (as the Lync client's group events reach the program): a new group shows selected and open for renaming,
+    ' the name typed renames the Lync group, and removing it takes it off the list.
+    <Fact>
+    Public Async Function GroupMenu_AddsRenamesAndRemovesAGroup() As Task
+        Using store As New TempStore()
+            Dim main = store.Main, cm = LyncClient.GetClient().ContactManager, before = cm.Groups.ToList()
+            Dim Handler = Function(name As String) DirectCast([Delegate].CreateDelegate(GetType(EventHandler(Of GroupCollectionChangedEventArgs)), main,
+                                                                GetType(MainViewModel).GetMethod(name, Flags)), EventHandler(Of GroupCollectionChangedEventArgs))
+            Dim added = Handler("ContactManager_GroupAdded"), removed = Handler("ContactManager_GroupRemoved")
+            Dim shown = Function() main.ContactGroups.OfType(Of LyncContactGroup)().Where(Function(g) Not before.Contains(g.Group)).ToList()
+            AddHandler cm.GroupAdded, added
+            AddHandler cm.GroupRemoved, removed
+            Try
+                Dim existing As New LyncContactGroup(before(0), main)
+                existing.AddGroup.Execute(Nothing)
+                Await TempStore.WaitFor(Function() shown().Count = 1)
+                Dim made = shown().Single()
+                Assert.StartsWith("New Group", made.GroupName)
+                Assert.True(made.IsRenaming)
+                Assert.Same(made, main.SelectedGroup)
+                Dim name = $"Front desk {Guid.NewGuid():N}"
+                made.GroupName = name
+                Await TempStore.WaitFor(Function() made.Group.Name = name)
+                Assert.False(made.IsRenaming)
+                made.RemoveGroup.Execute(Nothing)
+                Await TempStore.WaitFor(Function() shown().Count = 0)
+                Assert.False(cm.Groups.Contains(made.Group))
+            Finally
+                RemoveHandler cm.GroupAdded, added
+                RemoveHandler cm.GroupRemoved, removed
+                For Each g In cm.Groups.Except(before).ToList()
+                    cm.EndRemoveGroup(cm.BeginRemoveGroup(g, Nothing, Nothing))
+                Next
+                GetType(MainViewModel).GetField("_selectedGroup", Flags).SetValue(main, Nothing)
+            End Try
+        End Using
+    End Function
+End Class
