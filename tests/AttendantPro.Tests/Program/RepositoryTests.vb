@@ -47,7 +47,11 @@ Friend NotInheritable Class TempStore
 
     Public Sub Dispose() Implements IDisposable.Dispose
         Main._repo = _oldRepo
-        Directory.Delete(Folder, True)
+        ' Work the program left running in the background may still be writing here; the temp folder may stay.
+        Try
+            Directory.Delete(Folder, True)
+        Catch ex As IOException
+        End Try
     End Sub
 End Class
 
