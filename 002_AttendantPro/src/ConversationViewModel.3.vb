@@ -24,7 +24,7 @@ Partial Public Class ConversationViewModel
     Inherits MicroMvvm.ObservableObject
 
     Private _MarkedForRemoval As Boolean
-    Private _AllowedToBeRemoved As Boolean
+    Private _AllowedToBeRemoved As Boolean = True
     Private _KeepOpenCallState As CallState
 
 #Region "CallerWasRetrieved"

@@ -314,12 +314,12 @@ Partial Public Class ConversationViewModel
                 End If
                 ' CallParkCallback reads this state as {conversation, recipient list}.
                 Dim asyncState = New Object() {LyncConversation, ParkForURIs}
+                cdr.ActionTaken = "Park"
                 LyncConversation.BeginPark(New AsyncCallback(AddressOf CallParkCallback), asyncState)
 
                 ' Hold timing starts when the park is requested, not when CallParkCallback
                 ' confirms it.
                 Call logger.Trace(String.Format("{0} now adding timer.", NameOf(ParkExecute)))
-                cdr.ActionTaken = "Park"
                 HoldingStopWatch = Stopwatch.StartNew()
                 _TimeStartHold = Now
                 HoldTimerStatus = HoldTimerStates.Normal

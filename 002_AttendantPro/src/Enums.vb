@@ -3,10 +3,10 @@ Imports System.ComponentModel
 ' Call and conversation model
 
 Public Enum CallState
+    Invalid
     Incoming
     Current
     Holding
-    Invalid
 End Enum
 
 Public Enum CallDirection

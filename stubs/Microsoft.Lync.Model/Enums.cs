@@ -40,7 +40,9 @@ namespace Microsoft.Lync.Model.Conversation
         Id, ConversationId, Inviter, RepresentationInfo, SelfRepresentedBy, ConferenceEscalationProgress, CallParkOrbit, ParkedCallOrbit,
         ReplacesConversation, ReplacesConversationID
     }
-    public enum ConversationState { Invalid, Inactive, Active, Parked, Terminated }
+    // The program reads states by number too (a call's list): conversation 2 is Parked; modality 0 Disconnected, 1 Connecting,
+    // 2 Notified, 5 Connected, 7 OnHold.
+    public enum ConversationState { Inactive, Active, Parked, Terminated, Invalid }
     public enum ConversationStateChangeProperty { StateChangeReason, TransferTargetUri }
     public enum InstantMessageContentType { PlainText, Html }
     public enum ModalityAction
@@ -50,7 +52,7 @@ namespace Microsoft.Lync.Model.Conversation
     }
     public enum ModalityDisconnectReason { None, Popup }
     public enum ModalityProperty { AudioEncryption, AudioEncryptionAlgorithm, AudioEncryptionKeyLength, IsPrivateCall, IsPrivateConversation, SignalQuality }
-    public enum ModalityState { Invalid, Disconnected, Connecting, Notified, Notifying, Connected, OnHold, Disconnecting, NotAvailable }
+    public enum ModalityState { Disconnected, Connecting, Notified, Notifying, Connected = 5, OnHold = 7, Disconnecting, NotAvailable, Invalid }
     public enum ModalityTypes { InstantMessage, AudioVideo, ApplicationSharing, ContentSharing }
     public enum ParticipantProperty { Uri, IsAnonymous, IsUsingVM, TransferredBy, Modality }
     public enum RepresentationType { Unknown, Delegate, TeamCall, ACD }

@@ -1,4 +1,4 @@
-// Stand-in for WPF's PresentationFramework (tests only, under Mono): the members of System.Windows.Application and
+// Stand-in for WPF's PresentationFramework (tests only, under Mono): the members of System.Windows.Application (its main window) and
 // DesignerProperties that the program's logic reaches, without windows or rendering.
 using System.Windows.Threading;
 
@@ -13,6 +13,7 @@ namespace System.Windows
     {
         public Application() { Current = this; }
         public static Application Current { get; private set; }
+        public Window MainWindow { get; set; }
         public event StartupEventHandler Startup;
         public event ExitEventHandler Exit;
         public void Shutdown() => Exit?.Invoke(this, new ExitEventArgs());
