@@ -1,0 +1,356 @@
+Imports System.Collections.Immutable
+Imports System.Reflection
+Imports System.Windows.Input
+Imports AttendantPro
+Imports Microsoft.Lync.Model
+Imports Microsoft.Lync.Model.Conversation
+Imports Microsoft.Lync.Model.Conversation.AudioVideo
+Imports TalsaRen.Model
+
+''' <summary>
+''' Calls as the signed-in program has them: MainViewModel takes up the stand-in client's conversations through its own handlers,
+''' as RegisterLyncClientEvents joins them, in a temp store and with a plain main window. Dispose ends the calls left and waits
+''' until the program's writer has finished with their records.
+''' </summary>
+Friend NotInheritable Class Calls
+    Implements IDisposable
+    Private Const Flags = BindingFlags.Instance Or BindingFlags.NonPublic
+    Private Shared ReadOnly Writer As FieldInfo = GetType(CallReportingManager).GetField("writeToNetwork", BindingFlags.Static Or BindingFlags.NonPublic)
+    Public ReadOnly Store As New TempStore()
+    Public ReadOnly Client As LyncClient = LyncClient.GetClient()
+    Private ReadOnly _added, _removed As EventHandler(Of ConversationManagerEventArgs)
+    Private ReadOnly _focus As Boolean = AttendantPro.My.Settings.FocusOnIncomingCall
+
+    Sub New()
+        Store.Repo.LoadDbCallRecordsAsync(Function(r) False).Wait() ' the store's tables made before calls write to it at once
+        Dim t = GetType(MainViewModel)
+        t.GetField("_self", Flags).SetValue(Main, Client.Self.Contact)
+        t.GetField("_LastOutboundCallTime", Flags).SetValue(Main, 0L) ' an earlier test's call within the 5-second redial guard
+        _added = [Delegate].CreateDelegate(GetType(EventHandler(Of ConversationManagerEventArgs)), Main, t.GetMethod("ConversationManager_ConversationAdded", Flags))
+        _removed = [Delegate].CreateDelegate(GetType(EventHandler(Of ConversationManagerEventArgs)), Main, t.GetMethod("ConversationManager_ConversationRemoved", Flags))
+        Forget()
+        AddHandler Client.ConversationManager.ConversationAdded, _added
+        AddHandler Client.ConversationManager.ConversationRemoved, _removed
+        System.Windows.Application.Current.MainWindow = New System.Windows.Window()
+        AttendantPro.My.Settings.FocusOnIncomingCall = False ' bringing the window to the front is Win32's
+    End Sub
+
+    Public ReadOnly Property Main As MainViewModel
+        Get
+            Return Store.Main
+        End Get
+    End Property
+
+    ''' <summary>A call ringing in, as the program lists it.</summary>
+    Public Function Ring(Optional caller As String = "sip:caller@example.test") As ConversationViewModel
+        Dim conv = Client.ConversationManager.AddIncomingConversation(caller)
+        Return Main.IncomingCalls.Single(Function(c) c.LyncConversation Is conv)
+    End Function
+
+    Public Function Answer(Optional caller As String = "sip:caller@example.test") As ConversationViewModel
+        Dim c = Ring(caller)
+        c.Accept.Execute(Nothing)
+        Return c
+    End Function
+
+    Public Async Function HoldAsync(c As ConversationViewModel) As Task
+        c.Hold.Execute(Nothing)
+        Await TempStore.WaitFor(Function() Main.HoldingCalls.Contains(c))
+    End Function
+
+    Public Async Function Contact(uri As String) As Task(Of ContactViewModel)
+        Dim cv = Await Main.GetContact(uri)
+        Await cv.Initialization
+        Return cv
+    End Function
+
+    ''' <summary>The call's record as the program handed it to the store (the first, once the call has ended).</summary>
+    Public Async Function RecordOf(c As ConversationViewModel) As Task(Of CallDetailRecord)
+        Dim id = CStr(c.LyncConversation.Properties(ConversationProperty.Id))
+        Dim found = Function() Store.Repo.LoadDbCallRecordsAsync(Function(r) r.CallIdentification.Equals(id)).Result
+        Await TempStore.WaitFor(Function() found().Any())
+        Return found().OrderBy(Function(r) r.CallDetailRecordId).First()
+    End Function
+
+    Public ReadOnly Property Listed As IEnumerable(Of ConversationViewModel)
+        Get
+            Return Main.IncomingCalls.Concat(Main.CurrentCalls).Concat(Main.HoldingCalls).ToList()
+        End Get
+    End Property
+
+    ''' <summary>The program's call lists emptied, of calls another test may have left.</summary>
+    Private Sub Forget()
+        For Each c In Listed
+            c.DisposeTimers()
+        Next
+        GetType(MainViewModel).GetField("_conversations", Flags).SetValue(Main, ImmutableList(Of ConversationViewModel).Empty)
+        Main.IncomingCalls.Clear()
+        Main.CurrentCalls.Clear()
+        Main.HoldingCalls.Clear()
+    End Sub
+
+    Private Function Written() As Boolean
+        Dim task = CType(Writer.GetValue(Nothing), Task)
+        Return (task Is Nothing OrElse task.IsCompleted) AndAlso
+            Not Store.Repo.LoadDbCallRecordsAsync(Function(r) Not (r.WrittenToLocalCsv AndAlso r.WrittenToNetworkCsv)).Result.Any()
+    End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Try
+            For Each conv In Client.ConversationManager.Conversations
+                For Each m In conv.Modalities.Values.Where(Function(x) x.CanInvoke(ModalityAction.Disconnect))
+                    m.BeginDisconnect(ModalityDisconnectReason.None, Nothing, Nothing).AsyncWaitHandle.WaitOne(5000)
+                Next
+            Next
+            Task.Run(Function() TempStore.WaitFor(AddressOf Written, AddressOf CallReportingManager.StartWriteCallRecord)).Wait()
+        Finally
+            RemoveHandler Client.ConversationManager.ConversationAdded, _added
+            RemoveHandler Client.ConversationManager.ConversationRemoved, _removed
+            Forget()
+            GetType(MainViewModel).GetField("_self", Flags).SetValue(Main, Nothing)
+            System.Windows.Application.Current.MainWindow = Nothing
+            AttendantPro.My.Settings.FocusOnIncomingCall = _focus
+            Store.Dispose()
+        End Try
+    End Sub
+End Class
+
+' The call jobs through ConversationViewModel's commands, as the program's call panel and contact buttons run them.
+<Collection("AttendantPro.Application")>
+Public Class CallTests
+    <Fact>
+    Public Async Function RingingCall_IsListedIncoming_AcceptMakesItCurrent() As Task
+        Using calls As New Calls()
+            Dim c = calls.Ring()
+            Assert.Equal(CallDirection.Inbound, c.Direction)
+            Assert.True(c.Accept.CanExecute(Nothing))
+            c.Accept.Execute(Nothing)
+            Await TempStore.WaitFor(Function() calls.Main.CurrentCalls.Contains(c))
+            Assert.Equal({c}, calls.Listed)
+        End Using
+    End Function
+
+    <Fact>
+    Public Async Function Hold_ListsTheCallHolding_RetrieveMakesItCurrentAgain() As Task
+        Using calls As New Calls()
+            Dim c = calls.Answer()
+            Await calls.HoldAsync(c)
+            Assert.Equal({c}, calls.Listed)
+            c.Retrieve.Execute(Nothing)
+            Await TempStore.WaitFor(Function() calls.Main.CurrentCalls.Contains(c))
+            Assert.Equal({c}, calls.Listed)
+        End Using
+    End Function
+
+    <Fact>
+    Public Async Function Disconnect_TakesTheCallOffTheLists_AndHandsOnItsRecord() As Task
+        Using calls As New Calls()
+            Dim c = calls.Answer("sip:caller@example.test")
+            c.Disconnect.Execute(Nothing)
+            Dim r = Await calls.RecordOf(c)
+            Assert.Equal({"IN", "sip:caller@example.test", "True"}, {r.CallDirection, r.CallerUri, r.Connected.ToString()})
+            Assert.True(r.EndDateTime >= r.StartDateTime)
+            Await TempStore.WaitFor(Function() Not calls.Listed.Any())
+            Assert.Null(calls.Main.CurrentConversation)
+        End Using
+    End Function
+
+    ' A ringing call turned away (rejected, or forwarded to the hold station) leaves the incoming list and is logged unanswered.
+    <Theory>
+    <InlineData("Reject")>
+    <InlineData("Forward")>
+    Public Async Function RingingCall_TurnedAway_LeavesTheList_LoggedUnanswered(command As String) As Task
+        Using calls As New Calls()
+            Dim c = calls.Ring()
+            CType(CallByName(c, command, CallType.Get), ICommand).Execute(Nothing)
+            Assert.False((Await calls.RecordOf(c)).Connected)
+            Await TempStore.WaitFor(Function() Not calls.Listed.Any())
+        End Using
+    End Function
+
+    <Fact>
+    Public Async Function CallingAContact_StartsAnOutgoingCurrentCall() As Task
+        Using calls As New Calls()
+            Dim colleague = Await calls.Contact("sip:colleague@example.test")
+            colleague.StartCall(ContactCallType.Lync)
+            Await TempStore.WaitFor(Function() calls.Main.CurrentConversation IsNot Nothing)
+            Dim c = calls.Main.CurrentConversation
+            Assert.Equal(CallDirection.Outbound, c.Direction)
+            Assert.Equal(ModalityState.Connected, c.AVModality.State)
+            c.Disconnect.Execute(Nothing)
+            Dim r = Await calls.RecordOf(c)
+            Assert.Equal({"OUT", "sip:colleague@example.test"}, {r.CallDirection, r.CalleeUri})
+        End Using
+    End Function
+
+    ' A call put in a transfer mode goes to the contact called next (the contact's call button, through MainViewModel.StartCall).
+    <Theory>
+    <InlineData(NameOf(ConversationViewModel.TransferIsChecked), "BlindTransfer")>
+    <InlineData(NameOf(ConversationViewModel.SafeTransferIsChecked), "SafeTransfer")>
+    <InlineData(NameOf(ConversationViewModel.AddParticipantIsChecked), "AddParticipant")>
+    Public Async Function CallInTransferMode_GoesToTheContactCalledNext(mode As String, action As String) As Task
+        Using calls As New Calls()
+            Dim c = calls.Answer()
+            Dim colleague = Await calls.Contact("sip:colleague@example.test")
+            CallByName(c, mode, CallType.Let, True)
+            Assert.True(CallByName(c, mode, CallType.Get))
+            colleague.StartCall(ContactCallType.Lync)
+            If action = "AddParticipant" Then
+                Await TempStore.WaitFor(Function() c.LyncConversation.Participants.Count = 3)
+                Assert.Equal({c}, calls.Listed)
+                c.Disconnect.Execute(Nothing)
+            End If
+            Dim r = Await calls.RecordOf(c)
+            Assert.Equal({action, "sip:colleague@example.test"}, {r.ActionTaken, r.ActionTargetUri})
+            Assert.Equal(ConversationTransferStateEnum.None, c.ConversationTransferState)
+            Await TempStore.WaitFor(Function() Not calls.Listed.Any())
+        End Using
+    End Function
+
+    <Fact>
+    Public Async Function Park_HoldsTheCallOnAnOrbit_RetrieveCallsTheOrbitBack() As Task
+        Using calls As New Calls()
+            Dim c = calls.Answer()
+            c.Park.Execute(Nothing)
+            Await TempStore.WaitFor(Function() calls.Main.HoldingCalls.Contains(c) AndAlso c.CopyCallParkNumber.CanExecute(Nothing))
+            Dim orbit = c.SafeRetrieveOrbitUri
+            Assert.Equal("Park", (Await calls.RecordOf(c)).ActionTaken)
+            c.Retrieve.Execute(Nothing)
+            Await TempStore.WaitFor(Function() Not calls.Main.HoldingCalls.Contains(c) AndAlso calls.Main.CurrentConversation IsNot Nothing)
+            Assert.Equal(orbit, calls.Main.CurrentConversation.MainParticipantEndpoint)
+            Assert.Equal(ConversationState.Terminated, c.LyncConversation.State)
+        End Using
+    End Function
+
+    ' The held call joins the current one: merged into one call with both callers, or transferred to it (both calls leave).
+    <Theory>
+    <InlineData(True)>
+    <InlineData(False)>
+    Public Async Function HeldCall_JoinsTheCurrentCall(merge As Boolean) As Task
+        Using calls As New Calls()
+            Dim held = calls.Answer("sip:first@example.test")
+            Await calls.HoldAsync(held)
+            Dim current = calls.Answer("sip:second@example.test")
+            Assert.Same(current, calls.Main.CurrentConversation)
+            If merge Then
+                Assert.True(held.MergeToCurrent.CanExecute(Nothing))
+                held.MergeToCurrent.Execute(Nothing)
+                Await TempStore.WaitFor(Function() current.LyncConversation.State = ConversationState.Terminated)
+                Assert.Equal({"sip:first@example.test", "sip:second@example.test"}, held.LyncConversation.Participants.Where(Function(p) Not p.IsSelf).Select(Function(p) p.Contact.Uri))
+            Else
+                Assert.True(held.TransferToCurrent.CanExecute(Nothing))
+                held.TransferToCurrent.Execute(Nothing)
+                Assert.Equal("ConsultTransfer", (Await calls.RecordOf(held)).ActionTaken)
+                Await TempStore.WaitFor(Function() Not calls.Listed.Any())
+            End If
+        End Using
+    End Function
+
+    <Fact>
+    Public Async Function Mute_TurnsTheOwnMicrophoneOffAndOn() As Task
+        Using calls As New Calls()
+            Dim c = calls.Answer()
+            c.Mute.Execute(Nothing)
+            Await TempStore.WaitFor(Function() c.SelfMuted)
+            c.Mute.Execute(Nothing)
+            Await TempStore.WaitFor(Function() Not c.SelfMuted)
+        End Using
+    End Function
+
+    ' Video starts, then pauses and resumes (a running video is paused rather than stopped).
+    <Fact>
+    Public Async Function StartStopVideo_StartsThenPausesAndResumes() As Task
+        Using calls As New Calls()
+            Dim c = calls.Answer()
+            For Each state In {ChannelState.SendReceive, ChannelState.Receive, ChannelState.SendReceive}
+                Assert.True(c.StartStopVideo.CanExecute(Nothing))
+                c.StartStopVideo.Execute(Nothing)
+                Await TempStore.WaitFor(Function() c.VideoChannel.State = state)
+            Next
+        End Using
+    End Function
+
+    <Fact>
+    Public Async Function SendIMMessage_SendsTheTypedText_InTheCall() As Task
+        Using calls As New Calls()
+            Dim c = calls.Answer()
+            c.NextIMMessage = "Transferring you now"
+            c.SendIMMessage.Execute(Nothing)
+            Assert.Empty(c.NextIMMessage)
+            Await TempStore.WaitFor(Function() c.IMMessages.Any())
+            Assert.Equal("Transferring you now", c.IMMessages.Single().Message)
+            Assert.Equal(ModalityState.Connected, c.IMModality.State)
+        End Using
+    End Function
+
+    ' The consulted colleague's IM reply: 1 (yes) lets the attendant complete the transfer to them, 0 (no) does not.
+    <Theory>
+    <InlineData("1", IMConsultStates.Accepted)>
+    <InlineData("0", IMConsultStates.Denied)>
+    Public Async Function IMConsultReply_DecidesWhetherTheTransferCanBeCompleted(reply As String, state As IMConsultStates) As Task
+        Dim s = AttendantPro.My.Settings, automatic = s.IMConsult_EnableAutomaticTransfer
+        Using calls As New Calls()
+            Try
+                s.IMConsult_EnableAutomaticTransfer = False
+                Dim c = calls.Answer()
+                Await calls.HoldAsync(c)
+                c.SetIMConsultProperties(Await calls.Contact("sip:colleague@example.test"), TransferFailedType.IMConsult, 1)
+                c.HandleIMConsultTransferResponse(reply)
+                Assert.Equal(state, c.IMConsultState)
+                Assert.Equal(state = IMConsultStates.Accepted, c.IMConsultTransferManual.CanExecute(Nothing))
+                If state = IMConsultStates.Accepted Then
+                    c.IMConsultTransferManual.Execute(Nothing)
+                    Dim r = Await calls.RecordOf(c)
+                    Assert.Equal({"BlindTransfer", "sip:colleague@example.test"}, {r.ActionTaken, r.ActionTargetUri})
+                    Await TempStore.WaitFor(Function() Not calls.Listed.Any())
+                End If
+            Finally
+                s.IMConsult_EnableAutomaticTransfer = automatic
+            End Try
+        End Using
+    End Function
+
+    ' What the call panel offers follows the call's state; a parked call is retrieved from its orbit, and a transfer mode
+    ' reads as off where the call cannot be transferred.
+    <Theory>
+    <InlineData("Ringing", False, False, False, False)>
+    <InlineData("Connected", True, False, True, True)>
+    <InlineData("OnHold", False, True, True, True)>
+    <InlineData("Parked", False, True, False, False)>
+    Public Async Function CallPanel_OffersWhatTheCallStateAllows(stage As String, hold As Boolean, retrieve As Boolean, park As Boolean, transfer As Boolean) As Task
+        Using calls As New Calls()
+            Dim c = If(stage = "Ringing", calls.Ring(), calls.Answer())
+            If stage = "OnHold" Then Await calls.HoldAsync(c)
+            If stage = "Parked" Then
+                c.Park.Execute(Nothing)
+                Await TempStore.WaitFor(Function() c.LyncConversation.State = ConversationState.Parked AndAlso c.AVModality.State = ModalityState.Disconnected)
+            End If
+            c.TransferIsChecked = True
+            Assert.Equal({hold, retrieve, park, transfer}, {c.Hold.CanExecute(Nothing), c.Retrieve.CanExecute(Nothing), c.Park.CanExecute(Nothing), c.TransferIsChecked})
+        End Using
+    End Function
+
+    <Fact>
+    Public Async Function TransferMode_IsKeptByOneCallAtATime() As Task
+        Using calls As New Calls()
+            Dim held = calls.Answer("sip:first@example.test")
+            Await calls.HoldAsync(held)
+            Dim current = calls.Answer("sip:second@example.test")
+            held.TransferIsChecked = True
+            Assert.True(held.TransferIsChecked)
+            current.SafeTransferIsChecked = True
+            Assert.Equal({ConversationTransferStateEnum.None, ConversationTransferStateEnum.SafeTransfer}, {held.ConversationTransferState, current.ConversationTransferState})
+        End Using
+    End Function
+
+    ' The licence check stays in force: while the program is unregistered (as in every test) a call is ended past 30 seconds.
+    <Fact>
+    Public Async Function UnregisteredProgram_EndsACallPastThirtySeconds() As Task
+        Using calls As New Calls()
+            Dim c = calls.Answer()
+            GetType(ConversationViewModel).GetField("_TimeStartCall", BindingFlags.Instance Or BindingFlags.NonPublic).SetValue(c, Date.Now.AddSeconds(-40))
+            Await TempStore.WaitFor(Function() c.LyncConversation.State = ConversationState.Terminated)
+            Await TempStore.WaitFor(Function() Not calls.Listed.Any())
+        End Using
+    End Function
+End Class
