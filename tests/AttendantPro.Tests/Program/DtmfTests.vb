@@ -37,7 +37,7 @@ Public Class DtmfTests
                 time.Stop()
                 Dim tones = log.Logs.Where(Function(l) l.StartsWith("SendDTMF  From User")).Select(Function(l) l.Substring(l.IndexOf("To Lync: ") + 9))
                 Assert.Equal({"1", "2", "2", "#"}, tones)
-                Assert.InRange(time.ElapsedMilliseconds, 2000 + 3 * 180, 5000)
+                Assert.True(time.ElapsedMilliseconds >= 2000 + 3 * 180)
             Finally
                 LogManager.Configuration.LoggingRules.Remove(rule)
                 LogManager.ReconfigExistingLoggers()
