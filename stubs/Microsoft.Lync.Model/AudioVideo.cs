@@ -1,5 +1,6 @@
 // Stand-in for the Lync 2013 client SDK (Microsoft.Lync.Model.Conversation.AudioVideo): the audio/video modality and its channels.
-// The audio channel sends and receives while the call is connected; video starts, pauses, resumes and stops on request.
+// The audio channel sends and receives while the call is connected and is inactive while it is held; video starts, pauses,
+// resumes and stops on request.
 using System;
 using System.Collections.Generic;
 
@@ -23,7 +24,8 @@ namespace Microsoft.Lync.Model.Conversation.AudioVideo
 
         internal override void OnStateChanged()
         {
-            AudioChannel.SetState(State == ModalityState.Connected ? ChannelState.SendReceive : State == ModalityState.Notified ? ChannelState.Notified : ChannelState.None);
+            AudioChannel.SetState(State == ModalityState.Connected ? ChannelState.SendReceive : State == ModalityState.OnHold ? ChannelState.Inactive
+                : State == ModalityState.Notified ? ChannelState.Notified : ChannelState.None);
             if (State != ModalityState.Connected) VideoChannel.SetState(ChannelState.None);
         }
 

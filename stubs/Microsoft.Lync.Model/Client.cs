@@ -1,6 +1,7 @@
 // Stand-in for the Lync 2013 client SDK (Microsoft.Lync.Model): the client, its signed-in user, delegators, devices and the
 // SDK's exceptions. The Lync client itself is a host program that is not rebuilt: this one lives in memory, is signed in from
 // the start as the address in LYNC_SIGNIN_ADDRESS (or sip:<user>@<domain> of this machine) and completes every operation itself.
+// Tests sign it out and in through BeginSignOut and BeginSignIn.
 using System;
 using System.Collections.Generic;
 using System.Linq;
@@ -57,6 +58,21 @@ namespace Microsoft.Lync.Model
 
         public ClientState State { get; private set; } = ClientState.SignedIn;
         public event EventHandler<ClientStateChangedEventArgs> StateChanged;
+
+        // Doors for tests (the program never signs the client in or out): the user signs out of the client, or in again as
+        // the same user; the state changes and StateChanged is raised on a pool thread, as the client's own threads do.
+        public IAsyncResult BeginSignOut(AsyncCallback callback, object state) => Op.Do(() => SetState(ClientState.SignedOut), callback, state);
+        public void EndSignOut(IAsyncResult ar) => Op.End<object>(ar);
+        public IAsyncResult BeginSignIn(string userUri, string domainAndUser, string password, AsyncCallback callback, object state) =>
+            Op.Do(() => SetState(ClientState.SignedIn), callback, state);
+        public void EndSignIn(IAsyncResult ar) => Op.End<object>(ar);
+
+        void SetState(ClientState state)
+        {
+            if (State == state) return;
+            State = state;
+            StateChanged?.Invoke(this, new ClientStateChangedEventArgs(state));
+        }
         public Self Self { get; }
         public DeviceManager DeviceManager { get; } = new DeviceManager();
         public IList<DelegatorClient> DelegatorClients { get; } = new List<DelegatorClient>();

@@ -33,7 +33,10 @@ namespace Microsoft.Lync.Model
             UnifiedCommunicationType = phone ? UnifiedCommunicationType.None : UnifiedCommunicationType.Enabled;
             information[ContactInformationType.DisplayName] = name;
             information[ContactInformationType.Availability] = ContactAvailability.None;
-            information[ContactInformationType.ContactEndpoints] = new List<object> { new ContactEndpoint(uri, manager.EndpointType(uri), name) };
+            var endpoints = new List<object> { new ContactEndpoint(uri, manager.EndpointType(uri), name) };
+            // A user's voice mail is reached at the user's own address with the voice-mail application's parameter.
+            if (!phone) endpoints.Add(new ContactEndpoint(uri + ";opaque=app:voicemail", ContactEndpointType.VoiceMail, name));
+            information[ContactInformationType.ContactEndpoints] = endpoints;
             // The program builds a contact's endpoint list from its ConferencingUris item, so that item holds the same endpoints.
             information[ContactInformationType.ConferencingUris] = information[ContactInformationType.ContactEndpoints];
             if (!phone)
@@ -158,10 +161,12 @@ namespace Microsoft.Lync.Model
         public event EventHandler<GroupCollectionChangedEventArgs> GroupAdded;
         public event EventHandler<GroupCollectionChangedEventArgs> GroupRemoved;
 
-        // Any sip: or tel: URI gives a contact; the same URI always gives the same Contact object.
+        // Any sip: or tel: URI gives a contact, and so does a phone number as typed (its tel: URI); the same URI always gives the
+        // same Contact object.
         public Contact GetContactByUri(string contactUri)
         {
             var uri = contactUri?.Trim() ?? "";
+            if (IsPhoneNumber(uri)) uri = "tel:" + Regex.Replace(uri, "[^0-9+*#]", "");
             if (!Regex.IsMatch(uri, "^(sip|tel):.+", RegexOptions.IgnoreCase)) throw new ItemNotFoundException($"No contact has the URI '{contactUri}'.");
             lock (contacts)
             {
@@ -170,20 +175,24 @@ namespace Microsoft.Lync.Model
             }
         }
 
+        static bool IsPhoneNumber(string text) => Regex.IsMatch(text, @"^\+?[0-9][0-9 ()./-]*$");
+
         public ContactSubscription CreateSubscription() => new ContactSubscription();
 
-        // Searches the contacts this client knows, by URI and display name, and by digits for a phone number.
+        // Searches the contacts this client knows, by URI and display name, and by digits for a phone number; a phone number
+        // finds its own tel: contact first.
         public IAsyncResult BeginSearch(string searchString, SearchProviders providers, SearchFields searchFields, SearchOptions searchOptions, uint maxResults,
             AsyncCallback callback, object state) => Op.Get(() =>
         {
             var text = (searchString ?? "").Trim();
             var digits = Regex.Replace(text, "[^0-9]", "");
+            var number = IsPhoneNumber(text) ? GetContactByUri(text) : null;
             List<Contact> known;
-            lock (contacts) known = contacts.Values.ToList();
+            lock (contacts) known = contacts.Values.Where(c => c != number).ToList();
             bool Has(string s, string part) => part.Length > 0 && s != null && s.IndexOf(part, StringComparison.OrdinalIgnoreCase) >= 0;
             return new SearchResults(known.Where(c => Has(c.Uri, text) || Has(c.GetContactInformation(ContactInformationType.DisplayName) as string, text)
                     || digits.Length >= 3 && Has(Regex.Replace(c.Uri, "[^0-9]", ""), digits))
-                .Take((int)Math.Min(maxResults, int.MaxValue)).ToList());
+                .Prepend(number).Where(c => c != null).Take((int)Math.Min(maxResults, int.MaxValue)).ToList());
         }, callback, state);
         public SearchResults EndSearch(IAsyncResult ar) => Op.End<SearchResults>(ar);
 

@@ -1,7 +1,8 @@
 // Stand-in for the Lync 2013 client SDK (Microsoft.Lync.Model.Conversation): conversations, their participants and modalities.
 // Held in memory: the other party answers at once, and each operation changes the states and raises the events the client would.
 // Sync calls (AddConversation, AddParticipant, Accept, Reject) raise their events on the caller's thread, Begin calls on a pool
-// thread before their callback. AddIncomingConversation is the stand-in's own door for a call that rings in from the host side.
+// thread before their callback. AddIncomingConversation is the stand-in's own door for a call that rings in from the host side
+// (a delegate call when it rings on behalf of someone).
 using System;
 using System.Collections.Generic;
 using System.Linq;
@@ -23,9 +24,10 @@ namespace Microsoft.Lync.Model.Conversation
 
         public Conversation AddConversation() => Add(new Conversation(this));
 
-        public Conversation AddIncomingConversation(string callerUri)
+        public Conversation AddIncomingConversation(string callerUri, string onBehalfOf = null)
         {
             var conversation = new Conversation(this);
+            if (onBehalfOf != null) conversation.Properties[ConversationProperty.RepresentationInfo] = new RepresentationInfo { Type = RepresentationType.Delegate, Uri = onBehalfOf };
             conversation.Join(Client.ContactManager.GetContactByUri(callerUri), null);
             Add(conversation);
             conversation.AV.SetState(ModalityState.Notified);
@@ -300,6 +302,7 @@ namespace Microsoft.Lync.Model.Conversation
                 case ModalityAction.HoldCurrentModality: return audio && s == ModalityState.Connected;
                 case ModalityAction.Retrieve: return audio && s == ModalityState.OnHold;
                 case ModalityAction.AVStartForwardCall: return audio && s == ModalityState.Notified;
+                case ModalityAction.InviteParticipants: return audio && (s == ModalityState.Notified || s == ModalityState.Connected || s == ModalityState.OnHold);
                 default: return audio && (s == ModalityState.Connected || s == ModalityState.OnHold);
             }
         }
@@ -397,6 +400,18 @@ namespace Microsoft.Lync.Model.Conversation
         internal void Send(string text)
         {
             Op.Need(Participant.IsSelf, "Sending for another participant");
+            Deliver(text);
+        }
+
+        // Door for tests: the other participant whose modality this is sends a message into the conversation.
+        public void ReceiveFromParticipant(string text)
+        {
+            Op.Need(!Participant.IsSelf, "Receiving from the signed-in user");
+            Deliver(text);
+        }
+
+        void Deliver(string text)
+        {
             if (State != ModalityState.Connected) Open();
             InstantMessageReceived?.Invoke(this, new MessageSentEventArgs(text));
         }

@@ -62,7 +62,7 @@ namespace Microsoft.Lync.Model.Conversation
 namespace Microsoft.Lync.Model.Conversation.AudioVideo
 {
     public enum ChannelAction { Start, Stop, Pause, Resume, Connect, Disconnect, BeginSendDtmf }
-    public enum ChannelState { None, Notified, Send, Receive, SendReceive }
+    public enum ChannelState { None, Notified, Send, Receive, SendReceive, Inactive }
 }
 
 namespace Microsoft.Lync.Model.Group

@@ -1,6 +1,16 @@
-// Part of the test-only PresentationCore stand-in: System.Windows.Media.MediaPlayer, the type of a recording panel's player field
-// (loaded when the detail panel layouts are saved to the settings); nothing is played.
+// Part of the test-only PresentationCore stand-in: System.Windows.Media.MediaPlayer, the recording panel's player. There is no
+// sound device here: a file opened is only named as the source, nothing is played and the media events are not raised.
 namespace System.Windows.Media
 {
-    public class MediaPlayer { }
+    public class MediaPlayer
+    {
+        public Uri Source { get; private set; }
+        public TimeSpan Position => TimeSpan.Zero;
+        public Duration NaturalDuration => new Duration(TimeSpan.Zero);
+        public event EventHandler MediaOpened { add { } remove { } }
+        public event EventHandler MediaEnded { add { } remove { } }
+        public void Open(Uri source) => Source = source;
+        public void Play() { }
+        public void Close() => Source = null;
+    }
 }

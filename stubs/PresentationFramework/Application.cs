@@ -1,5 +1,6 @@
-// Stand-in for WPF's PresentationFramework (tests only, under Mono): the members of System.Windows.Application (its main window) and
-// DesignerProperties that the program's logic reaches, without windows or rendering.
+// Stand-in for WPF's PresentationFramework (tests only, under Mono): the members of System.Windows.Application (its main window and
+// application-wide properties) and DesignerProperties that the program's logic reaches, without windows or rendering.
+using System.Collections;
 using System.Windows.Threading;
 
 namespace System.Windows
@@ -14,6 +15,7 @@ namespace System.Windows
         public Application() { Current = this; }
         public static Application Current { get; private set; }
         public Window MainWindow { get; set; }
+        public IDictionary Properties { get; } = Hashtable.Synchronized(new Hashtable());
         public event StartupEventHandler Startup;
         public event ExitEventHandler Exit;
         public void Shutdown() => Exit?.Invoke(this, new ExitEventArgs());

@@ -1,5 +1,6 @@
 // Part of the test-only PresentationFramework stand-in: System.Windows.Data.CollectionView, a CollectionViewSource's view: the
-// source's items its filter accepts, in source order, read afresh on each enumeration; a change of the source is passed on.
+// source's items its filter accepts, in source order, read afresh on each enumeration; a change of the source is passed on: an
+// item added or removed as such when the filter accepts it, any other change as a reset.
 // No current item, grouping or sorting.
 using System.Collections;
 using System.Collections.ObjectModel;
@@ -18,7 +19,15 @@ namespace System.Windows.Data
         {
             SourceCollection = source;
             this.accepts = accepts;
-            if (source is INotifyCollectionChanged changing) changing.CollectionChanged += (s, e) => Refresh();
+            if (source is INotifyCollectionChanged changing) changing.CollectionChanged += (s, e) => OnSourceChanged(e);
+        }
+
+        void OnSourceChanged(NotifyCollectionChangedEventArgs e)
+        {
+            var items = e.Action == NotifyCollectionChangedAction.Add ? e.NewItems : e.Action == NotifyCollectionChangedAction.Remove ? e.OldItems : null;
+            if (items == null) { Refresh(); return; }
+            foreach (var item in items.Cast<object>().Where(accepts).ToList())
+                CollectionChanged?.Invoke(this, new NotifyCollectionChangedEventArgs(e.Action, item));
         }
 
         public IEnumerable SourceCollection { get; }

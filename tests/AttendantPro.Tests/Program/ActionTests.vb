@@ -51,39 +51,16 @@ Public Class ActionTests
     ' The call starts, connects and sends the shortcut's tones; the same shortcut again at once starts no second call.
     <Fact>
     Public Async Function CallContactShortcut_CallsTheAddressWithItsTones_OnceInQuickSuccession() As Task
-        Using store As New TempStore()
-            Dim main = store.Main, uri = $"sip:{Guid.NewGuid():N}@example.test"
-            Dim conversations = GetType(MainViewModel).GetField("_conversations", Flags), was = conversations.GetValue(main)
-            Dim calls = Function() LyncClient.GetClient().ConversationManager.Conversations.Where(Function(c) c.Participants.Any(Function(p) p.Contact.Uri = uri)).ToList()
-            System.Windows.Application.Current.MainWindow = New System.Windows.Window()
-            GetType(MainViewModel).GetField("_LastOutboundCallTime", Flags).SetValue(main, 0L)
-            Dim self = GetType(MainViewModel).GetField("_self", Flags)
-            self.SetValue(main, LyncClient.GetClient().Self.Contact) ' as signing in sets it
-            Using log As New LogCapture(GetType(ConversationViewModel))
-                Dim tones = Function() log.Lines.Where(Function(l) l.StartsWith("SendDTMF  From User")).Select(Function(l) l.Substring(l.IndexOf("To Lync: ") + 9)).ToArray()
-                Try
-                    Dim action As New CallContact With {.SipURI = uri, .DTMF = "1#"}
-                    RunShortcut(action)
-                    RunShortcut(action)
-                    Await TempStore.WaitFor(Function() tones().Length = 2)
-                    Assert.Equal({"1", "#"}, tones())
-                    Assert.Equal(Conversation.ModalityState.Connected, calls().Single().Modalities(Conversation.ModalityTypes.AudioVideo).State)
-                Finally
-                    For Each c In calls()
-                        c.Modalities(Conversation.ModalityTypes.AudioVideo).BeginDisconnect(Conversation.ModalityDisconnectReason.None, Nothing, Nothing).AsyncWaitHandle.WaitOne()
-                    Next
-                    ' The ended call is logged to the store (and its files) before the store goes.
-                    Dim writer = GetType(CallReportingManager).GetField("writeToNetwork", Flags)
-                    Task.Run(Function() TempStore.WaitFor(Function() store.Repo.LoadDbCallRecordsAsync(Function(r) True).Result.Any(Function(r) r.WrittenToLocalCsv AndAlso $"{r.CallerUri} {r.CalleeUri}".Contains(uri.Substring(4))) AndAlso
-                                                                     CType(writer.GetValue(Nothing), Task).IsCompleted)).Wait()
-                    For Each cvm As ConversationViewModel In DirectCast(conversations.GetValue(main), IEnumerable(Of ConversationViewModel)).Except(DirectCast(was, IEnumerable(Of ConversationViewModel))).ToList()
-                        cvm.DisposeTimers()
-                        main.CurrentCalls.Remove(cvm)
-                    Next
-                    conversations.SetValue(main, was)
-                    self.SetValue(main, Nothing)
-                End Try
-            End Using
+        Using calls As New Calls(), log As New LogCapture(GetType(ConversationViewModel))
+            Dim uri = $"sip:{Guid.NewGuid():N}@example.test"
+            Dim placed = Function() calls.Client.ConversationManager.Conversations.Where(Function(c) c.Participants.Any(Function(p) p.Contact.Uri = uri)).ToList()
+            Dim tones = Function() log.Lines.Where(Function(l) l.StartsWith("SendDTMF  From User")).Select(Function(l) l.Substring(l.IndexOf("To Lync: ") + 9)).ToArray()
+            Dim action As New CallContact With {.SipURI = uri, .DTMF = "1#"}
+            RunShortcut(action)
+            RunShortcut(action)
+            Await TempStore.WaitFor(Function() tones().Length = 2)
+            Assert.Equal({"1", "#"}, tones())
+            Assert.Equal(Conversation.ModalityState.Connected, placed().Single().Modalities(Conversation.ModalityTypes.AudioVideo).State)
         End Using
     End Function
 

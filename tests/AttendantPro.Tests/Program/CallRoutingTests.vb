@@ -1,52 +1,30 @@
-Imports System.Reflection
 Imports AttendantPro
-Imports Microsoft.Lync.Model
 Imports Microsoft.Lync.Model.Conversation
-
-''' <summary>A ringing call's view model, made as MainViewModel makes it once signed in (its own contact taken up as RefreshApp does).</summary>
-Friend NotInheritable Class IncomingCall
-    Implements IDisposable
-    Private Shared ReadOnly Self As FieldInfo = GetType(MainViewModel).GetField("_self", BindingFlags.Instance Or BindingFlags.NonPublic)
-    Private ReadOnly _main As MainViewModel
-    Public ReadOnly Call_ As ConversationViewModel
-
-    Sub New(store As TempStore, caller As String)
-        Dim client = LyncClient.GetClient()
-        _main = store.Main
-        Self.SetValue(_main, client.Self.Contact)
-        Call_ = New ConversationViewModel(client.ConversationManager.AddIncomingConversation(caller), client, _main)
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        Call_.AVModality.BeginDisconnect(ModalityDisconnectReason.None, Nothing, Nothing).AsyncWaitHandle.WaitOne()
-        Call_.DisposeTimers()
-        Self.SetValue(_main, Nothing)
-    End Sub
-End Class
 
 <Collection("AttendantPro.Application")>
 Public Class CallRoutingTests
-    ' A call's routing rule is worked out when its view model is made: the first rule whose regex matches the caller,
-    ' whose ForwardToList the ringing call is forwarded to.
+    ' A delegate call that rings in takes the first rule whose regex matches the caller and is forwarded to the first of that
+    ' rule's ForwardToList; a call no rule matches rings in the incoming list.
     <Theory>
     <InlineData("sip:+15550100@sales.example.test", "desk")>
     <InlineData("sip:sales.lead@example.test", "sales")>
     <InlineData("sip:other@example.test", Nothing)>
-    Public Sub IncomingCaller_TakesTheFirstMatchingRulesList(caller As String, forwardedTo As String)
-        Dim s = AttendantPro.My.Settings, enabled = s.IntelligentCallRouting_Enabled, rules = s.IntellgentCallRouting_Rules
+    Public Async Function IncomingDelegateCall_IsForwardedByTheFirstMatchingRule(caller As String, forwardedTo As String) As Task
         Dim Rule = Function(regex As String, user As String) New IntelligentCallRoutingRule With {.CallerMatchRegex = regex,
-            .ForwardToList = New List(Of ForwardToUser) From {New ForwardToUser With {.Uri = $"sip:{user}@example.test", .EndpointType = ContactCallType.Work}}}
-        Using store As New TempStore()
-            Try
-                s.IntelligentCallRouting_Enabled = True
-                s.IntellgentCallRouting_Rules = New List(Of IntelligentCallRoutingRule) From {Rule("^sip:\+1555", "desk"), Rule("sales", "sales")}
-                Using c As New IncomingCall(store, caller)
-                    Assert.Equal(If(forwardedTo Is Nothing, Nothing, $"sip:{forwardedTo}@example.test"), c.Call_.MyCallRoutingRule?.ForwardToList(0).Uri)
-                End Using
-            Finally
-                s.IntelligentCallRouting_Enabled = enabled
-                s.IntellgentCallRouting_Rules = rules
-            End Try
+            .ForwardToList = New List(Of ForwardToUser) From {New ForwardToUser With {.Uri = $"sip:{user}@example.test", .EndpointType = ContactCallType.Lync}}}
+        Using calls As New Calls(), kept As New KeptSettings("IntelligentCallRouting_Enabled", "IntellgentCallRouting_Rules"), log As New LogCapture(GetType(ConversationViewModel))
+            Dim s = AttendantPro.My.Settings
+            s.IntelligentCallRouting_Enabled = True
+            s.IntellgentCallRouting_Rules = New List(Of IntelligentCallRoutingRule) From {Rule("^sip:\+1555", "desk"), Rule("sales", "sales")}
+            Dim conv = calls.Client.ConversationManager.AddIncomingConversation(caller, "sip:manager@example.test")
+            If forwardedTo Is Nothing Then
+                Assert.Equal(ModalityState.Notified, calls.Listed.Single().AVModality.State)
+            Else
+                ' A call being routed is not listed; the program's log names where it goes.
+                Await TempStore.WaitFor(Function() conv.State = ConversationState.Terminated)
+                Assert.Contains($"Call Router: ForwardToUser uri: sip:{forwardedTo}@example.test, endpoint type: Lync", log.Lines)
+                Assert.Empty(calls.Listed)
+            End If
         End Using
-    End Sub
+    End Function
 End Class

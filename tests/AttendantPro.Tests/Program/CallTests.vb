@@ -1,4 +1,3 @@
-Imports System.Collections.Immutable
 Imports System.Reflection
 Imports System.Windows.Input
 Imports AttendantPro
@@ -8,9 +7,9 @@ Imports Microsoft.Lync.Model.Conversation.AudioVideo
 Imports TalsaRen.Model
 
 ''' <summary>
-''' Calls as the signed-in program has them: MainViewModel takes up the stand-in client's conversations through its own handlers,
-''' as RegisterLyncClientEvents joins them, in a temp store and with a plain main window. Dispose ends the calls left and waits
-''' until the program's writer has finished with their records.
+''' Calls as the started program has them: MainViewModel takes up the stand-in client's conversations through the handlers
+''' RegisterLyncClientEvents joined at sign-in, in a temp store. Dispose ends the calls left and
+''' waits until the program has taken them off its lists and its writer has finished with their records.
 ''' </summary>
 Friend NotInheritable Class Calls
     Implements IDisposable
@@ -18,20 +17,11 @@ Friend NotInheritable Class Calls
     Private Shared ReadOnly Writer As FieldInfo = GetType(CallReportingManager).GetField("writeToNetwork", BindingFlags.Static Or BindingFlags.NonPublic)
     Public ReadOnly Store As New TempStore()
     Public ReadOnly Client As LyncClient = LyncClient.GetClient()
-    Private ReadOnly _added, _removed As EventHandler(Of ConversationManagerEventArgs)
     Private ReadOnly _focus As Boolean = AttendantPro.My.Settings.FocusOnIncomingCall
 
     Sub New()
         Store.Repo.LoadDbCallRecordsAsync(Function(r) False).Wait() ' the store's tables made before calls write to it at once
-        Dim t = GetType(MainViewModel)
-        t.GetField("_self", Flags).SetValue(Main, Client.Self.Contact)
-        t.GetField("_LastOutboundCallTime", Flags).SetValue(Main, 0L) ' an earlier test's call within the 5-second redial guard
-        _added = [Delegate].CreateDelegate(GetType(EventHandler(Of ConversationManagerEventArgs)), Main, t.GetMethod("ConversationManager_ConversationAdded", Flags))
-        _removed = [Delegate].CreateDelegate(GetType(EventHandler(Of ConversationManagerEventArgs)), Main, t.GetMethod("ConversationManager_ConversationRemoved", Flags))
-        Forget()
-        AddHandler Client.ConversationManager.ConversationAdded, _added
-        AddHandler Client.ConversationManager.ConversationRemoved, _removed
-        System.Windows.Application.Current.MainWindow = New System.Windows.Window()
+        GetType(MainViewModel).GetField("_LastOutboundCallTime", Flags).SetValue(Main, 0L) ' an earlier call within the 5-second redial guard
         AttendantPro.My.Settings.FocusOnIncomingCall = False ' bringing the window to the front is Win32's
     End Sub
 
@@ -78,17 +68,6 @@ Friend NotInheritable Class Calls
         End Get
     End Property
 
-    ''' <summary>The program's call lists emptied, of calls another test may have left.</summary>
-    Private Sub Forget()
-        For Each c In Listed
-            c.DisposeTimers()
-        Next
-        GetType(MainViewModel).GetField("_conversations", Flags).SetValue(Main, ImmutableList(Of ConversationViewModel).Empty)
-        Main.IncomingCalls.Clear()
-        Main.CurrentCalls.Clear()
-        Main.HoldingCalls.Clear()
-    End Sub
-
     Private Function Written() As Boolean
         Dim task = CType(Writer.GetValue(Nothing), Task)
         Return (task Is Nothing OrElse task.IsCompleted) AndAlso
@@ -102,13 +81,9 @@ Friend NotInheritable Class Calls
                     m.BeginDisconnect(ModalityDisconnectReason.None, Nothing, Nothing).AsyncWaitHandle.WaitOne(5000)
                 Next
             Next
+            Task.Run(Function() TempStore.WaitFor(Function() Not Listed.Any())).Wait()
             Task.Run(Function() TempStore.WaitFor(AddressOf Written, AddressOf CallReportingManager.StartWriteCallRecord)).Wait()
         Finally
-            RemoveHandler Client.ConversationManager.ConversationAdded, _added
-            RemoveHandler Client.ConversationManager.ConversationRemoved, _removed
-            Forget()
-            GetType(MainViewModel).GetField("_self", Flags).SetValue(Main, Nothing)
-            System.Windows.Application.Current.MainWindow = Nothing
             AttendantPro.My.Settings.FocusOnIncomingCall = _focus
             Store.Dispose()
         End Try

@@ -95,18 +95,19 @@ Public Class ContactTests
         End Using
     End Function
 
-    ' A Lync contact's card lists the endpoints the client gives it; its phone and Lync entries read from that list.
+    ' A Lync contact's card lists the endpoints the client gives it (a user's own and voice mail); its phone and Lync entries
+    ' read from that list.
     <Theory>
-    <InlineData("sip:card.{0}@example.test", ContactEndpointType.Lync, "")>
-    <InlineData("tel:+1555{0}", ContactEndpointType.OtherPhone, "+1555{0}")>
-    Public Async Function LyncContactCard_ShowsItsEndpoints(uriFormat As String, type As ContactEndpointType, otherPhone As String) As Task
+    <InlineData("sip:card.{0}@example.test", "Lync VoiceMail", "")>
+    <InlineData("tel:+1555{0}", "OtherPhone", "+1555{0}")>
+    Public Async Function LyncContactCard_ShowsItsEndpoints(uriFormat As String, types As String, otherPhone As String) As Task
         Dim n = Environment.TickCount And &HFFFF, uri = String.Format(uriFormat, n)
         Using store As New TempStore()
             Dim card As New ContactViewModel(LyncClient.GetClient().ContactManager.GetContactByUri(uri), store.Main)
             Await card.Initialization
-            Assert.Equal({type.ToString()}, card.Endpoints.Select(Function(e) e.Type.ToString()))
+            Assert.Equal(types.Split(" "c), card.Endpoints.Select(Function(e) e.Type.ToString()))
             Assert.Equal(uri, (Await card.GetContactEndpointAsync(ContactCallType.Smart)).Uri)
-            Assert.Equal(If(type = ContactEndpointType.Lync, uri, Nothing), card.LyncEndpoint?.Uri)
+            Assert.Equal(If(uri.StartsWith("sip:"), uri, Nothing), card.LyncEndpoint?.Uri)
             Assert.Equal(String.Format(otherPhone, n), card.OtherPhoneDisplay)
             card.RemoveEventHandlers()
         End Using
@@ -132,13 +133,8 @@ Public Class ContactTests
     <Fact>
     Public Async Function GroupMenu_AddsRenamesAndRemovesAGroup() As Task
         Using store As New TempStore()
-            Dim main = store.Main, cm = LyncClient.GetClient().ContactManager, before = cm.Groups.ToList()
-            Dim Handler = Function(name As String) DirectCast([Delegate].CreateDelegate(GetType(EventHandler(Of GroupCollectionChangedEventArgs)), main,
-                                                                GetType(MainViewModel).GetMethod(name, Flags)), EventHandler(Of GroupCollectionChangedEventArgs))
-            Dim added = Handler("ContactManager_GroupAdded"), removed = Handler("ContactManager_GroupRemoved")
+            Dim main = store.Main, cm = LyncClient.GetClient().ContactManager, before = cm.Groups.ToList(), selected = main.SelectedGroup
             Dim shown = Function() main.ContactGroups.OfType(Of LyncContactGroup)().Where(Function(g) Not before.Contains(g.Group)).ToList()
-            AddHandler cm.GroupAdded, added
-            AddHandler cm.GroupRemoved, removed
             Try
                 Dim existing As New LyncContactGroup(before(0), main)
                 existing.AddGroup.Execute(Nothing)
@@ -155,12 +151,10 @@ Public Class ContactTests
                 Await TempStore.WaitFor(Function() shown().Count = 0)
                 Assert.False(cm.Groups.Contains(made.Group))
             Finally
-                RemoveHandler cm.GroupAdded, added
-                RemoveHandler cm.GroupRemoved, removed
                 For Each g In cm.Groups.Except(before).ToList()
                     cm.EndRemoveGroup(cm.BeginRemoveGroup(g, Nothing, Nothing))
                 Next
-                GetType(MainViewModel).GetField("_selectedGroup", Flags).SetValue(main, Nothing)
+                main.SelectedGroup = selected
             End Try
         End Using
     End Function

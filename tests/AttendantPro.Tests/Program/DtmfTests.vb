@@ -25,15 +25,15 @@ Public Class DtmfTests
     ' The stand-in client keeps no record of the tones, so the order is read from the program's own log line for each tone.
     <Fact>
     Public Sub SendDTMF_SendsTheTonesInTurn_LettersAsDigits_CommaAsAPause()
-        Using store As New TempStore(), c As New IncomingCall(store, "sip:caller@example.test")
+        Using calls As New Calls()
+            Dim c = calls.Answer()
             Dim log As New Targets.MemoryTarget With {.Layout = "${message}"}
             Dim rule As New Config.LoggingRule(GetType(ConversationViewModel).FullName, LogLevel.Debug, log)
             Try
-                c.Call_.AVModality.Accept()
                 LogManager.Configuration.LoggingRules.Add(rule)
                 LogManager.ReconfigExistingLoggers()
                 Dim time = Stopwatch.StartNew()
-                c.Call_.SendDTMF("1a,b#")
+                c.SendDTMF("1a,b#")
                 time.Stop()
                 Dim tones = log.Logs.Where(Function(l) l.StartsWith("SendDTMF  From User")).Select(Function(l) l.Substring(l.IndexOf("To Lync: ") + 9))
                 Assert.Equal({"1", "2", "2", "#"}, tones)

@@ -232,7 +232,7 @@ Public Class IntegrationTests
 
     <Fact>
     Public Sub RegistrationService_Unreachable_KeyRequestGoesByEmail_AndTheProgramStaysUnregistered()
-        Dim app As New AttendantPro.Application()
+        Dim main = TheProgram.Main ' the started program, whose version the key request names
         Dim settings = AttendantPro.My.Settings, saved = settings.AuthorizationKey, details = AuthKeyViewModel.gotcontactdetails
         Try
             settings.AuthorizationKey = ""

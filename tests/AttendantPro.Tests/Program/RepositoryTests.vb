@@ -1,37 +1,25 @@
 Imports System.IO
-Imports System.Reflection
 Imports AttendantPro
-Imports Microsoft.Lync.Model
 Imports TalsaRen.Model
 Imports TalsaRen.Repo
 
 ''' <summary>
-''' A store in a temp folder, handed to the program as My.Application.DataRepository and as MainViewModel's repository;
-''' Dispose gives MainViewModel its repository back and removes the folder.
+''' A store in a temp folder, handed to the started program as My.Application.DataRepository and as MainViewModel's
+''' repository; Dispose gives both their repository back and removes the folder.
 ''' </summary>
 Friend NotInheritable Class TempStore
     Implements IDisposable
     Public ReadOnly Folder As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N"))
     Public ReadOnly Repo As SqliteRepository
-    Public ReadOnly Main As MainViewModel
-    Private ReadOnly _oldRepo As IRepository
+    Public ReadOnly Main As MainViewModel = TheProgram.Main
+    Private ReadOnly _app As AttendantPro.Application = CType(System.Windows.Application.Current, AttendantPro.Application)
+    Private ReadOnly _oldRepo As IRepository, _oldAppRepo As IRepository
 
     Sub New()
         Directory.CreateDirectory(Folder)
         Repo = New SqliteRepository(Path.Combine(Folder, "db"))
-        Dim app As New AttendantPro.Application With {.DataRepository = Repo}
-        ' Built with the stand-in client signed out and without the update-check timer, so no sign-in run
-        ' (RefreshApp: groups, contact import, history) or update check works in the background of the tests.
-        Dim state = GetType(LyncClient).GetField("<State>k__BackingField", BindingFlags.Instance Or BindingFlags.NonPublic)
-        Dim s = AttendantPro.My.Settings, noUpdates = s.DisableUpdateChecks
-        state.SetValue(LyncClient.GetClient(), ClientState.SignedOut)
-        s.DisableUpdateChecks = True
-        Try
-            Main = MainViewModel.Current
-        Finally
-            state.SetValue(LyncClient.GetClient(), ClientState.SignedIn)
-            s.DisableUpdateChecks = noUpdates
-        End Try
+        _oldAppRepo = _app.DataRepository
+        _app.DataRepository = Repo
         _oldRepo = Main._repo
         Main._repo = Repo
     End Sub
@@ -47,6 +35,7 @@ Friend NotInheritable Class TempStore
 
     Public Sub Dispose() Implements IDisposable.Dispose
         Main._repo = _oldRepo
+        _app.DataRepository = _oldAppRepo
         ' Work the program left running in the background may still be writing here; the temp folder may stay.
         Try
             Directory.Delete(Folder, True)

@@ -10,7 +10,8 @@ Public Class TimelineTests
         Dim folder = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(folder)
         Dim repo As New SqliteRepository(Path.Combine(folder, "db"))
-        Dim app As New AttendantPro.Application With {.DataRepository = repo}
+        Dim main = TheProgram.Main, app = CType(System.Windows.Application.Current, AttendantPro.Application), appRepo = app.DataRepository
+        app.DataRepository = repo
         Dim s = AttendantPro.My.Settings, enabled = s.EnableAppTimeline, timelineFolder = s.AppTimelineFolderPath
         Try
             s.EnableAppTimeline = True
@@ -35,6 +36,7 @@ Public Class TimelineTests
             Assert.Equal(3, lines.Length)
             Assert.StartsWith("sip:me@example.test,", lines(2))
         Finally
+            app.DataRepository = appRepo
             AppTimeLineManager.CurrentAppTimeline = Nothing
             s.EnableAppTimeline = enabled
             s.AppTimelineFolderPath = timelineFolder

@@ -1,0 +1,75 @@
+Imports AttendantPro
+Imports Microsoft.Lync.Model
+Imports TalsaRen.Repo
+
+''' <summary>
+''' The program as Application_Startup starts it, once for the whole run: the application with its data repository, then
+''' a main window on MainViewModel.Current, made on the UI thread with the Lync client signed in, whose RefreshApp has run to
+''' its end.
+''' </summary>
+Friend NotInheritable Class TheProgram
+    Private Shared ReadOnly Started As New Lazy(Of MainViewModel)(AddressOf Start)
+
+    Public Shared ReadOnly Property Main As MainViewModel
+        Get
+            Return Started.Value
+        End Get
+    End Property
+
+    Private Shared Function Start() As MainViewModel
+        Dim app As New AttendantPro.Application With {.DataRepository = New SqliteRepository(LyncHelpers.GetFolderPath_TalsaRen())}
+        ' The main window is a plain one: the program's own MainWindow is WPF's to show.
+        Dim started = app.Dispatcher.Invoke(Function()
+                                                app.MainWindow = New System.Windows.Window With {.DataContext = MainViewModel.Current}
+                                                Return MainViewModel.Current
+                                            End Function)
+        SignedInAsync(started, Nothing).Wait()
+        Return started
+    End Function
+
+    ''' <summary>
+    ''' Waits for RefreshApp(SignedIn) to end. Its one await is the new self contact's initialization, whose continuation runs
+    ''' the rest on the UI thread in one go: once SelfContactVM is new, a turn of the dispatcher finds it finished.
+    ''' </summary>
+    Public Shared Async Function SignedInAsync(main As MainViewModel, previousSelf As ContactViewModel) As Task
+        Await TempStore.WaitFor(Function() main.SelfContactVM IsNot Nothing AndAlso main.SelfContactVM IsNot previousSelf)
+        System.Windows.Application.Current.Dispatcher.Invoke(Sub()
+                                                             End Sub)
+    End Function
+End Class
+
+<Collection("AttendantPro.Application")>
+Public Class StartTests
+    ' Signing in (RefreshApp) sets up the own contact, checks the licence, lists the Lync groups and the stored calls and
+    ' takes up the calls that ring in; signing out clears the groups and the history and shows the signed-out alert.
+    <Fact>
+    Public Async Function SignInAndOut_SetUpAndClearTheProgram() As Task
+        Dim client = LyncClient.GetClient()
+        Using store As New TempStore(), kept As New KeptSettings("FocusOnIncomingCall")
+            Dim main = store.Main, self = main.SelfContactVM
+            Dim signedOutAlert = Function() AlertMessageManager.Current.AlertMessages.OfType(Of LyncSignedOutAlertMessage)().Any()
+            Await store.Repo.AddRangeOfCallRecordsAsync({New TalsaRen.Model.CallDetailRecord With {.CallIdentification = "stored", .CalleeUri = "sip:stored@example.test",
+                                                                                                  .CallDirection = "OUT", .StartDateTime = Date.Now, .WrittenToLocalCsv = True, .WrittenToNetworkCsv = True}})
+            Await Task.Factory.FromAsync(AddressOf client.BeginSignOut, AddressOf client.EndSignOut, Nothing)
+            Assert.Empty(main.ContactGroups.Cast(Of Object)())
+            Assert.Empty(main.ConversationHistoryList)
+            Assert.True(signedOutAlert())
+
+            Await Task.Factory.FromAsync(Function(cb, st) client.BeginSignIn(Nothing, Nothing, Nothing, cb, st), AddressOf client.EndSignIn, Nothing)
+            Await TheProgram.SignedInAsync(main, self)
+            Assert.Equal(client.Self.Contact.Uri, main.SelfContactVM.Uri)
+            Assert.False(main.AuthKeyVM_AttendantPro.Registered)
+            Assert.Equal(client.ContactManager.Groups, main.ContactGroups.OfType(Of LyncContactGroup)().Select(Function(g) g.Group))
+            Assert.False(signedOutAlert())
+            Await TempStore.WaitFor(Function() main.ConversationHistoryList.Any(Function(h) h.CallDetail.CallIdentification = "stored"))
+            AttendantPro.My.Settings.FocusOnIncomingCall = False ' bringing the window to the front is Win32's
+            Dim ringing = client.ConversationManager.AddIncomingConversation("sip:caller@example.test")
+            Try
+                Assert.Contains(main.IncomingCalls, Function(c) c.LyncConversation Is ringing)
+            Finally
+                ringing.Modalities(Conversation.ModalityTypes.AudioVideo).EndDisconnect(
+                    ringing.Modalities(Conversation.ModalityTypes.AudioVideo).BeginDisconnect(Conversation.ModalityDisconnectReason.None, Nothing, Nothing))
+            End Try
+        End Using
+    End Function
+End Class
