@@ -167,8 +167,9 @@ Public Class IntegrationTests
         End Using
     End Function
 
-    ''' <summary>Runs an Exchange test with the settings EWSManager reads and alternate credentials saved; the program's other
-    ''' web requests (the POX autodiscover of public folder mailboxes) go to a proxy on this machine where nothing answers.</summary>
+    ''' <summary>Runs an Exchange test with the settings EWSManager reads and no alternate credentials saved, so its sign-in asks
+    ''' the directory for the user, which knows none here, and falls back to the mail address; the program's other web requests (the POX
+    ''' autodiscover of public folder mailboxes) go to a proxy on this machine where nothing answers.</summary>
     Private Shared Async Function WithExchangeAsync(integration As Boolean, alternateAddress As String, test As Func(Of Task)) As Task
         Dim s = AttendantPro.My.Settings, enabled = s.EnableEWSIntegration, alternate = s.EWSService_AlternateEmailAddress, proxy = WebRequest.DefaultWebProxy
         Dim probe As New TcpListener(IPAddress.Loopback, 0)
@@ -178,17 +179,15 @@ Public Class IntegrationTests
         Try
             s.EnableEWSIntegration = integration
             s.EWSService_AlternateEmailAddress = alternateAddress
-            SaveCredential(SavedCredsManager.CredType.EWS, "attendant@example.test", "pa55")
             Await test()
         Finally
             s.EnableEWSIntegration = enabled
             s.EWSService_AlternateEmailAddress = alternate
             WebRequest.DefaultWebProxy = proxy
-            SavedCredsManager.Current.DeleteCredential(SavedCredsManager.CredType.EWS)
         End Try
     End Function
 
-    <DirectoryFact>
+    <Fact>
     Public Async Function Exchange_ContactNoteSavedAndReadBack_AndUnreadVoicemailsCounted() As Task
         Await WithExchangeAsync(True, "", Async Function()
             Dim ews = Fresh(Of EWSManager)()
@@ -215,7 +214,7 @@ Public Class IntegrationTests
 
     ' An address autodiscover refuses leaves the manager Errored, integration switched off leaves it unconfigured;
     ' either way no note is kept and no voicemail counted.
-    <DirectoryTheory>
+    <Theory>
     <InlineData(True, "no-address", ConnectionStatus.Errored)>
     <InlineData(False, "", ConnectionStatus.NotConfigured)>
     Public Async Function Exchange_NotConnected_KeepsNoNote(integration As Boolean, alternateAddress As String, status As ConnectionStatus) As Task
@@ -249,25 +248,5 @@ Public Class IntegrationTests
             settings.AuthorizationKey = saved
             AuthKeyViewModel.gotcontactdetails = details
         End Try
-    End Sub
-End Class
-
-' EWSManager's connection names the directory's UserPrincipal, whose assembly Mono lacks: there its tests are skipped.
-Public NotInheritable Class DirectoryFact
-    Inherits FactAttribute
-    Sub New()
-        Skip = DirectoryMissing()
-    End Sub
-
-    Friend Shared Function DirectoryMissing() As String
-        Return If(Type.GetType("System.DirectoryServices.AccountManagement.UserPrincipal, System.DirectoryServices.AccountManagement, Version=4.0.0.0, Culture=neutral, PublicKeyToken=b77a5c561934e089") Is Nothing,
-                  "System.DirectoryServices.AccountManagement is missing (Mono)", Nothing)
-    End Function
-End Class
-
-Public NotInheritable Class DirectoryTheory
-    Inherits TheoryAttribute
-    Sub New()
-        Skip = DirectoryFact.DirectoryMissing()
     End Sub
 End Class
