@@ -73,11 +73,6 @@ namespace Microsoft.Exchange.WebServices.Data
             lock (subscriptions) if (!subscriptions.Contains(subscription)) subscriptions.Add(subscription);
         }
 
-        public void RemoveSubscription(StreamingSubscription subscription)
-        {
-            lock (subscriptions) subscriptions.Remove(subscription);
-        }
-
         public void Open()
         {
             lock (subscriptions)

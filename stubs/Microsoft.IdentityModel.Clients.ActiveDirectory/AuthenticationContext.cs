@@ -40,7 +40,7 @@ namespace Microsoft.IdentityModel.Clients.ActiveDirectory
 
     public sealed class AuthenticationContext
     {
-        public AuthenticationContext(string authority) : this(authority, TokenCache.DefaultShared) { }
+        public AuthenticationContext(string authority) : this(authority, new TokenCache()) { }
         public AuthenticationContext(string authority, TokenCache tokenCache) { Authority = authority; TokenCache = tokenCache; }
 
         public string Authority { get; }

@@ -37,10 +37,7 @@ namespace Microsoft.IdentityModel.Clients.ActiveDirectory
         public TokenCache() { }
         public TokenCache(byte[] state) { Deserialize(state); }
 
-        public static TokenCache DefaultShared { get; } = new TokenCache();
-
         public TokenCacheNotification BeforeAccess { get; set; }
-        public TokenCacheNotification BeforeWrite { get; set; }
         public TokenCacheNotification AfterAccess { get; set; }
         public bool HasStateChanged { get; set; }
         public int Count => items.Count;
@@ -51,20 +48,10 @@ namespace Microsoft.IdentityModel.Clients.ActiveDirectory
             return items.ToList();
         }
 
-        public virtual void DeleteItem(TokenCacheItem item)
-        {
-            var args = Args(item.ClientId, item.Resource, null);
-            BeforeAccess?.Invoke(args);
-            BeforeWrite?.Invoke(args);
-            HasStateChanged |= items.Remove(item);
-            AfterAccess?.Invoke(args);
-        }
-
         public virtual void Clear()
         {
             var args = Args(null, null, null);
             BeforeAccess?.Invoke(args);
-            BeforeWrite?.Invoke(args);
             items.Clear();
             HasStateChanged = true;
             AfterAccess?.Invoke(args);
