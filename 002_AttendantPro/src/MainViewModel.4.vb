@@ -263,6 +263,8 @@ Partial Public NotInheritable Class MainViewModel
         ' Contacts are matched by reference with Is, so the consult must hold the same Contact
         ' object that the incoming participant reports.
         Dim lIMConsults = _conversations.Where(Function(c) c.IsImConsult AndAlso c.IMConsultContact Is lcontact)
+        ' With no IM consult open to the sender the message is no consult reply: it goes to the chat as received.
+        If lIMConsults.Count = 0 Then Return Tuple.Create(True, messageText)
         If lIMConsults.Count > 0 AndAlso Not String.IsNullOrEmpty(messageText) Then
             ' The pattern takes an optional run of digits as the call number and then exactly one
             ' digit as the action, so the last leading digit is always the action: "3" gives no

@@ -280,6 +280,11 @@ Public Class CallTests
             Await TempStore.WaitFor(Function() c.IMMessages.Any())
             Assert.Equal("Transferring you now", c.IMMessages.Single().Message)
             Assert.Equal(ModalityState.Connected, c.IMModality.State)
+            ' The caller's reply shows in the call's chat as sent.
+            Dim caller = c.LyncConversation.Participants.Single(Function(p) Not p.IsSelf)
+            CType(caller.Modalities(ModalityTypes.InstantMessage), InstantMessageModality).SendFromParticipant("Thank you")
+            Assert.Equal({"Transferring you now", "Thank you"}, c.IMMessages.Select(Function(m) m.Message))
+            Assert.Same(caller, c.IMMessages.Last().Participant)
         End Using
     End Function
 
