@@ -513,7 +513,8 @@ Partial Public Class ConversationViewModel
                 .WrittenToLocalCsv = cdr.WrittenToLocalCsv,
                 .WrittenToNetworkCsv = cdr.WrittenToNetworkCsv
                 }
-        CallReportingManager.LogCall(cdr_copy)
+        ' Handed on once, by whichever of the audio's disconnect and the conversation's end comes first.
+        If System.Threading.Interlocked.Exchange(cdrLogged, 1) = 0 Then CallReportingManager.LogCall(cdr_copy)
         Application.Current.Dispatcher.Invoke(Sub()
                                               End Sub)
     End Sub

@@ -47,6 +47,7 @@ Partial Public Class ConversationViewModel
     ''' ReadOnly, so it is assigned once, in the constructor, and then filled in over the call.
     ''' </summary>
     Private ReadOnly cdr As TalsaRen.Model.CallDetailRecord
+    Private cdrLogged As Integer
     Private ReadOnly RingingStopWatch As Stopwatch
     Private HoldingStopWatch As Stopwatch
     Private mainwindowalreadyfocused As Boolean

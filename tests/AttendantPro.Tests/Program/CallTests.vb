@@ -152,6 +152,9 @@ Public Class CallTests
             Assert.True(r.EndDateTime >= r.StartDateTime)
             Await TempStore.WaitFor(Function() Not calls.Listed.Any())
             Assert.Null(calls.Main.CurrentConversation)
+            ' The audio's disconnect and the conversation's end both run once the call has left the client: one record.
+            Await TempStore.WaitFor(Function() Not calls.Client.ConversationManager.Conversations.Contains(c.LyncConversation))
+            Assert.Single(Await calls.Store.Repo.LoadDbCallRecordsAsync(Function(x) x.CallIdentification.Equals(r.CallIdentification)))
         End Using
     End Function
 
