@@ -118,7 +118,7 @@ Partial Public NotInheritable Class EWSManager
 
             ' The note is loaded once and shared by every matching view.
             Dim ocon = Await LoadOutlookContactNote(contact)
-            Dim note = GetContactNote(ocon)
+            Dim note = ParseEWSContactDBFromContact(ocon).ContactNote
             For Each con In contacts
                 ' Per-item handling keeps one failing view from stopping the rest.
                 Try
