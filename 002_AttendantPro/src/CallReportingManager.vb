@@ -192,12 +192,12 @@ Public NotInheritable Class CallReportingManager
         Else
             Try
                 Dim databaseTask As Task = Task.Run(AddressOf LoadDatabaseCallLogsTask)
-                ' Waited for, so the call LogCall is storing is not also loaded back as unsaved and queued twice.
-                databaseTask.Wait()
                 ' The continuation runs whether loading succeeded or failed. The writer starts
                 ' only after the unsaved records are back in CallLogs, so they are included in
                 ' its first pass.
                 databaseTask.ContinueWith(Sub() StartWriteCallRecord())
+                ' Waited for, so the call LogCall is storing is not also loaded back as unsaved and queued twice.
+                databaseTask.Wait()
             Catch ex As Exception
                 logger.Error(ex, "An error occurred while trying to load unsaved call records from the database and continue to write call record.")
             End Try
@@ -303,7 +303,8 @@ Public NotInheritable Class CallReportingManager
             logger.Info(cdr)
             ' Updated before the database write so today's figures change even if storing the
             ' call fails.
-            Current.CDRList = Current.CDRList.Add(New CallDetailReport(cdr))
+            ImmutableInterlocked.Update(Current._cdrList, Function(l) l.Add(New CallDetailReport(cdr)))
+            Current.RaisePropertyChanged("CDRList")
 
             ' initialized to an empty list if we are starting off with an empty list or did not get any records from the database.
             ' This is needed as we still need to write records to the database continuously.
