@@ -20,14 +20,14 @@ Public Class EnumConverter
     ''' <remarks></remarks>
     Public Overloads Overrides Function ConvertFrom(context As System.ComponentModel.ITypeDescriptorContext, culture As System.Globalization.CultureInfo, value As Object) As Object
 
-        ' For UISkinOptions, the short labels (the UISkin setting's default) are replaced by the
-        ' member names, which the base converts whatever the string table's texts are.
+        ' For UISkinOptions, the short labels are replaced by the long names before the base
+        ' lookup, so both spellings convert to the same member.
         If EnumType.Name = "UISkinOptions" Then
             Select Case value
                 Case "S4B 2015"
-                    value = "SkypeForBusiness2015"
+                    value = "Skype for Business 2015"
                 Case "S4B 2016"
-                    value = "SkypeForBusiness2016"
+                    value = "Skype for Business 2016"
             End Select
         End If
 
