@@ -127,6 +127,9 @@ Public Class CallTests
             Assert.True(r.EndDateTime >= r.StartDateTime)
             Await TempStore.WaitFor(Function() Not calls.Listed.Any())
             Assert.Null(calls.Main.CurrentConversation)
+            ' The audio's disconnect and the conversation's end both run once the call has left the client: one record.
+            Await TempStore.WaitFor(Function() Not calls.Client.ConversationManager.Conversations.Contains(c.LyncConversation))
+            Assert.Single(Await calls.Store.Repo.LoadDbCallRecordsAsync(Function(x) x.CallIdentification.Equals(r.CallIdentification)))
         End Using
     End Function
 
@@ -255,6 +258,11 @@ Public Class CallTests
             Await TempStore.WaitFor(Function() c.IMMessages.Any())
             Assert.Equal("Transferring you now", c.IMMessages.Single().Message)
             Assert.Equal(ModalityState.Connected, c.IMModality.State)
+            ' The caller's reply shows in the call's chat as sent.
+            Dim caller = c.LyncConversation.Participants.Single(Function(p) Not p.IsSelf)
+            CType(caller.Modalities(ModalityTypes.InstantMessage), InstantMessageModality).SendFromParticipant("Thank you")
+            Assert.Equal({"Transferring you now", "Thank you"}, c.IMMessages.Select(Function(m) m.Message))
+            Assert.Same(caller, c.IMMessages.Last().Participant)
         End Using
     End Function
 
