@@ -416,9 +416,6 @@ namespace Microsoft.Lync.Model.Conversation
             InstantMessageReceived?.Invoke(this, new MessageSentEventArgs(text));
         }
 
-        // A door for tests, not in the SDK: this modality's participant, another party, sends a message.
-        public void SendFromParticipant(string text) => InstantMessageReceived?.Invoke(this, new MessageSentEventArgs(text));
-
         public IAsyncResult BeginSendMessage(string message, AsyncCallback callback, object state) => Op.Do(() => Send(message), callback, state);
         public IAsyncResult BeginSendMessage(IDictionary<InstantMessageContentType, string> contents, AsyncCallback callback, object state) =>
             Op.Do(() => Send(contents.TryGetValue(InstantMessageContentType.PlainText, out var text) ? text : contents.Values.FirstOrDefault()), callback, state);

@@ -54,7 +54,7 @@ Friend NotInheritable Class Calls
         Return cv
     End Function
 
-    ''' <summary>The call's record as the program handed it to the store (the first, once the call has ended).</summary>
+    ''' <summary>The call's record as the program handed it to the store (once the call has ended).</summary>
     Public Async Function RecordOf(c As ConversationViewModel) As Task(Of CallDetailRecord)
         Dim id = CStr(c.LyncConversation.Properties(ConversationProperty.Id))
         Dim found = Function() Store.Repo.LoadDbCallRecordsAsync(Function(r) r.CallIdentification.Equals(id)).Result
@@ -260,7 +260,7 @@ Public Class CallTests
             Assert.Equal(ModalityState.Connected, c.IMModality.State)
             ' The caller's reply shows in the call's chat as sent.
             Dim caller = c.LyncConversation.Participants.Single(Function(p) Not p.IsSelf)
-            CType(caller.Modalities(ModalityTypes.InstantMessage), InstantMessageModality).SendFromParticipant("Thank you")
+            CType(caller.Modalities(ModalityTypes.InstantMessage), InstantMessageModality).ReceiveFromParticipant("Thank you")
             Assert.Equal({"Transferring you now", "Thank you"}, c.IMMessages.Select(Function(m) m.Message))
             Assert.Same(caller, c.IMMessages.Last().Participant)
         End Using
