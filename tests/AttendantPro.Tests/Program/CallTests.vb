@@ -151,10 +151,9 @@ Public Class CallTests
         Using calls As New Calls()
             Dim colleague = Await calls.Contact("sip:colleague@example.test")
             colleague.StartCall(ContactCallType.Lync)
-            Await TempStore.WaitFor(Function() calls.Main.CurrentConversation IsNot Nothing)
+            Await TempStore.WaitFor(Function() calls.Main.CurrentCalls.Any(Function(x) x.AVModality.State = ModalityState.Connected))
             Dim c = calls.Main.CurrentConversation
             Assert.Equal(CallDirection.Outbound, c.Direction)
-            Assert.Equal(ModalityState.Connected, c.AVModality.State)
             c.Disconnect.Execute(Nothing)
             Dim r = Await calls.RecordOf(c)
             Assert.Equal({"OUT", "sip:colleague@example.test"}, {r.CallDirection, r.CalleeUri})

@@ -29,12 +29,14 @@ Friend NotInheritable Class TheProgram
 
     ''' <summary>
     ''' Waits for RefreshApp(SignedIn) to end. Its one await is the new self contact's initialization, whose continuation runs
-    ''' the rest on the UI thread in one go: once SelfContactVM is new, a turn of the dispatcher finds it finished.
+    ''' the rest on the UI thread in one go: once SelfContactVM is new, a turn of the dispatcher finds it finished. Then waits
+    ''' for the Exchange connection it began, which saves the personal contact folders it finds to the settings.
     ''' </summary>
     Public Shared Async Function SignedInAsync(main As MainViewModel, previousSelf As ContactViewModel) As Task
         Await TempStore.WaitFor(Function() main.SelfContactVM IsNot Nothing AndAlso main.SelfContactVM IsNot previousSelf)
         System.Windows.Application.Current.Dispatcher.Invoke(Sub()
                                                              End Sub)
+        Await EWSManager.Current.Initialization
     End Function
 End Class
 
