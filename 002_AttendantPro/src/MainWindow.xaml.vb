@@ -383,10 +383,26 @@ Public Class MainWindow
         e.Handled = True
     End Sub
 
-    ''' <summary>The context menu's "open current log folder": the settings view model's command for it.</summary>
+    ''' <summary>The context menu's "open current log folder": the folder the settings window's command opens.</summary>
     Private Sub OpenCurrentLogFolder_Click(sender As Object, e As RoutedEventArgs)
-        Dim cmd As ICommand = New SettingsWindowViewModel().OpenWindowsExplorer_LogFiles
-        If cmd.CanExecute(Nothing) Then cmd.Execute(Nothing)
+        SettingsWindowViewModel.OpenWindowsExplorer_LogFilesExecute()
+    End Sub
+
+    ''' <summary>
+    ''' The context menu's "delete old log files": the archives that NLog.config's file targets write
+    ''' in its log folder (AttendantPro.yyyyMMdd.log, trace.yyyyMMdd.log). The current
+    ''' AttendantPro.log and trace.log stay.
+    ''' </summary>
+    Private Sub DeleteOldLogFiles_Click(sender As Object, e As RoutedEventArgs)
+        Try
+            Dim folder As String = NLog.LogManager.Configuration.Variables("logdir").Render(NLog.LogEventInfo.CreateNullEvent())
+            For Each archive As String In System.IO.Directory.GetFiles(folder, "AttendantPro.*.log").Concat(System.IO.Directory.GetFiles(folder, "trace.*.log"))
+                System.IO.File.Delete(archive)
+            Next
+            LogUserAction("Old log files deleted.")
+        Catch exp As Exception
+            logger.Error(exp, $"Error in {NameOf(DeleteOldLogFiles_Click)}")
+        End Try
     End Sub
 
     ''' <summary>

@@ -514,7 +514,7 @@ Public Class SettingsWindowViewModel
         End Get
     End Property
 
-    Private Sub OpenWindowsExplorer_LogFilesExecute()
+    Friend Shared Sub OpenWindowsExplorer_LogFilesExecute()
         ' The log folder location depends on which application is running. The folder is created
         ' first, so Explorer always has something to open.
         If Application.AppIs(Application.Apps.AttendantPro) Then
