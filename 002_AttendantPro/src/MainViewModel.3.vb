@@ -272,6 +272,7 @@ Partial Public NotInheritable Class MainViewModel
                 IncomingCalls.Remove(conv)
                 HoldingCalls.Remove(conv)
                 CurrentCalls.Remove(conv)
+                RaisePropertyChanged(NameOf(CurrentConversation))
             End If
             ' Views are refreshed even when the conversation stays listed.
             RefreshConversationViews()
@@ -330,6 +331,8 @@ Partial Public NotInheritable Class MainViewModel
 
             Dim dg = New DelegatorClientViewModel(e.DelegatorClient, Me)
             _delegatorclientlist.Add(dg)
+            ' The delegate choosers in the title bar list DelegatorClientList_String.
+            RaisePropertyChanged(NameOf(DelegatorClientList_String))
 
             ' Conversations on delegated lines feed into the same handlers as the user's own line.
             AddHandler e.DelegatorClient.ConversationManager.ConversationAdded, AddressOf ConversationManager_ConversationAdded
@@ -364,6 +367,7 @@ Partial Public NotInheritable Class MainViewModel
                     Exit For
                 End If
             Next
+            RaisePropertyChanged(NameOf(DelegatorClientList_String))
 
             RemoveHandler e.DelegatorClient.ConversationManager.ConversationAdded,
                 AddressOf ConversationManager_ConversationAdded
@@ -532,6 +536,8 @@ Partial Public NotInheritable Class MainViewModel
                 CurrentCalls.Remove(cvm)
                 IncomingCalls.Remove(cvm)
             End If
+            ' The main window's call panel reads the current call through CurrentConversation.
+            RaisePropertyChanged(NameOf(CurrentConversation))
         End If
 
     End Sub
