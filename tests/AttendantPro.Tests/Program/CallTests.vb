@@ -223,6 +223,24 @@ Public Class CallTests
         End Using
     End Function
 
+    ' A consult transfer: the caller waits on hold in consult mode while the colleague is called, and consult mode on the
+    ' colleague's call joins the two (both calls leave).
+    <Fact>
+    Public Async Function ConsultTransfer_HoldsTheCallerWhileTheColleagueIsCalled_ThenJoinsThem() As Task
+        Using calls As New Calls()
+            Dim caller = calls.Answer("sip:first@example.test")
+            caller.ConsultTransferIsChecked = True
+            Await calls.HoldAsync(caller)
+            Dim colleague = Await calls.Contact("sip:colleague@example.test")
+            colleague.StartCall(ContactCallType.Lync)
+            Await TempStore.WaitFor(Function() calls.Main.CurrentCalls.Any(Function(x) x.AVModality.State = ModalityState.Connected))
+            Assert.True(caller.ConsultTransferIsChecked)
+            calls.Main.CurrentConversation.ConsultTransferIsChecked = True
+            Assert.Equal("ConsultTransfer", (Await calls.RecordOf(caller)).ActionTaken)
+            Await TempStore.WaitFor(Function() Not calls.Listed.Any())
+        End Using
+    End Function
+
     <Fact>
     Public Async Function Mute_TurnsTheOwnMicrophoneOffAndOn() As Task
         Using calls As New Calls()
@@ -265,11 +283,13 @@ Public Class CallTests
         End Using
     End Function
 
-    ' The consulted colleague's IM reply: 1 (yes) lets the attendant complete the transfer to them, 0 (no) does not.
+    ' The consulted colleague's IM reply: 1 (yes) lets the attendant complete the transfer to them, 2 to their voice mail,
+    ' 0 (no) does not.
     <Theory>
-    <InlineData("1", IMConsultStates.Accepted)>
-    <InlineData("0", IMConsultStates.Denied)>
-    Public Async Function IMConsultReply_DecidesWhetherTheTransferCanBeCompleted(reply As String, state As IMConsultStates) As Task
+    <InlineData("1", IMConsultStates.Accepted, "sip:colleague@example.test")>
+    <InlineData("2", IMConsultStates.Voicemail, "sip:colleague@example.test;opaque=app:voicemail")>
+    <InlineData("0", IMConsultStates.Denied, Nothing)>
+    Public Async Function IMConsultReply_DecidesWhetherTheTransferCanBeCompleted(reply As String, state As IMConsultStates, target As String) As Task
         Dim s = AttendantPro.My.Settings, automatic = s.IMConsult_EnableAutomaticTransfer
         Using calls As New Calls()
             Try
@@ -279,11 +299,11 @@ Public Class CallTests
                 c.SetIMConsultProperties(Await calls.Contact("sip:colleague@example.test"), TransferFailedType.IMConsult, 1)
                 c.HandleIMConsultTransferResponse(reply)
                 Assert.Equal(state, c.IMConsultState)
-                Assert.Equal(state = IMConsultStates.Accepted, c.IMConsultTransferManual.CanExecute(Nothing))
-                If state = IMConsultStates.Accepted Then
+                Assert.Equal(target IsNot Nothing, c.IMConsultTransferManual.CanExecute(Nothing))
+                If target IsNot Nothing Then
                     c.IMConsultTransferManual.Execute(Nothing)
                     Dim r = Await calls.RecordOf(c)
-                    Assert.Equal({"BlindTransfer", "sip:colleague@example.test"}, {r.ActionTaken, r.ActionTargetUri})
+                    Assert.Equal({"BlindTransfer", target}, {r.ActionTaken, r.ActionTargetUri})
                     Await TempStore.WaitFor(Function() Not calls.Listed.Any())
                 End If
             Finally

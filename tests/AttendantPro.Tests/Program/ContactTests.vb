@@ -81,17 +81,20 @@ Public Class ContactTests
         End Using
     End Function
 
-    ' The basic search asks the Lync client, which searches the contacts it knows.
+    ' The basic search asks the Lync client, which searches the contacts it knows; a typed phone number finds the client's
+    ' contact for that number.
     <Theory>
-    <InlineData(True)>
-    <InlineData(False)>
-    Public Async Function BasicSearch_ListsTheContactsTheLyncClientFinds(known As Boolean) As Task
-        Dim name = $"frontdesk.{Guid.NewGuid():N}"
+    <InlineData("frontdesk.{0}", "sip:frontdesk.{0}@example.test")>
+    <InlineData("nobody.example", "")>
+    <InlineData("+1 555 0123", "tel:+15550123")>
+    Public Async Function BasicSearch_ListsTheContactsTheLyncClientFinds(typed As String, found As String) As Task
+        Dim id = Guid.NewGuid().ToString("N")
         Using store As New TempStore(), kept As New KeptSettings("Search_SearchType")
             AttendantPro.My.Settings.Search_SearchType = "Basic"
-            If known Then LyncClient.GetClient().ContactManager.GetContactByUri($"sip:{name}@example.test")
-            Assert.Equal(If(known, {$"sip:{name}@example.test"}, New String() {}), Await Search(store.Main, name))
-            Assert.Equal(If(known, 1, 0), store.Main.ContactSearchListV2.ListofContactViewModels.Count)
+            LyncClient.GetClient().ContactManager.GetContactByUri($"sip:frontdesk.{id}@example.test")
+            Dim expected = If(found = "", New String() {}, {String.Format(found, id)})
+            Assert.Equal(expected, Await Search(store.Main, String.Format(typed, id)))
+            Assert.Equal(expected.Length, store.Main.ContactSearchListV2.ListofContactViewModels.Count)
         End Using
     End Function
 
@@ -125,6 +128,23 @@ Public Class ContactTests
             Assert.Equal({"WorkPhone", "MobilePhone"}, card.Endpoints.Select(Function(e) e.Type.ToString()))
             Assert.Equal({"tel:+15550100", "tel:+15550199", "tel:+15550100"}, {card.WorkPhone, card.MobilePhone, smart.Uri})
             card.RemoveEventHandlers()
+        End Using
+    End Function
+
+    ' A saved search added to the shortcuts becomes a group of the group list; removed, its group goes.
+    <Fact>
+    Public Async Function SavedSearch_AddedToTheShortcuts_IsListedAsAGroup() As Task
+        Using store As New TempStore()
+            Dim shortcuts = AttendantPro.My.Settings.QASCollection
+            Dim search As New LyncShortcut_ShortcutMenu With {.Name = "Sales", .Action = New SavedSearch With {.SearchString = "sales"}}
+            Dim listed = Function() store.Main.ContactGroups.OfType(Of SavedSearchContactGroup)().Any(Function(g) g.LyncContactGroup Is search)
+            shortcuts.Add(search)
+            Try
+                Await TempStore.WaitFor(listed)
+            Finally
+                shortcuts.Remove(search)
+            End Try
+            Await TempStore.WaitFor(Function() Not listed())
         End Using
     End Function
 
