@@ -74,11 +74,8 @@ namespace System.Windows.Threading
             catch (Reflection.TargetInvocationException e) { ExceptionDispatchInfo.Capture(e.InnerException).Throw(); throw; }
         }
 
-        static T Wait<T>(Task<object> task)
-        {
-            try { return (T)task.GetAwaiter().GetResult(); }
-            catch (AggregateException e) { ExceptionDispatchInfo.Capture(e.InnerException).Throw(); throw; }
-        }
+        // GetResult rethrows the work's own exception.
+        static T Wait<T>(Task<object> task) => (T)task.GetAwaiter().GetResult();
 
         public void Invoke(Action callback) => Wait<object>(Queue(() => { callback(); return null; }, true));
         public TResult Invoke<TResult>(Func<TResult> callback) => Wait<TResult>(Queue(() => callback(), true));
