@@ -1,5 +1,5 @@
-// Stand-in for the Lync 2013 client SDK (Microsoft.Lync.Model): contacts, their endpoints, information and settings, the contact
-// manager (contacts by URI, groups, search over the contacts the client knows, subscriptions) and the group classes.
+// Stand-in for the Lync 2013 client SDK (Microsoft.Lync.Model): contacts, their endpoints, information, settings and organization
+// chart, the contact manager (contacts by URI, groups, search over the contacts the client knows, subscriptions) and the group classes.
 using System;
 using System.Collections.Generic;
 using System.Collections.ObjectModel;
@@ -95,12 +95,27 @@ namespace Microsoft.Lync.Model
         }, callback, state);
         public void EndMoveToGroup(IAsyncResult ar) => Op.End<object>(ar);
 
-        // No directory stands behind the client, so the organization lookup completes with nothing to add.
-        public IAsyncResult BeginGetOrganizationInformation(OrganizationStructureTypes t, AsyncCallback callback, object state) => Op.Do(() => { }, callback, state);
+        // Door for tests (the directory behind the client): the contact's manager, or none.
+        public void SetManager(Contact manager) => reportsTo = manager;
+        Contact reportsTo;
+
+        // The organization chart as the directory gives it from each contact's manager: the managers upward from the direct one,
+        // the manager's other direct reports, and the contacts whose manager this one is.
+        public IAsyncResult BeginGetOrganizationInformation(OrganizationStructureTypes t, AsyncCallback callback, object state) => Op.Get(() =>
+        {
+            var managers = new List<Contact>();
+            for (var m = reportsTo; m != null && m != this && !managers.Contains(m); m = m.reportsTo) managers.Add(m);
+            var known = manager.Known();
+            var peers = reportsTo == null ? new List<Contact>() : known.Where(c => c.reportsTo == reportsTo && c != this).ToList();
+            var directReports = known.Where(c => c.reportsTo == this).ToList();
+            return new[] { managers, peers, directReports }.Select(list => new ContactCollection(list)).ToArray();
+        }, callback, state);
         public void EndGetOrganizationInformation(out ContactCollection managers, out ContactCollection peers, out ContactCollection directReports, IAsyncResult ar)
         {
-            Op.End<object>(ar);
-            managers = peers = directReports = new ContactCollection(new List<Contact>());
+            var chart = Op.End<ContactCollection[]>(ar);
+            managers = chart[0];
+            peers = chart[1];
+            directReports = chart[2];
         }
     }
 
@@ -175,6 +190,8 @@ namespace Microsoft.Lync.Model
             }
         }
 
+        internal List<Contact> Known() { lock (contacts) return contacts.Values.ToList(); }
+
         static bool IsPhoneNumber(string text) => Regex.IsMatch(text, @"^\+?[0-9][0-9 ()./-]*$");
 
         public ContactSubscription CreateSubscription() => new ContactSubscription();
@@ -187,8 +204,7 @@ namespace Microsoft.Lync.Model
             var text = (searchString ?? "").Trim();
             var digits = Regex.Replace(text, "[^0-9]", "");
             var number = IsPhoneNumber(text) ? GetContactByUri(text) : null;
-            List<Contact> known;
-            lock (contacts) known = contacts.Values.Where(c => c != number).ToList();
+            var known = Known().Where(c => c != number).ToList();
             bool Has(string s, string part) => part.Length > 0 && s != null && s.IndexOf(part, StringComparison.OrdinalIgnoreCase) >= 0;
             return new SearchResults(known.Where(c => Has(c.Uri, text) || Has(c.GetContactInformation(ContactInformationType.DisplayName) as string, text)
                     || digits.Length >= 3 && Has(Regex.Replace(c.Uri, "[^0-9]", ""), digits))

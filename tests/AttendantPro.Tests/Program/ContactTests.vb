@@ -116,6 +116,28 @@ Public Class ContactTests
         End Using
     End Function
 
+    ' A contact's related people are the organization chart the Lync client gives: the direct manager, the managers above,
+    ' the manager's other reports and the contact's own reports; a contact with no manager and no reports has none.
+    <Fact>
+    Public Async Function RelatedPeople_ListTheContactsOrganizationChart() As Task
+        Dim id = Guid.NewGuid().ToString("N"), cm = LyncClient.GetClient().ContactManager
+        Dim person = Function(name As String) cm.GetContactByUri($"sip:{name}.{id}@example.test")
+        person("lead").SetManager(person("head"))
+        person("dev").SetManager(person("lead"))
+        person("peer").SetManager(person("lead"))
+        person("intern").SetManager(person("dev"))
+        Using store As New TempStore()
+            For Each chart In {(Name:="dev", Lists:={"lead", "head", "peer", "intern"}), (Name:="solo", Lists:={"", "", "", ""})}
+                Dim card = Await store.Main.GetContact(person(chart.Name).Uri)
+                Await card.Initialization
+                Dim shown = Function() {card.ListOfManagers, card.ListOfManagersManager, card.ListOfPeers, card.ListOfDirectReports}.
+                    Select(Function(l) If(l Is Nothing, "?", String.Join(" ", l.Select(Function(c) c.Uri.Substring(4).Split("."c)(0))))).ToArray()
+                Await TempStore.WaitFor(Function() shown().SequenceEqual(chart.Lists))
+                Assert.Equal(chart.Lists, shown())
+            Next
+        End Using
+    End Function
+
     ' A contact from an outside list calls at its work and mobile numbers, a smart call at work.
     <Fact>
     Public Async Function ExternalContactCard_ShowsItsWorkAndMobileNumbers() As Task
