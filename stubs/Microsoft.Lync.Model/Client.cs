@@ -1,7 +1,7 @@
 // Stand-in for the Lync 2013 client SDK (Microsoft.Lync.Model): the client, its signed-in user, delegators, devices and the
 // SDK's exceptions. The Lync client itself is a host program that is not rebuilt: this one lives in memory, is signed in from
 // the start as the address in LYNC_SIGNIN_ADDRESS (or sip:<user>@<domain> of this machine) and completes every operation itself.
-// Tests sign it out and in through BeginSignOut and BeginSignIn.
+// Tests sign it out and in through BeginSignOut and BeginSignIn, and add and remove delegators' lines.
 using System;
 using System.Collections.Generic;
 using System.Linq;
@@ -75,13 +75,36 @@ namespace Microsoft.Lync.Model
         }
         public Self Self { get; }
         public DeviceManager DeviceManager { get; } = new DeviceManager();
-        public IList<DelegatorClient> DelegatorClients { get; } = new List<DelegatorClient>();
+        public IList<DelegatorClient> DelegatorClients { get { lock (delegators) return delegators.ToList(); } }
+        readonly List<DelegatorClient> delegators = new List<DelegatorClient>();
         public event EventHandler<DelegatorClientCollectionEventArgs> DelegatorClientAdded;
         public event EventHandler<DelegatorClientCollectionEventArgs> DelegatorClientRemoved;
+
+        // Doors for tests (the delegators are set in the user's Lync settings): someone makes the user a delegate, and a line of
+        // theirs, with a conversation manager of its own, is added; or takes it back, and the line goes.
+        public DelegatorClient AddDelegatorClient(string delegatorUri)
+        {
+            var line = new DelegatorClient(this, delegatorUri);
+            lock (delegators) delegators.Add(line);
+            DelegatorClientAdded?.Invoke(this, new DelegatorClientCollectionEventArgs(line));
+            return line;
+        }
+
+        public void RemoveDelegatorClient(DelegatorClient line)
+        {
+            lock (delegators) if (!delegators.Remove(line)) return;
+            DelegatorClientRemoved?.Invoke(this, new DelegatorClientCollectionEventArgs(line));
+        }
     }
 
     public class DelegatorClient : Client
     {
+        internal DelegatorClient(LyncClient client, string uri)
+        {
+            Uri = uri;
+            ContactManager = client.ContactManager;
+            ConversationManager = new ConversationManager(client);
+        }
         public string Uri { get; internal set; }
     }
 
