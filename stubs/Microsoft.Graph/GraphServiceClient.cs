@@ -1,6 +1,7 @@
 // Stand-in for the Microsoft Graph client library (Microsoft.Graph, the v4-style calls): GraphServiceClient
 // with a DelegateAuthenticationProvider, an HttpProvider that sends the requests with HttpClient, a
-// Newtonsoft.Json serializer, and the groups request.
+// Newtonsoft.Json serializer, and the groups request. The default BaseUrl is the service's own, or the address in
+// GRAPH_BASE_URL when it is set (a Graph server on this machine).
 using System;
 using System.Collections.Generic;
 using System.Net.Http;
@@ -58,7 +59,8 @@ namespace Microsoft.Graph
             HttpProvider = httpProvider ?? new HttpProvider();
         }
 
-        public string BaseUrl { get; set; } = "https://graph.microsoft.com/v1.0";
+        public string BaseUrl { get; set; } = string.IsNullOrWhiteSpace(Environment.GetEnvironmentVariable("GRAPH_BASE_URL"))
+            ? "https://graph.microsoft.com/v1.0" : Environment.GetEnvironmentVariable("GRAPH_BASE_URL");
         public IAuthenticationProvider AuthenticationProvider { get; set; }
         public IHttpProvider HttpProvider { get; }
         public GraphServiceGroupsCollectionRequestBuilder Groups => new GraphServiceGroupsCollectionRequestBuilder(this);

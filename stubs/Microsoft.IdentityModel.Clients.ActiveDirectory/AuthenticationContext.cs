@@ -1,7 +1,9 @@
 // Stand-in for Azure AD sign-in (ADAL 2.x, Microsoft.IdentityModel.Clients.ActiveDirectory): AuthenticationContext
 // with the synchronous AcquireToken forms, PromptBehavior, UserIdentifier and the result types. The sign-in
-// service is not rebuilt: every sign-in is refused as when the user cancels it (AdalException
-// "authentication_canceled"; "user_interaction_required" when no prompt is allowed).
+// service is not rebuilt: a token the context's cache holds for the resource and user is given back; else, where
+// a prompt is allowed, the user signs in at once as the user asked for (the machine's user for AnyUser), and the
+// token, which is that user's address in plain text, is kept in the cache; with no prompt allowed the sign-in
+// fails with "user_interaction_required".
 using System;
 
 namespace Microsoft.IdentityModel.Clients.ActiveDirectory
@@ -54,11 +56,26 @@ namespace Microsoft.IdentityModel.Clients.ActiveDirectory
 
         public AuthenticationResult AcquireToken(string resource, string clientId, Uri redirectUri, PromptBehavior promptBehavior, UserIdentifier userId, string extraQueryParameters)
         {
-            // The cache is consulted as a sign-in would, so a file-backed cache loads and saves around it.
-            TokenCache?.Access(clientId, resource, userId);
-            if (promptBehavior == PromptBehavior.Never)
+            var user = userId == null || userId == UserIdentifier.AnyUser ? null : userId.Id;
+            var cached = promptBehavior == PromptBehavior.Always ? null : TokenCache?.Find(resource, user);
+            if (cached == null && promptBehavior == PromptBehavior.Never)
                 throw new AdalException("user_interaction_required", "No cached token was found and the sign-in prompt is not allowed.");
-            throw new AdalException("authentication_canceled", "User canceled authentication.");
+            if (cached == null)
+            {
+                // The user signs in as the one asked for, or as the machine's user; the token names that user in plain text.
+                user = user ?? $"{Environment.UserName}@{Environment.UserDomainName}".ToLowerInvariant();
+                cached = new TokenCacheItem
+                {
+                    Authority = Authority, ClientId = clientId, Resource = resource, DisplayableId = user, UniqueId = user,
+                    AccessToken = user, ExpiresOn = DateTimeOffset.UtcNow.AddHours(1)
+                };
+                TokenCache?.Store(cached);
+            }
+            return new AuthenticationResult
+            {
+                AccessToken = cached.AccessToken, ExpiresOn = cached.ExpiresOn, TenantId = cached.TenantId,
+                UserInfo = new UserInfo { DisplayableId = cached.DisplayableId, UniqueId = cached.UniqueId }
+            };
         }
     }
 }

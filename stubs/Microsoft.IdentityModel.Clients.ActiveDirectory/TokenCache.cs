@@ -1,5 +1,6 @@
 // Stand-in for the ADAL 2.x token cache (Microsoft.IdentityModel.Clients.ActiveDirectory.TokenCache): items,
-// the access notifications a subclass hooks to keep the cache in a file, and Serialize/Deserialize of its state.
+// the access notifications a subclass hooks to keep the cache in a file, and Serialize/Deserialize of its state. Sign-ins
+// find and keep their tokens here.
 using System;
 using System.Collections.Generic;
 using System.IO;
@@ -12,9 +13,7 @@ namespace Microsoft.IdentityModel.Clients.ActiveDirectory
     public sealed class TokenCacheNotificationArgs
     {
         public TokenCache TokenCache { get; internal set; }
-        public string ClientId { get; internal set; }
         public string Resource { get; internal set; }
-        public string UniqueId { get; internal set; }
         public string DisplayableId { get; internal set; }
     }
 
@@ -48,14 +47,11 @@ namespace Microsoft.IdentityModel.Clients.ActiveDirectory
             return items.ToList();
         }
 
-        public virtual void Clear()
+        public virtual void Clear() => Access(null, null, () =>
         {
-            var args = Args(null, null, null);
-            BeforeAccess?.Invoke(args);
             items.Clear();
             HasStateChanged = true;
-            AfterAccess?.Invoke(args);
-        }
+        });
 
         public byte[] Serialize()
         {
@@ -86,18 +82,34 @@ namespace Microsoft.IdentityModel.Clients.ActiveDirectory
                     });
         }
 
-        internal void Access(string clientId, string resource, UserIdentifier user)
+        void Access(string resource, string user, Action work)
         {
-            var args = Args(clientId, resource, user);
+            var args = Args(resource, user);
             BeforeAccess?.Invoke(args);
+            work?.Invoke();
             AfterAccess?.Invoke(args);
         }
 
-        TokenCacheNotificationArgs Args(string clientId, string resource, UserIdentifier user) => new TokenCacheNotificationArgs
+        // An unexpired token for the resource and user (any user when none is named).
+        internal TokenCacheItem Find(string resource, string user)
         {
-            TokenCache = this, ClientId = clientId, Resource = resource,
-            DisplayableId = user?.Type == UserIdentifierType.OptionalDisplayableId || user?.Type == UserIdentifierType.RequiredDisplayableId ? user.Id : null,
-            UniqueId = user?.Type == UserIdentifierType.UniqueId && user != UserIdentifier.AnyUser ? user.Id : null
+            TokenCacheItem found = null;
+            Access(resource, user, () => found = items.FirstOrDefault(i => string.Equals(i.Resource, resource, StringComparison.OrdinalIgnoreCase)
+                && (user == null || string.Equals(i.DisplayableId, user, StringComparison.OrdinalIgnoreCase)) && i.ExpiresOn > DateTimeOffset.UtcNow));
+            return found;
+        }
+
+        // Keeps a new token in place of the user's earlier one for the resource.
+        internal void Store(TokenCacheItem item) => Access(item.Resource, item.DisplayableId, () =>
+        {
+            items.RemoveAll(i => string.Equals(i.Resource, item.Resource, StringComparison.OrdinalIgnoreCase) && string.Equals(i.DisplayableId, item.DisplayableId, StringComparison.OrdinalIgnoreCase));
+            items.Add(item);
+            HasStateChanged = true;
+        });
+
+        TokenCacheNotificationArgs Args(string resource, string user) => new TokenCacheNotificationArgs
+        {
+            TokenCache = this, Resource = resource, DisplayableId = user
         };
     }
 }

@@ -1,6 +1,6 @@
 // Stand-in for the UCWA side of a Lync / Skype for Business server (autodiscover, OAuth token service,
 // application, me, call forwarding settings and event channel), for tests only: it listens on
-// 127.0.0.1 with HttpListener on a free port and keeps its state in memory.
+// 127.0.0.1 (LoopbackServer) and keeps its state in memory.
 namespace UcwaServer
 {
     using System;
@@ -8,34 +8,18 @@ namespace UcwaServer
     using System.IO;
     using System.Linq;
     using System.Net;
-    using System.Net.Sockets;
-    using System.Text;
     using System.Threading.Tasks;
     using Newtonsoft.Json.Linq;
 
-    public class UcwaTestServer : IDisposable
+    public class UcwaTestServer : LoopbackServer
     {
         private const string Root = "/Autodiscover/AutodiscoverService.svc/root", Apps = "/ucwa/oauth/v1/applications";
-        private readonly HttpListener listener = new HttpListener();
         private readonly Dictionary<string, string> tokens = new Dictionary<string, string>();
         private readonly Dictionary<string, List<JObject>> events = new Dictionary<string, List<JObject>>();
         private readonly HashSet<string> available = new HashSet<string>();
         private readonly object sync = new object();
         private int lastApp;
 
-        public UcwaTestServer()
-        {
-            var probe = new TcpListener(IPAddress.Loopback, 0);
-            probe.Start();
-            int port = ((IPEndPoint)probe.LocalEndpoint).Port;
-            probe.Stop();
-            BaseUrl = $"http://127.0.0.1:{port}";
-            listener.Prefixes.Add(BaseUrl + "/");
-            listener.Start();
-            Task.Run(Listen);
-        }
-
-        public string BaseUrl { get; }
         /// <summary>Discovery address for UcwaApp.DiscoveryUrls ({0} is the SIP domain).</summary>
         public string DiscoveryUrl => BaseUrl + Root + "?originalDomain={0}";
         /// <summary>User name to password, for the password grant.</summary>
@@ -48,20 +32,7 @@ namespace UcwaServer
         public string ForwardTo { get; private set; }
         public string UnansweredCallHandling { get; set; } = "Voicemail";
 
-        public void Dispose() => listener.Close();
-
-        private async Task Listen()
-        {
-            while (listener.IsListening)
-            {
-                HttpListenerContext context;
-                try { context = await listener.GetContextAsync(); }
-                catch (Exception) { return; }
-                _ = Task.Run(() => Handle(context));
-            }
-        }
-
-        private async Task Handle(HttpListenerContext context)
+        protected override async Task Handle(HttpListenerContext context)
         {
             var request = context.Request;
             string path = request.Url.AbsolutePath.TrimEnd('/'), verb = request.HttpMethod;
@@ -110,19 +81,7 @@ namespace UcwaServer
                 status = 500;
                 body = new JObject { ["code"] = "ServiceFailure", ["message"] = ex.Message };
             }
-            try
-            {
-                context.Response.StatusCode = status;
-                byte[] bytes = body == null ? new byte[0] : Encoding.UTF8.GetBytes(body.ToString());
-                if (body != null) context.Response.ContentType = "application/json";
-                context.Response.ContentLength64 = bytes.Length;
-                context.Response.OutputStream.Write(bytes, 0, bytes.Length);
-                context.Response.Close();
-            }
-            catch (Exception)
-            {
-                // The listener was closed while the reply was written.
-            }
+            Reply(context, status, body);
         }
 
         private async Task<(int, JObject)> Resource(string app, string user, string call, HttpListenerRequest request)

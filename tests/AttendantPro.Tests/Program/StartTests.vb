@@ -74,4 +74,47 @@ Public Class StartTests
             End Try
         End Using
     End Function
+
+    ' With Teams groups on, a sign-in lists one group for each team the user has joined (as Graph gives them, at
+    ' O365_GraphEndpoint), holding the team's members as contacts; a user in no team gets no Teams group.
+    <Fact>
+    Public Async Function SignIn_WithTeamsGroups_ListsTheJoinedTeams() As Task
+        Dim client = LyncClient.GetClient(), main = TheProgram.Main, id = Guid.NewGuid().ToString("N")
+        Dim user = client.Self.Contact.Uri.Substring(4), colleague = $"colleague.{id}@example.test"
+        Dim SignInAgainAsync = Async Function() As Task
+                                   Await Task.Factory.FromAsync(AddressOf client.BeginSignOut, AddressOf client.EndSignOut, Nothing)
+                                   Dim self = main.SelfContactVM
+                                   Await Task.Factory.FromAsync(Function(cb, st) client.BeginSignIn(Nothing, Nothing, Nothing, cb, st), AddressOf client.EndSignIn, Nothing)
+                                   Await TheProgram.SignedInAsync(main, self)
+                                   ' The sign-out alert goes once the Teams groups are listed.
+                                   Await TempStore.WaitFor(Function() Not AlertMessageManager.Current.AlertMessages.OfType(Of LyncSignedOutAlertMessage)().Any())
+                               End Function
+        Using store As New TempStore(), kept As New KeptSettings("EnableTeamsGroups", "O365_GraphEndpoint", "O365OAuth_ClientID", "O365OAuth_RedirectURI"),
+                graph As New GraphServer.GraphTestServer()
+            Environment.SetEnvironmentVariable("GRAPH_BASE_URL", graph.BaseUrl & "/v1.0")
+            Try
+                Dim s = AttendantPro.My.Settings
+                For Each name In {"O365OAuth_ClientID", "O365OAuth_RedirectURI"} ' Mono has saved them unread, as empty
+                    s(name) = s.Properties(name).DefaultValue
+                Next
+                s.EnableTeamsGroups = True
+                s.O365_GraphEndpoint = graph.BaseUrl & "/beta"
+                graph.AddTeam("front", "Front desk", user, colleague)
+                graph.AddTeam("sales", "Sales", colleague)
+                Await SignInAgainAsync()
+                Dim team = main.ContactGroups.OfType(Of TeamsContactGroup)().Single()
+                Assert.Equal("Front desk", team.GroupName)
+                Dim members = Function() team.ContactList.ListofContactViewModels.Select(Function(c) c.Uri).OrderBy(Function(u) u).ToArray()
+                Await TempStore.WaitFor(Function() members().All(Function(u) u <> ""))
+                Assert.Equal({"sip:" & colleague, "sip:" & user}.OrderBy(Function(u) u), members())
+
+                graph.ClearTeams()
+                graph.AddTeam("sales", "Sales", colleague)
+                Await SignInAgainAsync()
+                Assert.Empty(main.ContactGroups.OfType(Of TeamsContactGroup)())
+            Finally
+                Environment.SetEnvironmentVariable("GRAPH_BASE_URL", Nothing)
+            End Try
+        End Using
+    End Function
 End Class
