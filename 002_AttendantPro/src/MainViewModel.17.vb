@@ -37,6 +37,8 @@ Partial Public NotInheritable Class MainViewModel
         CvsContactGroups = New CollectionViewSource With {.Source = _contactgroups}
         _delegatorclientlist = New ObservableCollection(Of DelegatorClientViewModel)
         CvsDelegatorClientList = New CollectionViewSource With {.Source = _delegatorclientlist}
+        ' The delegate choosers in the title bar list DelegatorClientList_String, made from this list.
+        AddHandler _delegatorclientlist.CollectionChanged, Sub() RaisePropertyChanged(NameOf(DelegatorClientList_String))
         ConversationHistoryList = New ObservableCollection(Of ConversationHistoryViewModel)
         ' Lync events and the loaders change these lists off the UI thread.
         BindingOperations.EnableCollectionSynchronization(IncomingCalls, _incoming2Lock)

@@ -331,8 +331,8 @@ Partial Public NotInheritable Class MainViewModel
 
             Dim dg = New DelegatorClientViewModel(e.DelegatorClient, Me)
             _delegatorclientlist.Add(dg)
-            ' The delegate choosers in the title bar list DelegatorClientList_String.
-            RaisePropertyChanged(NameOf(DelegatorClientList_String))
+            ' The delegate choosers in the title bar name the line once its contact is known.
+            dg.Initialization.ContinueWith(Sub(t) RaisePropertyChanged(NameOf(DelegatorClientList_String)))
 
             ' Conversations on delegated lines feed into the same handlers as the user's own line.
             AddHandler e.DelegatorClient.ConversationManager.ConversationAdded, AddressOf ConversationManager_ConversationAdded
@@ -367,7 +367,6 @@ Partial Public NotInheritable Class MainViewModel
                     Exit For
                 End If
             Next
-            RaisePropertyChanged(NameOf(DelegatorClientList_String))
 
             RemoveHandler e.DelegatorClient.ConversationManager.ConversationAdded,
                 AddressOf ConversationManager_ConversationAdded

@@ -160,17 +160,24 @@ Public Class CallTests
         End Using
     End Function
 
-    ' A delegator's line, as the Lync client adds it, is listed in the delegate choosers after the user's own; chosen, the
-    ' next call goes out on it and the choice goes back to the own line; a call rung on it is listed incoming; taken away,
-    ' the line leaves the list and the own line stays chosen.
+    ' A delegator's line, as the Lync client adds it or has it at sign-in, is listed in the delegate choosers after the user's
+    ' own (the names they read when told of a change); chosen, the next call goes out on it and the choice goes back to the
+    ' own line; a call rung on it is listed incoming; taken away, the line leaves the list and the own line stays chosen.
     <Fact>
     Public Async Function DelegatorLine_IsListed_CarriesCallsOutAndIn_UntilRemoved() As Task
-        Using calls As New Calls()
-            Dim main = calls.Main, own = calls.Client.ConversationManager, name = $"boss{Guid.NewGuid():N}"
-            Dim boss = calls.Client.AddDelegatorClient($"sip:{name}@example.test"), line = boss.ConversationManager
-            Try
-                Await TempStore.WaitFor(Function() main.DelegatorClientList_String.Any(Function(l) l.ConvMgr Is line AndAlso l.Name.EndsWith(" as " & name)))
-                Assert.Equal({own, line}, main.DelegatorClientList_String.Select(Function(l) l.ConvMgr))
+        Dim client = LyncClient.GetClient(), main = TheProgram.Main, own = client.ConversationManager, name = $"boss{Guid.NewGuid():N}"
+        Dim notified As String() = Nothing
+        Dim onChange As ComponentModel.PropertyChangedEventHandler =
+            Sub(o, e) If e.PropertyName = NameOf(main.DelegatorClientList_String) Then notified = main.DelegatorClientList_String.Select(Function(l) l.Name).ToArray()
+        AddHandler main.PropertyChanged, onChange
+        Dim boss = client.AddDelegatorClient($"sip:{name}@example.test"), line = boss.ConversationManager
+        Try
+            Dim listed = Function() notified IsNot Nothing AndAlso notified.Length = 2 AndAlso notified(1).EndsWith(" as " & name)
+            Await TempStore.WaitFor(listed)
+            Assert.Equal({own, line}, main.DelegatorClientList_String.Select(Function(l) l.ConvMgr))
+            Await TheProgram.SignOutAndInAsync()
+            Await TempStore.WaitFor(listed)
+            Using calls As New Calls()
                 main.SelectedDG = line
                 Dim colleague = Await calls.Contact("sip:colleague@example.test")
                 colleague.StartCall(ContactCallType.Lync)
@@ -182,17 +189,17 @@ Public Class CallTests
                 Dim ringing = line.AddIncomingConversation("sip:caller@example.test")
                 Assert.Contains(main.IncomingCalls, Function(c) c.LyncConversation Is ringing)
                 ringing.Modalities(ModalityTypes.AudioVideo).EndDisconnect(ringing.Modalities(ModalityTypes.AudioVideo).BeginDisconnect(ModalityDisconnectReason.None, Nothing, Nothing))
-                Await TempStore.WaitFor(Function() Not calls.Listed.Any())
-                calls.Client.RemoveDelegatorClient(boss)
-                Await TempStore.WaitFor(Function() main.DelegatorClientList_String.Count = 0)
-                Assert.Same(own, main.SelectedDG)
-            Finally
-                For Each conv In line.Conversations
-                    conv.Modalities(ModalityTypes.AudioVideo).BeginDisconnect(ModalityDisconnectReason.None, Nothing, Nothing).AsyncWaitHandle.WaitOne(5000)
-                Next
-                calls.Client.RemoveDelegatorClient(boss)
-            End Try
-        End Using
+            End Using
+            client.RemoveDelegatorClient(boss)
+            Await TempStore.WaitFor(Function() notified.Length = 0)
+            Assert.Same(own, main.SelectedDG)
+        Finally
+            RemoveHandler main.PropertyChanged, onChange
+            For Each conv In line.Conversations
+                conv.Modalities(ModalityTypes.AudioVideo).BeginDisconnect(ModalityDisconnectReason.None, Nothing, Nothing).AsyncWaitHandle.WaitOne(5000)
+            Next
+            client.RemoveDelegatorClient(boss)
+        End Try
     End Function
 
     ' A call put in a transfer mode goes to the contact called next (the contact's call button, through MainViewModel.StartCall).

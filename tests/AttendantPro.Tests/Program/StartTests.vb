@@ -38,6 +38,15 @@ Friend NotInheritable Class TheProgram
                                                              End Sub)
         Await EWSManager.Current.Initialization
     End Function
+
+    ''' <summary>The user signs out of the Lync client and in again; waits for the sign-in run to its end, where the sign-out alert goes.</summary>
+    Public Shared Async Function SignOutAndInAsync() As Task
+        Dim client = LyncClient.GetClient(), self = Main.SelfContactVM
+        Await Task.Factory.FromAsync(AddressOf client.BeginSignOut, AddressOf client.EndSignOut, Nothing)
+        Await Task.Factory.FromAsync(Function(cb, st) client.BeginSignIn(Nothing, Nothing, Nothing, cb, st), AddressOf client.EndSignIn, Nothing)
+        Await SignedInAsync(Main, self)
+        Await TempStore.WaitFor(Function() Not AlertMessageManager.Current.AlertMessages.OfType(Of LyncSignedOutAlertMessage)().Any())
+    End Function
 End Class
 
 <Collection("AttendantPro.Application")>
@@ -81,14 +90,6 @@ Public Class StartTests
     Public Async Function SignIn_WithTeamsGroups_ListsTheJoinedTeams() As Task
         Dim client = LyncClient.GetClient(), main = TheProgram.Main, id = Guid.NewGuid().ToString("N")
         Dim user = client.Self.Contact.Uri.Substring(4), colleague = $"colleague.{id}@example.test"
-        Dim SignInAgainAsync = Async Function() As Task
-                                   Await Task.Factory.FromAsync(AddressOf client.BeginSignOut, AddressOf client.EndSignOut, Nothing)
-                                   Dim self = main.SelfContactVM
-                                   Await Task.Factory.FromAsync(Function(cb, st) client.BeginSignIn(Nothing, Nothing, Nothing, cb, st), AddressOf client.EndSignIn, Nothing)
-                                   Await TheProgram.SignedInAsync(main, self)
-                                   ' The sign-out alert goes once the Teams groups are listed.
-                                   Await TempStore.WaitFor(Function() Not AlertMessageManager.Current.AlertMessages.OfType(Of LyncSignedOutAlertMessage)().Any())
-                               End Function
         Using store As New TempStore(), kept As New KeptSettings("EnableTeamsGroups", "O365_GraphEndpoint", "O365OAuth_ClientID", "O365OAuth_RedirectURI"),
                 graph As New GraphServer.GraphTestServer()
             Environment.SetEnvironmentVariable("GRAPH_BASE_URL", graph.BaseUrl & "/v1.0")
@@ -101,7 +102,7 @@ Public Class StartTests
                 s.O365_GraphEndpoint = graph.BaseUrl & "/beta"
                 graph.AddTeam("front", "Front desk", user, colleague)
                 graph.AddTeam("sales", "Sales", colleague)
-                Await SignInAgainAsync()
+                Await TheProgram.SignOutAndInAsync() ' the Teams groups are listed before the sign-out alert goes
                 Dim team = main.ContactGroups.OfType(Of TeamsContactGroup)().Single()
                 Assert.Equal("Front desk", team.GroupName)
                 Dim members = Function() team.ContactList.ListofContactViewModels.Select(Function(c) c.Uri).OrderBy(Function(u) u).ToArray()
@@ -110,7 +111,7 @@ Public Class StartTests
 
                 graph.ClearTeams()
                 graph.AddTeam("sales", "Sales", colleague)
-                Await SignInAgainAsync()
+                Await TheProgram.SignOutAndInAsync()
                 Assert.Empty(main.ContactGroups.OfType(Of TeamsContactGroup)())
             Finally
                 Environment.SetEnvironmentVariable("GRAPH_BASE_URL", Nothing)
