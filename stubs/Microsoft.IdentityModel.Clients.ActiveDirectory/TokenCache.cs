@@ -90,19 +90,22 @@ namespace Microsoft.IdentityModel.Clients.ActiveDirectory
             AfterAccess?.Invoke(args);
         }
 
-        // An unexpired token for the resource and user (any user when none is named).
+        // A token for the resource and user (any user when none is named).
+        static bool IsFor(TokenCacheItem item, string resource, string user) =>
+            string.Equals(item.Resource, resource, StringComparison.OrdinalIgnoreCase) && (user == null || string.Equals(item.DisplayableId, user, StringComparison.OrdinalIgnoreCase));
+
+        // An unexpired token for the resource and user.
         internal TokenCacheItem Find(string resource, string user)
         {
             TokenCacheItem found = null;
-            Access(resource, user, () => found = items.FirstOrDefault(i => string.Equals(i.Resource, resource, StringComparison.OrdinalIgnoreCase)
-                && (user == null || string.Equals(i.DisplayableId, user, StringComparison.OrdinalIgnoreCase)) && i.ExpiresOn > DateTimeOffset.UtcNow));
+            Access(resource, user, () => found = items.FirstOrDefault(i => IsFor(i, resource, user) && i.ExpiresOn > DateTimeOffset.UtcNow));
             return found;
         }
 
         // Keeps a new token in place of the user's earlier one for the resource.
         internal void Store(TokenCacheItem item) => Access(item.Resource, item.DisplayableId, () =>
         {
-            items.RemoveAll(i => string.Equals(i.Resource, item.Resource, StringComparison.OrdinalIgnoreCase) && string.Equals(i.DisplayableId, item.DisplayableId, StringComparison.OrdinalIgnoreCase));
+            items.RemoveAll(i => IsFor(i, item.Resource, item.DisplayableId));
             items.Add(item);
             HasStateChanged = true;
         });

@@ -8,7 +8,7 @@ Imports TalsaRen.Model
 
 ''' <summary>
 ''' Calls as the started program has them: MainViewModel takes up the stand-in client's conversations through the handlers
-''' RegisterLyncClientEvents joined at sign-in, in a temp store. Dispose ends the calls left and
+''' RegisterLyncClientEvents joined at sign-in, in a temp store. Dispose ends the calls left (on the own and delegators' lines) and
 ''' waits until the program has taken them off its lists and its writer has finished with their records.
 ''' </summary>
 Friend NotInheritable Class Calls
@@ -76,7 +76,7 @@ Friend NotInheritable Class Calls
 
     Public Sub Dispose() Implements IDisposable.Dispose
         Try
-            For Each conv In Client.ConversationManager.Conversations
+            For Each conv In Client.ConversationManager.Conversations.Concat(Client.DelegatorClients.SelectMany(Function(d) d.ConversationManager.Conversations))
                 For Each m In conv.Modalities.Values.Where(Function(x) x.CanInvoke(ModalityAction.Disconnect))
                     m.BeginDisconnect(ModalityDisconnectReason.None, Nothing, Nothing).AsyncWaitHandle.WaitOne(5000)
                 Next
@@ -195,9 +195,6 @@ Public Class CallTests
             Assert.Same(own, main.SelectedDG)
         Finally
             RemoveHandler main.PropertyChanged, onChange
-            For Each conv In line.Conversations
-                conv.Modalities(ModalityTypes.AudioVideo).BeginDisconnect(ModalityDisconnectReason.None, Nothing, Nothing).AsyncWaitHandle.WaitOne(5000)
-            Next
             client.RemoveDelegatorClient(boss)
         End Try
     End Function
