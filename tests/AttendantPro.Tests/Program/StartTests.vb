@@ -9,6 +9,7 @@ Imports TalsaRen.Repo
 ''' </summary>
 Friend NotInheritable Class TheProgram
     Private Shared ReadOnly Started As New Lazy(Of MainViewModel)(AddressOf Start)
+    Private Shared ReadOnly ImportTimer As Reflection.FieldInfo = GetType(MainViewModel).GetField("_galDownloadTimer", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic)
 
     Public Shared ReadOnly Property Main As MainViewModel
         Get
@@ -17,34 +18,44 @@ Friend NotInheritable Class TheProgram
     End Property
 
     Private Shared Function Start() As MainViewModel
+        ' Mono can't make this list setting's empty default, which .NET reads as Nothing; the sign-in's contact import reads it.
+        AttendantPro.My.Settings.PropertyValues("Search_DbSearchFilter").PropertyValue = Nothing
         Dim app As New AttendantPro.Application With {.DataRepository = New SqliteRepository(LyncHelpers.GetFolderPath_TalsaRen())}
         ' The main window is a plain one: the program's own MainWindow is WPF's to show.
         Dim started = app.Dispatcher.Invoke(Function()
                                                 app.MainWindow = New System.Windows.Window With {.DataContext = MainViewModel.Current}
                                                 Return MainViewModel.Current
                                             End Function)
-        SignedInAsync(started, Nothing).Wait()
+        SignedInAsync(started, Nothing, Nothing).Wait()
         Return started
     End Function
 
     ''' <summary>
     ''' Waits for RefreshApp(SignedIn) to end. Its one await is the new self contact's initialization, whose continuation runs
     ''' the rest on the UI thread in one go: once SelfContactVM is new, a turn of the dispatcher finds it finished. Then waits
-    ''' for the Exchange connection it began, which saves the personal contact folders it finds to the settings.
+    ''' for the Exchange connection it began, which saves the personal contact folders it finds to the settings, and for the
+    ''' contact import it began, which saves the address book's download time when one is due and ends by setting a new timer
+    ''' for the next download (previousImport: ContactImport before the sign-in). Mono leaves the settings file empty for good
+    ''' when two threads save the settings at once, so a test goes on only then.
     ''' </summary>
-    Public Shared Async Function SignedInAsync(main As MainViewModel, previousSelf As ContactViewModel) As Task
+    Public Shared Async Function SignedInAsync(main As MainViewModel, previousSelf As ContactViewModel, previousImport As Object) As Task
         Await TempStore.WaitFor(Function() main.SelfContactVM IsNot Nothing AndAlso main.SelfContactVM IsNot previousSelf)
         System.Windows.Application.Current.Dispatcher.Invoke(Sub()
                                                              End Sub)
         Await EWSManager.Current.Initialization
+        Await TempStore.WaitFor(Function() ContactImport(main) IsNot previousImport)
+    End Function
+
+    Public Shared Function ContactImport(main As MainViewModel) As Object
+        Return ImportTimer.GetValue(main)
     End Function
 
     ''' <summary>The user signs out of the Lync client and in again; waits for the sign-in run to its end, where the sign-out alert goes.</summary>
     Public Shared Async Function SignOutAndInAsync() As Task
-        Dim client = LyncClient.GetClient(), self = Main.SelfContactVM
+        Dim client = LyncClient.GetClient(), self = Main.SelfContactVM, import = ContactImport(Main)
         Await Task.Factory.FromAsync(AddressOf client.BeginSignOut, AddressOf client.EndSignOut, Nothing)
         Await Task.Factory.FromAsync(Function(cb, st) client.BeginSignIn(Nothing, Nothing, Nothing, cb, st), AddressOf client.EndSignIn, Nothing)
-        Await SignedInAsync(Main, self)
+        Await SignedInAsync(Main, self, import)
         Await TempStore.WaitFor(Function() Not AlertMessageManager.Current.AlertMessages.OfType(Of LyncSignedOutAlertMessage)().Any())
     End Function
 End Class
@@ -57,7 +68,7 @@ Public Class StartTests
     Public Async Function SignInAndOut_SetUpAndClearTheProgram() As Task
         Dim client = LyncClient.GetClient()
         Using store As New TempStore(), kept As New KeptSettings("FocusOnIncomingCall")
-            Dim main = store.Main, self = main.SelfContactVM
+            Dim main = store.Main, self = main.SelfContactVM, import = TheProgram.ContactImport(main)
             Dim signedOutAlert = Function() AlertMessageManager.Current.AlertMessages.OfType(Of LyncSignedOutAlertMessage)().Any()
             Await store.Repo.AddRangeOfCallRecordsAsync({New TalsaRen.Model.CallDetailRecord With {.CallIdentification = "stored", .CalleeUri = "sip:stored@example.test",
                                                                                                   .CallDirection = "OUT", .StartDateTime = Date.Now, .WrittenToLocalCsv = True, .WrittenToNetworkCsv = True}})
@@ -67,7 +78,7 @@ Public Class StartTests
             Assert.True(signedOutAlert())
 
             Await Task.Factory.FromAsync(Function(cb, st) client.BeginSignIn(Nothing, Nothing, Nothing, cb, st), AddressOf client.EndSignIn, Nothing)
-            Await TheProgram.SignedInAsync(main, self)
+            Await TheProgram.SignedInAsync(main, self, import)
             Assert.Equal(client.Self.Contact.Uri, main.SelfContactVM.Uri)
             Assert.False(main.AuthKeyVM_AttendantPro.Registered)
             Assert.Equal(client.ContactManager.Groups, main.ContactGroups.OfType(Of LyncContactGroup)().Select(Function(g) g.Group))
