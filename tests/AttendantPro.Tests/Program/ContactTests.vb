@@ -14,7 +14,7 @@ Friend NotInheritable Class KeptSettings
     End Sub
 
     ''' <summary>Mono cannot make a list setting's empty default (.NET reads it as Nothing).</summary>
-    Private Shared Function Read(name As String) As Object
+    Friend Shared Function Read(name As String) As Object
         Try
             Return AttendantPro.My.Settings(name)
         Catch ex As MissingMethodException

@@ -19,7 +19,18 @@ Friend NotInheritable Class TheProgram
 
     Private Shared Function Start() As MainViewModel
         ' Mono can't make this list setting's empty default, which .NET reads as Nothing; the sign-in's contact import reads it.
+        KeptSettings.Read("Search_DbSearchFilter")
         AttendantPro.My.Settings.PropertyValues("Search_DbSearchFilter").PropertyValue = Nothing
+        ' Mono leaves the settings file empty for good when two threads save at once (the program's UI thread and a test's), so
+        ' each save is made again under one lock.
+        Dim saving As New Object()
+        AddHandler AttendantPro.My.Settings.SettingsSaving, Sub(o, e)
+                                                                If Threading.Monitor.IsEntered(saving) Then Return
+                                                                e.Cancel = True
+                                                                SyncLock saving
+                                                                    AttendantPro.My.Settings.Save()
+                                                                End SyncLock
+                                                            End Sub
         Dim app As New AttendantPro.Application With {.DataRepository = New SqliteRepository(LyncHelpers.GetFolderPath_TalsaRen())}
         ' The main window is a plain one: the program's own MainWindow is WPF's to show.
         Dim started = app.Dispatcher.Invoke(Function()
@@ -35,8 +46,7 @@ Friend NotInheritable Class TheProgram
     ''' the rest on the UI thread in one go: once SelfContactVM is new, a turn of the dispatcher finds it finished. Then waits
     ''' for the Exchange connection it began, which saves the personal contact folders it finds to the settings, and for the
     ''' contact import it began, which saves the address book's download time when one is due and ends by setting a new timer
-    ''' for the next download (previousImport: ContactImport before the sign-in). Mono leaves the settings file empty for good
-    ''' when two threads save the settings at once, so a test goes on only then.
+    ''' for the next download (previousImport: ContactImport before the sign-in).
     ''' </summary>
     Public Shared Async Function SignedInAsync(main As MainViewModel, previousSelf As ContactViewModel, previousImport As Object) As Task
         Await TempStore.WaitFor(Function() main.SelfContactVM IsNot Nothing AndAlso main.SelfContactVM IsNot previousSelf)
