@@ -188,7 +188,6 @@ Public Class CallTests
                 Await TempStore.WaitFor(Function() Not calls.Listed.Any())
                 Dim ringing = line.AddIncomingConversation("sip:caller@example.test")
                 Assert.Contains(main.IncomingCalls, Function(c) c.LyncConversation Is ringing)
-                ringing.Modalities(ModalityTypes.AudioVideo).EndDisconnect(ringing.Modalities(ModalityTypes.AudioVideo).BeginDisconnect(ModalityDisconnectReason.None, Nothing, Nothing))
             End Using
             client.RemoveDelegatorClient(boss)
             Await TempStore.WaitFor(Function() notified.Length = 0)

@@ -77,8 +77,8 @@ Public Class StartTests
     <Fact>
     Public Async Function SignInAndOut_SetUpAndClearTheProgram() As Task
         Dim client = LyncClient.GetClient()
-        Using store As New TempStore(), kept As New KeptSettings("FocusOnIncomingCall")
-            Dim main = store.Main, self = main.SelfContactVM, import = TheProgram.ContactImport(main)
+        Using calls As New Calls()
+            Dim store = calls.Store, main = store.Main, self = main.SelfContactVM, import = TheProgram.ContactImport(main)
             Dim signedOutAlert = Function() AlertMessageManager.Current.AlertMessages.OfType(Of LyncSignedOutAlertMessage)().Any()
             Await store.Repo.AddRangeOfCallRecordsAsync({New TalsaRen.Model.CallDetailRecord With {.CallIdentification = "stored", .CalleeUri = "sip:stored@example.test",
                                                                                                   .CallDirection = "OUT", .StartDateTime = Date.Now, .WrittenToLocalCsv = True, .WrittenToNetworkCsv = True}})
@@ -94,14 +94,8 @@ Public Class StartTests
             Assert.Equal(client.ContactManager.Groups, main.ContactGroups.OfType(Of LyncContactGroup)().Select(Function(g) g.Group))
             Assert.False(signedOutAlert())
             Await TempStore.WaitFor(Function() main.ConversationHistoryList.Any(Function(h) h.CallDetail.CallIdentification = "stored"))
-            AttendantPro.My.Settings.FocusOnIncomingCall = False ' bringing the window to the front is Win32's
             Dim ringing = client.ConversationManager.AddIncomingConversation("sip:caller@example.test")
-            Try
-                Assert.Contains(main.IncomingCalls, Function(c) c.LyncConversation Is ringing)
-            Finally
-                ringing.Modalities(Conversation.ModalityTypes.AudioVideo).EndDisconnect(
-                    ringing.Modalities(Conversation.ModalityTypes.AudioVideo).BeginDisconnect(Conversation.ModalityDisconnectReason.None, Nothing, Nothing))
-            End Try
+            Assert.Contains(main.IncomingCalls, Function(c) c.LyncConversation Is ringing)
         End Using
     End Function
 
