@@ -198,12 +198,15 @@ namespace RGSClient.WebTicketAuthLib
                                 // Copying the event to a local first keeps it from becoming null
                                 // between the check and the call if a handler unsubscribes.
                                 // BeginInvoke runs handlers asynchronously, so telemetry never
-                                // blocks or fails the request; it only works when exactly one
-                                // handler is attached.
+                                // blocks or fails the request; each attached handler is started
+                                // on its own.
                                 var notification = OnGetWebTicketAttempt;
                                 if (notification != null)
                                 {
-                                    notification.BeginInvoke(null, null);
+                                    foreach (GetWebTicketAttemptNotification handler in notification.GetInvocationList())
+                                    {
+                                        handler.BeginInvoke(null, null);
+                                    }
                                 }
                                 response = wsClient.IssueToken(result);
                                 XmlReader reader = response.GetReaderAtBodyContents();
@@ -224,7 +227,10 @@ namespace RGSClient.WebTicketAuthLib
                                 var on2 = OnGetWebTicketSuccess;
                                 if (on2 != null)
                                 {
-                                    on2.BeginInvoke(on.ElapsedMilliseconds, null, null);
+                                    foreach (GetWebTicketSuccessNotification handler in on2.GetInvocationList())
+                                    {
+                                        handler.BeginInvoke(on.ElapsedMilliseconds, null, null);
+                                    }
                                 }
                             }
                             catch (Exception ex)
@@ -232,7 +238,10 @@ namespace RGSClient.WebTicketAuthLib
                                 var failed = OnGetWebTicketFailed;
                                 if (failed != null)
                                 {
-                                    failed.BeginInvoke(ex, null, null);
+                                    foreach (GetWebTicketFailedNotification handler in failed.GetInvocationList())
+                                    {
+                                        handler.BeginInvoke(ex, null, null);
+                                    }
                                 }
                                 // Every failure, including a fault from the service, reaches the
                                 // caller as a WebTicketException holding the original exception as
@@ -448,9 +457,10 @@ namespace RGSClient.WebTicketAuthLib
         protected WebTicketClientCredentials(WebTicketClientCredentials other)
             : base(other)
         {
-            // The copy constructor does not copy the token, so a clone made through CloneCore
-            // holds a null token.
+            // The copy constructor copies the token, so a clone made through CloneCore holds the
+            // same ticket.
             this.SupportInteractive = false;
+            this.token = other.token;
         }
 
         /// <summary>

@@ -116,9 +116,12 @@ namespace PartsTests.RGSClient
             var provider = new WebTicketAuthProvider(ClosedUrl("/WebTicket/WebTicketService.svc"), new NetworkCredential("user", "secret", "contoso"));
             var failed = new ManualResetEventSlim();
             Exception reported = null;
+            var alsoFailed = new ManualResetEventSlim();
             provider.OnGetWebTicketFailed += ex => { reported = ex; failed.Set(); };
+            provider.OnGetWebTicketFailed += ex => alsoFailed.Set();
             Assert.Throws<WebTicketException>(() => provider.GetWebTicketStr());
             Assert.True(failed.Wait(TimeSpan.FromSeconds(10)));
+            Assert.True(alsoFailed.Wait(TimeSpan.FromSeconds(10)));
             Assert.NotNull(reported);
             Assert.True(provider.NeedNewWebTicket());
         }
