@@ -119,21 +119,21 @@ namespace RGSClient.WebTicketAuthLib
             // Assumes the first endorsing supporting token is the secure-conversation parameters
             // produced by the federation binding; the cast throws if the binding layout differs,
             // and the exception is wrapped by the caller.
-            var secureConversationBinERbinding = (SecureConversationSecurityTokenParameters)transportSecurityElement.EndpointSupportingTokenParameters.Endorsing[0];
+            var secureConversationParameters = (SecureConversationSecurityTokenParameters)transportSecurityElement.EndpointSupportingTokenParameters.Endorsing[0];
 
             //For a bearer token, on the client side, on the SecureConversationBinding, remove the wsu:timestamp.
             if (!needProofToken)
             {
                 // The timestamp is removed only for the bearer case, as the comment above says;
                 // the proof-token path keeps it.
-                secureConversationBinERbinding.BootstrapSecurityBindingElement.IncludeTimestamp = false;
+                secureConversationParameters.BootstrapSecurityBindingElement.IncludeTimestamp = false;
             }
 
             int secureConversationBindingIndex = customBinding.Elements.IndexOf(transportSecurityElement);
             // Replaces the transport security element with the secure-conversation bootstrap
             // element, so the issued ticket is sent directly with each message instead of being
             // used to open a secure-conversation session first.
-            customBinding.Elements[secureConversationBindingIndex] = secureConversationBinERbinding.BootstrapSecurityBindingElement;
+            customBinding.Elements[secureConversationBindingIndex] = secureConversationParameters.BootstrapSecurityBindingElement;
 
             var encodingElement = customBinding.Elements.Find<MessageEncodingBindingElement>();
 
@@ -179,22 +179,22 @@ namespace RGSClient.WebTicketAuthLib
 
                             // A new GUID gives every request its own context, so responses to
                             // separate attempts cannot be confused.
-                            Guid uri = Guid.NewGuid();
-                            RequestSecurityToken rst = new RequestSecurityToken(uri.ToString(),
+                            Guid requestContext = Guid.NewGuid();
+                            RequestSecurityToken rst = new RequestSecurityToken(requestContext.ToString(),
                                 "http://docs.oasis-open.org/wss/oasis-wss-saml-token-profile-1.1#SAMLV1.1",
                                 "http://schemas.xmlsoap.org/ws/2005/02/trust/Issue",
                                 "http://docs.oasis-open.org/ws-sx/ws-trust/200512/SymmetricKey", null, entropy,
                                 new EndpointAddress(toUrl), true);
 
-                            Message result = Message.CreateMessage(messageVersion,
+                            Message request = Message.CreateMessage(messageVersion,
                                 "http://docs.oasis-open.org/ws-sx/ws-trust/200512/RST/Issue", rst);
 
                             Message response = null;
 
                             try
                             {
-                                var on = new Stopwatch();
-                                on.Start();
+                                var stopwatch = new Stopwatch();
+                                stopwatch.Start();
                                 // Copying the event to a local first keeps it from becoming null
                                 // between the check and the call if a handler unsubscribes.
                                 // BeginInvoke runs handlers asynchronously, so telemetry never
@@ -208,7 +208,7 @@ namespace RGSClient.WebTicketAuthLib
                                         handler.BeginInvoke(null, null);
                                     }
                                 }
-                                response = wsClient.IssueToken(result);
+                                response = wsClient.IssueToken(request);
                                 XmlReader reader = response.GetReaderAtBodyContents();
                                 // The body is read out as a string and parsed again, so the
                                 // response reader is no longer needed and the response can be
@@ -224,12 +224,12 @@ namespace RGSClient.WebTicketAuthLib
                                 // failure the old value stays in place and the exception goes to
                                 // the caller.
                                 webTicket = rstr.RequestedSecurityToken;
-                                var on2 = OnGetWebTicketSuccess;
-                                if (on2 != null)
+                                var succeeded = OnGetWebTicketSuccess;
+                                if (succeeded != null)
                                 {
-                                    foreach (GetWebTicketSuccessNotification handler in on2.GetInvocationList())
+                                    foreach (GetWebTicketSuccessNotification handler in succeeded.GetInvocationList())
                                     {
-                                        handler.BeginInvoke(on.ElapsedMilliseconds, null, null);
+                                        handler.BeginInvoke(stopwatch.ElapsedMilliseconds, null, null);
                                     }
                                 }
                             }
@@ -250,9 +250,9 @@ namespace RGSClient.WebTicketAuthLib
                             }
                             finally
                             {
-                                if (result != null)
+                                if (request != null)
                                 {
-                                    result.Close();
+                                    request.Close();
                                 }
                                 if (response != null)
                                 {
