@@ -53,20 +53,20 @@ Partial Public NotInheritable Class MainViewModel
 
         Dim matches As MatchCollection = Nothing
         Dim lBtns As List(Of ConfigurableContactLayoutButtonTypes)
-        Dim Solo As Boolean
+        Dim changed As Boolean
 
         ' With the setting unset, matches stays Nothing and the parsed list below is Nothing, not
         ' empty.
         If My.Settings.ConfigurableContactLayout_ButtonList IsNot Nothing Then
             ' The alternation of enum names means only known button names in braces match.
             ' Something like {Foo} is ignored.
-            Dim lone As String = String.Join("|", [Enum].GetNames(GetType(ConfigurableContactLayoutButtonTypes)))
+            Dim buttonNames As String = String.Join("|", [Enum].GetNames(GetType(ConfigurableContactLayoutButtonTypes)))
             ' Keeps the pattern valid if the enum has no names. Words that do not parse are then
             ' dropped at the TryParse step.
-            If String.IsNullOrWhiteSpace(lone) Then lone = "\w+"
+            If String.IsNullOrWhiteSpace(buttonNames) Then buttonNames = "\w+"
             'search for {Name} {PhoneNumber} {Department} {Title} {Company}
             matches = Regex.Matches(My.Settings.ConfigurableContactLayout_ButtonList,
-                                    $"\{{(?<prop>{lone})\}}")
+                                    $"\{{(?<prop>{buttonNames})\}}")
         End If
 
         ' Nothing > 0 is not True, so both a missing setting and no matches lead to a Nothing
@@ -85,21 +85,21 @@ Partial Public NotInheritable Class MainViewModel
 
 
         'set changed flag accordingly 
-        Solo = (lBtns IsNot Nothing OrElse ConfigurableContactLayoutButtonListTemplate IsNot Nothing)
+        changed = (lBtns IsNot Nothing OrElse ConfigurableContactLayoutButtonListTemplate IsNot Nothing)
 
         'check if an existing button list is different than the template 
         'if not - change. If the same - don't change
         If lBtns IsNot Nothing AndAlso ConfigurableContactLayoutButtonListTemplate IsNot Nothing Then
             ' The comparison is order-sensitive. Example: {Name}{Title} against a template of
             ' Title, Name counts as a change.
-            Solo = (Not lBtns.SequenceEqual(ConfigurableContactLayoutButtonListTemplate))
+            changed = (Not lBtns.SequenceEqual(ConfigurableContactLayoutButtonListTemplate))
         End If
 
 
-        If Solo Then _ConfigurableContactLayoutButtonListTemplate = lBtns
+        If changed Then _ConfigurableContactLayoutButtonListTemplate = lBtns
         ' Returns True only when the template was replaced. When both the list and the template
         ' are Nothing, it returns False.
-        Return Solo
+        Return changed
 
     End Function
     Private Sub ConfigureCustomContactLayoutTemplate(parsestring As String, cclt As ConfigurableContactLayoutTextLineTemplate)

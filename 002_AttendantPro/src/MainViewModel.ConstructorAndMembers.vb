@@ -41,9 +41,9 @@ Partial Public NotInheritable Class MainViewModel
         AddHandler _delegatorclientlist.CollectionChanged, Sub() RaisePropertyChanged(NameOf(DelegatorClientList_String))
         ConversationHistoryList = New ObservableCollection(Of ConversationHistoryViewModel)
         ' Lync events and the loaders change these lists off the UI thread.
-        BindingOperations.EnableCollectionSynchronization(IncomingCalls, _incoming2Lock)
+        BindingOperations.EnableCollectionSynchronization(IncomingCalls, _incomingCallsLock)
         BindingOperations.EnableCollectionSynchronization(CurrentCalls, _currentCallsLock)
-        BindingOperations.EnableCollectionSynchronization(HoldingCalls, _holding2Lock)
+        BindingOperations.EnableCollectionSynchronization(HoldingCalls, _holdingCallsLock)
         BindingOperations.EnableCollectionSynchronization(_contactgroups, _contactgroupslock)
         BindingOperations.EnableCollectionSynchronization(_delegatorclientlist, _delegatorclientlistlock)
         BindingOperations.EnableCollectionSynchronization(ConversationHistoryList, _conversationHistoryLock)

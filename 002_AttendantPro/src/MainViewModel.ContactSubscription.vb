@@ -33,26 +33,26 @@ Partial Public NotInheritable Class MainViewModel
 
                 Me.logger.Trace("RefreshContactSubscription: Enter AFter semaphore")
 
-                Dim xlist As New List(Of Tasks.Task(Of Microsoft.Lync.Model.Contact))
+                Dim contactTasks As New List(Of Tasks.Task(Of Microsoft.Lync.Model.Contact))
 
                 Dim lcontactlist As IEnumerable(Of ContactViewModel)
                 lcontactlist = SelectedGroup?.ContactListNoRefresh?.ListofContactViewModels
                 If lcontactlist IsNot Nothing AndAlso lcontactlist.Count > 0 Then
                     Me.logger.Trace("  RefreshContactSubscription: ContactGroupListCount: {0}", lcontactlist?.Count)
-                    xlist.AddRange(lcontactlist.Select(Function(c) c.LyncContactInitialization))
+                    contactTasks.AddRange(lcontactlist.Select(Function(c) c.LyncContactInitialization))
                 End If
                 lcontactlist = ContactSearchListV2?.ListofContactViewModels
                 If lcontactlist IsNot Nothing AndAlso lcontactlist.Count > 0 Then
 
                     Me.logger.Trace("  RefreshContactSubscription: ContactSearchListCount: {0}", lcontactlist?.Count)
-                    xlist.AddRange(lcontactlist.Select(Function(c) c.LyncContactInitialization))
+                    contactTasks.AddRange(lcontactlist.Select(Function(c) c.LyncContactInitialization))
                 End If
 
                 lcontactlist = SelectedContact_Global?.RelatedPeopleList
                 If lcontactlist IsNot Nothing AndAlso lcontactlist.Count > 0 Then
 
                     Me.logger.Trace("  RefreshContactSubscription: SelectedContactGlobal.RelatedPeopleListCount: {0}", lcontactlist.Count)
-                    xlist.AddRange(lcontactlist.Select(Function(c) c.LyncContactInitialization))
+                    contactTasks.AddRange(lcontactlist.Select(Function(c) c.LyncContactInitialization))
 
                 End If
 
@@ -60,7 +60,7 @@ Partial Public NotInheritable Class MainViewModel
                 If lcontactlist IsNot Nothing AndAlso lcontactlist.Count > 0 Then
 
                     Me.logger.Trace("  RefreshContactSubscription: TransferAdviserListCount: {0}", lcontactlist?.Count)
-                    xlist.AddRange(lcontactlist.Select(Function(c) c.LyncContactInitialization))
+                    contactTasks.AddRange(lcontactlist.Select(Function(c) c.LyncContactInitialization))
 
                 End If
 
@@ -74,7 +74,7 @@ Partial Public NotInheritable Class MainViewModel
                     If assistantRetrievalTaskTemp?.Result?.Count > 0 Then
 
                         Me.logger.Trace("  RefreshContactSubscription: SelectedContactGlobal.AssistantCount: {0}", assistantRetrievalTaskTemp?.Result?.Count)
-                        xlist.AddRange(assistantRetrievalTaskTemp?.Result.Select(Function(c) c.LyncContactInitialization))
+                        contactTasks.AddRange(assistantRetrievalTaskTemp?.Result.Select(Function(c) c.LyncContactInitialization))
 
                     End If
                 End If
@@ -89,13 +89,13 @@ Partial Public NotInheritable Class MainViewModel
 
                     Me.logger.Trace("  RefreshContactSubscription: ListofCRMContactsCount: {0}", CRMList.Count)
 
-                    xlist.AddRange(CRMList.Select(Function(c) c.LyncContact).Where(Function(c) c IsNot Nothing).Select(Function(c) c.LyncContactInitialization))
+                    contactTasks.AddRange(CRMList.Select(Function(c) c.LyncContact).Where(Function(c) c IsNot Nothing).Select(Function(c) c.LyncContactInitialization))
                 End If
 
                 ' Any contact whose initialization faults throws here, before the subscription is
                 ' touched, so the previous subscription stays in place and only the error is
                 ' logged.
-                Dim Contactlist = Await Task.WhenAll(xlist)
+                Dim Contactlist = Await Task.WhenAll(contactTasks)
 
                 Me.logger.Debug("  RefreshContactSubscription: ListOfDisplayedContacts count: {0}", Contactlist.Count)
 
@@ -115,8 +115,8 @@ Partial Public NotInheritable Class MainViewModel
                     _contactsubscription.Unsubscribe()
                     Me.logger.Debug("  RefreshContactSubscription: ContactSubCount({0})  Remove all Contacts to subscription", _contactsubscription.Contacts.Count)
                     Dim c2 = _contactsubscription.Contacts
-                    For Each c3 As Contact In c2
-                        _contactsubscription.RemoveContact(c3)
+                    For Each subscribedContact As Contact In c2
+                        _contactsubscription.RemoveContact(subscribedContact)
                     Next
 
                     Me.logger.Debug("  RefreshContactSubscription: ContactSubCount({0})  Add Contacts to subscription", _contactsubscription.Contacts.Count)

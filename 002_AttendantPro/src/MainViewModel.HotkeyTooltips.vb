@@ -162,11 +162,11 @@ Partial Public NotInheritable Class MainViewModel
 #Region "ATWork Methods"
 
     Friend Async Function GetContactAsList(searchterm As String) As Task(Of List(Of ContactViewModel))
-        Dim x As ContactViewModel = Await GetContact(searchterm)
+        Dim contact As ContactViewModel = Await GetContact(searchterm)
         ' Callers get Nothing rather than an empty list when no contact is found, so they must
         ' check for Nothing.
-        If x Is Nothing Then Return Nothing
-        Dim y As New List(Of ContactViewModel) From {x}
+        If contact Is Nothing Then Return Nothing
+        Dim y As New List(Of ContactViewModel) From {contact}
         Return y
 
     End Function

@@ -270,8 +270,8 @@ Partial Public NotInheritable Class MainViewModel
             ' digit as the action, so the last leading digit is always the action: "3" gives no
             ' call and action 3, "12" gives call 1 and action 2, "21 thanks" gives call 2, action
             ' 1 and remaining text "thanks".
-            Dim nstring = New Regex("^(?<call>\d+)?(?<action>\d)")
-            Dim match = nstring.Match(messageText)
+            Dim prefixPattern = New Regex("^(?<call>\d+)?(?<action>\d)")
+            Dim match = prefixPattern.Match(messageText)
             Dim replacedstring = Regex.Replace(messageText, "^(?<call>\d+)?(?<action>\d)", String.Empty).Trim
             lstrAction = match.Groups?("action")?.Value
             Dim strCallNumber = match.Groups?("call")?.Value
@@ -346,11 +346,11 @@ Partial Public NotInheritable Class MainViewModel
                     Win32Interop.ShowWindow(lwindow.Handle, 1)
                 End If
             Else 'the lync ui is hidden. That's why the windowhandle of the conversation is zero. 
-                Dim lfindwindow2 = New FindWindow(IntPtr.Zero, 0, New Regex("LyncTabFrameHostWindowClass"), Nothing)
+                Dim frameHostWindows = New FindWindow(IntPtr.Zero, 0, New Regex("LyncTabFrameHostWindowClass"), Nothing)
                 ' The fallback acts only when exactly one frame host window exists, so it cannot
                 ' restore the wrong one.
-                If lfindwindow2.Handles.Count = 1 Then
-                    Dim lwindow2 = New EnumWindowsHelper.EnumWindowsItem(CType(lfindwindow2.Handles(0), IntPtr))
+                If frameHostWindows.Handles.Count = 1 Then
+                    Dim lwindow2 = New EnumWindowsHelper.EnumWindowsItem(CType(frameHostWindows.Handles(0), IntPtr))
                     If lwindow2?.Visible AndAlso lwindow2?.Iconic Then
                         Win32Interop.ShowWindow(lwindow2.Handle, 1)
                     End If

@@ -8,20 +8,20 @@ Partial Public Class MainViewModel
         ' The contact must finish initializing before its Uri or call abilities are used.
         Await targetContact.Initialization
 
-        Dim IndividualState = Me(consultstate.OtherThanConsult)
-        If IndividualState IsNot Nothing Then
+        Dim conv = Me(consultstate.OtherThanConsult)
+        If conv IsNot Nothing Then
             ' While the other call is in a park state, choosing a contact parks it there instead
             ' of calling, and the method stops even when parking cannot run now.
-            If IndividualState.ConversationTransferState = ConversationTransferStateEnum.ParkForIndividual OrElse
-                IndividualState.ConversationTransferState = ConversationTransferStateEnum.ParkFor Then
+            If conv.ConversationTransferState = ConversationTransferStateEnum.ParkForIndividual OrElse
+                conv.ConversationTransferState = ConversationTransferStateEnum.ParkFor Then
 
-                If IndividualState.Park.CanExecute(Nothing) Then
+                If conv.Park.CanExecute(Nothing) Then
                     Dim uris As New List(Of String)
                     uris.Add(targetContact.Uri)
 
                     Dim upris = uris
 
-                    IndividualState.ParkCall(upris)
+                    conv.ParkCall(upris)
                 End If
                 Exit Sub
             End If

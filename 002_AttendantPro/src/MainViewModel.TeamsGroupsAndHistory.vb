@@ -52,8 +52,8 @@ Partial Public NotInheritable Class MainViewModel
                                                            ' one batch at the end.
                                                            _contactgroups.Add(tcg)
                                                        Next
-                                                   Catch ex2 As Exception
-                                                       logger.Error(ex2, "Error getting Teams groups")
+                                                   Catch ex As Exception
+                                                       logger.Error(ex, "Error getting Teams groups")
                                                    End Try
                                                End Function)
     End Function

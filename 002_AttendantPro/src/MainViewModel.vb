@@ -47,9 +47,9 @@ Partial Public NotInheritable Class MainViewModel
     Private Shared _contactgroupslock As New Object
 
     Private Shared _delegatorclientlistlock As New Object
-    Private Shared _incoming2Lock As New Object
+    Private Shared _incomingCallsLock As New Object
     Private Shared _currentCallsLock As New Object
-    Private Shared _holding2Lock As New Object
+    Private Shared _holdingCallsLock As New Object
     Private Shared _conversationHistoryLock As New Object
 
     Private Shared _contactDetailsLock As New Object
