@@ -29,7 +29,7 @@ Partial Public NotInheritable Class MainViewModel
     Private Function AddExternalContactsToSearchList(filteredlistofcontacts As IEnumerable(Of ContactExternal)) As Task
 
         ' Runs on the thread pool. The caller gets the task and decides whether to await it.
-        Dim returntask = Task.Run(Async Function()
+        Return Task.Run(Async Function()
 
                                       'set critical error reporting limit
                                       If FabricLoadRecords.Count > 0 AndAlso filteredlistofcontacts.Count > 0 AndAlso
@@ -42,7 +42,6 @@ Partial Public NotInheritable Class MainViewModel
                                       End If
 
                                   End Function)
-        Return returntask
     End Function
 #End Region
 

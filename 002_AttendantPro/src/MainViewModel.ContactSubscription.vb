@@ -114,8 +114,7 @@ Partial Public NotInheritable Class MainViewModel
                     ' set, so contacts no longer displayed stop receiving updates.
                     _contactsubscription.Unsubscribe()
                     Me.logger.Debug("  RefreshContactSubscription: ContactSubCount({0})  Remove all Contacts to subscription", _contactsubscription.Contacts.Count)
-                    Dim c2 = _contactsubscription.Contacts
-                    For Each subscribedContact As Contact In c2
+                    For Each subscribedContact As Contact In _contactsubscription.Contacts
                         _contactsubscription.RemoveContact(subscribedContact)
                     Next
 

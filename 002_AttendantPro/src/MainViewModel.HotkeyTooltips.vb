@@ -166,8 +166,7 @@ Partial Public NotInheritable Class MainViewModel
         ' Callers get Nothing rather than an empty list when no contact is found, so they must
         ' check for Nothing.
         If contact Is Nothing Then Return Nothing
-        Dim y As New List(Of ContactViewModel) From {contact}
-        Return y
+        Return New List(Of ContactViewModel) From {contact}
 
     End Function
 

@@ -350,7 +350,7 @@ Partial Public NotInheritable Class MainViewModel
                 ' The fallback acts only when exactly one frame host window exists, so it cannot
                 ' restore the wrong one.
                 If frameHostWindows.Handles.Count = 1 Then
-                    Dim lwindow2 = New EnumWindowsHelper.EnumWindowsItem(CType(frameHostWindows.Handles(0), IntPtr))
+                    Dim lwindow2 = New EnumWindowsHelper.EnumWindowsItem(frameHostWindows.Handles(0))
                     If lwindow2?.Visible AndAlso lwindow2?.Iconic Then
                         Win32Interop.ShowWindow(lwindow2.Handle, 1)
                     End If

@@ -19,9 +19,7 @@ Partial Public Class MainViewModel
                     Dim uris As New List(Of String)
                     uris.Add(targetContact.Uri)
 
-                    Dim upris = uris
-
-                    conv.ParkCall(upris)
+                    conv.ParkCall(uris)
                 End If
                 Exit Sub
             End If

@@ -627,9 +627,8 @@ Partial Public NotInheritable Class MainViewModel
         RemoveHandler client.DelegatorClientRemoved, AddressOf Client_DelegatorClientRemoved
 
         For Each dc As Microsoft.Lync.Model.DelegatorClient In client.DelegatorClients
-            Dim c = CType(dc, Microsoft.Lync.Model.Client)
-            RemoveHandler c.ConversationManager.ConversationAdded, AddressOf ConversationManager_ConversationAdded
-            RemoveHandler c.ConversationManager.ConversationRemoved, AddressOf ConversationManager_ConversationRemoved
+            RemoveHandler dc.ConversationManager.ConversationAdded, AddressOf ConversationManager_ConversationAdded
+            RemoveHandler dc.ConversationManager.ConversationRemoved, AddressOf ConversationManager_ConversationRemoved
         Next
         _delegatorclientlist.Clear()
 
