@@ -27,9 +27,9 @@ Partial Public NotInheritable Class MainViewModel
             If Not bTimeToDownloadGAL Then
                 logger.Trace($"ImportEWSGalContacts: starting timer to ImportEWSGalContactsAndSyncDb in {My.Settings.EWSDownloadIntervalInHours} hours.")
                 _galDownloadTimer?.Dispose()
-                ' A period of -1 ms makes the timer fire once. The previous timer is disposed
+                ' An infinite period makes the timer fire once. The previous timer is disposed
                 ' first, so only one scheduled download is pending.
-                _galDownloadTimer = New Timer(AddressOf StartEWSGalContactImportAndSyncThreadsCallback, Nothing, TimeSpan.FromHours(My.Settings.EWSDownloadIntervalInHours), TimeSpan.FromMilliseconds(-1))
+                _galDownloadTimer = New Timer(AddressOf StartEWSGalContactImportAndSyncThreadsCallback, Nothing, TimeSpan.FromHours(My.Settings.EWSDownloadIntervalInHours), Timeout.InfiniteTimeSpan)
                 ' Skipping the download is reported as success with a Nothing list.
                 Return Tuple.Create(ContactsToSave, Not FailedToDownloadAllGAL)
             End If
@@ -173,7 +173,7 @@ Partial Public NotInheritable Class MainViewModel
             _galDownloadTimer?.Dispose()
             ' The next download is scheduled whether or not the address list download fully
             ' succeeded.
-            _galDownloadTimer = New Timer(AddressOf StartEWSGalContactImportAndSyncThreadsCallback, Nothing, TimeSpan.FromHours(My.Settings.EWSDownloadIntervalInHours), TimeSpan.FromMilliseconds(-1))
+            _galDownloadTimer = New Timer(AddressOf StartEWSGalContactImportAndSyncThreadsCallback, Nothing, TimeSpan.FromHours(My.Settings.EWSDownloadIntervalInHours), Timeout.InfiniteTimeSpan)
 
         Catch ex As Exception
             ' If an exception reaches here, the timer above may not have been restarted. The

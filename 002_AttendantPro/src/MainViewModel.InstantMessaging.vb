@@ -341,9 +341,9 @@ Partial Public NotInheritable Class MainViewModel
             Dim lwindow = New EnumWindowsHelper.EnumWindowsItem(cwhandle)
             If lwindow?.Visible Then
                 If lwindow.Iconic Then
-                    ' Show command 1 restores the minimized window to normal size; a visible
+                    ' ShowNormal restores the minimized window to normal size; a visible
                     ' window that is not minimized is left as it is.
-                    Win32Interop.ShowWindow(lwindow.Handle, 1)
+                    Win32Interop.ShowWindow(lwindow.Handle, Win32Interop.ShowWindowEnum.ShowNormal)
                 End If
             Else 'the lync ui is hidden. That's why the windowhandle of the conversation is zero. 
                 Dim frameHostWindows = New FindWindow(IntPtr.Zero, 0, New Regex("LyncTabFrameHostWindowClass"), Nothing)
@@ -352,7 +352,7 @@ Partial Public NotInheritable Class MainViewModel
                 If frameHostWindows.Handles.Count = 1 Then
                     Dim lwindow2 = New EnumWindowsHelper.EnumWindowsItem(frameHostWindows.Handles(0))
                     If lwindow2?.Visible AndAlso lwindow2?.Iconic Then
-                        Win32Interop.ShowWindow(lwindow2.Handle, 1)
+                        Win32Interop.ShowWindow(lwindow2.Handle, Win32Interop.ShowWindowEnum.ShowNormal)
                     End If
                 Else
                     'show message not exactly 1 LyncTabFrameHostWindowClass found
@@ -381,8 +381,7 @@ Partial Public NotInheritable Class MainViewModel
             ' blocks the calling thread for half a second.
             System.Threading.Thread.Sleep(500)
 
-            ' Show command 0 hides the window.
-            Win32Interop.ShowWindow(cwhandle, 0)
+            Win32Interop.ShowWindow(cwhandle, Win32Interop.ShowWindowEnum.Hide)
         End If
     End Sub
 #End Region 'Instant Message related
