@@ -14,7 +14,7 @@ Partial Public Class ContactViewModel
     Friend Async Function HydrateContactExternalGAL(token As CancellationToken) As Task
         ' The lock serializes hydration, so a second caller waits and then finds PersonaFilled
         ' already set instead of fetching the persona again.
-        Using parentcancellationtokensource = Await _mutex.LockAsync()
+        Using heldLock = Await _mutex.LockAsync()
 
             If ContactExternal Is Nothing Then Exit Function
 
@@ -40,7 +40,7 @@ Partial Public Class ContactViewModel
                     End If
                 End If
 
-            Catch ex1 As Exception
+            Catch ex As Exception
             End Try
         End Using
     End Function
@@ -52,7 +52,7 @@ Partial Public Class ContactViewModel
     ''' </summary>
     Private Async Function BuildContactEndpointViewModelList(token As CancellationToken) As Task
         Try
-            Dim mutableList0 = ImmutableList.CreateBuilder(Of ContactEndpointViewModel)()
+            Dim endpointsBuilder = ImmutableList.CreateBuilder(Of ContactEndpointViewModel)()
 
             If ContactExternal IsNot Nothing Then
                 ' Hydration must finish before the phone numbers are read, or an unfilled persona
@@ -64,13 +64,13 @@ Partial Public Class ContactViewModel
                     ' Each phone sits in its own Try so a failure creating one endpoint does not
                     ' drop the other.
                     If Not String.IsNullOrEmpty(ContactExternal.WorkPhone) Then
-                        mutableList0.Add(New ContactEndpointViewModel(LyncContact.CreateContactEndpoint(ContactExternal.WorkPhone), ContactEndpointType.WorkPhone))
+                        endpointsBuilder.Add(New ContactEndpointViewModel(LyncContact.CreateContactEndpoint(ContactExternal.WorkPhone), ContactEndpointType.WorkPhone))
                     End If
                 Catch ex As Exception
                 End Try
                 Try
                     If Not String.IsNullOrEmpty(ContactExternal.MobilePhone) Then
-                        mutableList0.Add(New ContactEndpointViewModel(LyncContact.CreateContactEndpoint(ContactExternal.MobilePhone), ContactEndpointType.MobilePhone))
+                        endpointsBuilder.Add(New ContactEndpointViewModel(LyncContact.CreateContactEndpoint(ContactExternal.MobilePhone), ContactEndpointType.MobilePhone))
                     End If
                 Catch ex As Exception
                 End Try
@@ -84,7 +84,7 @@ Partial Public Class ContactViewModel
                                 ' External contacts keep only PSTN meeting-room and conferencing
                                 ' endpoints; other conferencing types are dropped.
                                 Case ContactEndpointType.PstnMeetingRoom, ContactEndpointType.PstnConferencing
-                                    mutableList0.Add(New ContactEndpointViewModel(ce))
+                                    endpointsBuilder.Add(New ContactEndpointViewModel(ce))
                                 Case Else
                             End Select
                         End If
@@ -100,7 +100,7 @@ Partial Public Class ContactViewModel
                         If ce IsNot Nothing Then
                             ' Non-external contacts keep every conferencing endpoint regardless of
                             ' type.
-                            mutableList0.Add(New ContactEndpointViewModel(ce))
+                            endpointsBuilder.Add(New ContactEndpointViewModel(ce))
                         End If
                     Next
                 End If
@@ -109,9 +109,9 @@ Partial Public Class ContactViewModel
 
             ' Endpoints is replaced only after the whole list builds; on an exception the previous
             ' list stays.
-            Endpoints = mutableList0.ToImmutable()
+            Endpoints = endpointsBuilder.ToImmutable()
 
-        Catch ex0 As Exception
+        Catch ex As Exception
             ' if we got here, the contact stopped responding or this is a new contact.
         End Try
     End Function

@@ -76,10 +76,10 @@ Partial Public Class ContactViewModel
         End If
 
         ews_getcontactnotetask = EWSManager.Current.GetOutlookContactNotes(LyncContact.Uri)
-        Dim toot = Await ews_getcontactnotetask
-        If toot IsNot Nothing Then
-            EWSContactInSync = toot.Item1
-            _ewsContactNote = toot.Item2
+        Dim noteResult = Await ews_getcontactnotetask
+        If noteResult IsNot Nothing Then
+            EWSContactInSync = noteResult.Item1
+            _ewsContactNote = noteResult.Item2
             ' The note field is stored even when it is out of sync, but the view is only notified
             ' when it is in sync.
             If EWSContactInSync Then RaisePropertyChanged(NameOf(EWSContactNote))

@@ -41,10 +41,10 @@ Partial Public NotInheritable Class EWSManager
     ''' Async Sub: the caller cannot observe exceptions, so all errors are caught and logged here.
     ''' Only contact folder events are acted on.
     ''' </summary>
-    Private Async Sub HandleItemEvent(ie As ItemEvent, t As EWSFolder)
+    Private Async Sub HandleItemEvent(ie As ItemEvent, watchedFolder As EWSFolder)
         logger.Trace("EWSManager-HandleItemEvent: Enter")
         Try
-            Select Case t.Type
+            Select Case watchedFolder.Type
                 Case AP_EWSFolderType.Voicemail
                 'Do nothing
                 Case AP_EWSFolderType.APContact
@@ -187,9 +187,9 @@ Public Class MyExchangeServiceBinding
         ' Request headers are logged before sending. If the base call throws, no response headers
         ' are logged.
         TraceRequestHeaders(request)
-        Dim r = MyBase.GetWebResponse(request)
-        TraceResponseHeaders(r)
-        Return r
+        Dim response = MyBase.GetWebResponse(request)
+        TraceResponseHeaders(response)
+        Return response
     End Function
 
     Public Sub Trace(request As AttendantPro.EWS_WebService.BaseRequestType)

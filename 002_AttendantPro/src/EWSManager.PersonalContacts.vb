@@ -42,11 +42,11 @@ Partial Public NotInheritable Class EWSManager
 
                 ' Both filters must hold: the folder class matches one of the two contact classes
                 ' and this extended property is False.
-                Dim tb As New SearchFilter.IsEqualTo(New ExtendedPropertyDefinition(4340, MapiPropertyType.Boolean), False)
+                Dim notHiddenFilter As New SearchFilter.IsEqualTo(New ExtendedPropertyDefinition(4340, MapiPropertyType.Boolean), False)
                 ' A new client request id is set before each EWS call.
                 SetClientRequestGuid(service)
                 findFolderResults = service.FindFolders(Microsoft.Exchange.WebServices.Data.WellKnownFolderName.MsgFolderRoot,
-                                                      New SearchFilter.SearchFilterCollection(LogicalOperator.And, foldersFilter, tb), view)
+                                                      New SearchFilter.SearchFilterCollection(LogicalOperator.And, foldersFilter, notHiddenFilter), view)
                 logger.LogToNLog($"  Found {findFolderResults?.Count} Personal Contact folders.", String.Empty, LogLevel.Trace, LogSource.Sub)
 
             End If
@@ -149,7 +149,7 @@ Partial Public NotInheritable Class EWSManager
                                                       ContactSchema.AssistantName)
                                                   }
 
-                                              Dim contactId As FindItemsResults(Of Item) = Nothing
+                                              Dim findResults As FindItemsResults(Of Item) = Nothing
                                               Dim req = 0
 
                                               Dim cnt = 0
@@ -160,13 +160,13 @@ Partial Public NotInheritable Class EWSManager
 
                                                   ' Errors here are not caught, so they fault the
                                                   ' returned task and drop contacts already collected.
-                                                  contactId = service.FindItems(folder.Id, view)
-                                                  logger.LogToNLog($"   Request {req}: Found {contactId?.Count} items in {folder.Name}", String.Empty, LogLevel.Trace, LogSource.Sub)
+                                                  findResults = service.FindItems(folder.Id, view)
+                                                  logger.LogToNLog($"   Request {req}: Found {findResults?.Count} items in {folder.Name}", String.Empty, LogLevel.Trace, LogSource.Sub)
 
                                                   ' Only Contact items are mapped; other item types in
                                                   ' the folder are skipped, but the offset below still
                                                   ' counts them.
-                                                  For Each contact As Contact In contactId.Where(Function(con) TypeOf (con) Is Contact)
+                                                  For Each contact As Contact In findResults.Where(Function(con) TypeOf (con) Is Contact)
                                                       Dim cont As New ContactExternal_POC With {
                                                           .DisplayName = contact.DisplayName,
                                                           .FirstName = contact.GivenName,
@@ -216,8 +216,8 @@ Partial Public NotInheritable Class EWSManager
                                                   ' and 250 items, three requests use offsets 0, 100
                                                   ' and 200, and the last one reports MoreAvailable as
                                                   ' False.
-                                                  view.Offset += contactId.Items.Count
-                                              Loop While contactId.MoreAvailable
+                                                  view.Offset += findResults.Items.Count
+                                              Loop While findResults.MoreAvailable
 
                                               logger.LogToNLog($"  Found {cnt} contacts in {req} requests in in {folder.Name}", String.Empty, LogLevel.Debug, LogSource.Sub)
                                           Next

@@ -180,8 +180,8 @@ Partial Public NotInheritable Class EWSManager
 
     Private Sub InitializeSmtpAddress(SfBUserPrimaryEmailAddress As String)
         ' A non-empty alternate address in settings always replaces the address passed in.
-        Dim second As String = My.MySettings.Default.EWSService_AlternateEmailAddress
-        If String.IsNullOrEmpty(second) Then
+        Dim alternateEmail As String = My.MySettings.Default.EWSService_AlternateEmailAddress
+        If String.IsNullOrEmpty(alternateEmail) Then
             CurrentUserEmail = SfBUserPrimaryEmailAddress
             logger.Trace($"{NameOf(EWSManager)}: Initialize EWS Email: Default -   {CurrentUserEmail}")
         Else
