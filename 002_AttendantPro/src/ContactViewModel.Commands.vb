@@ -76,8 +76,7 @@ Partial Public Class ContactViewModel
                 mygrp.BeginAddContact(LyncContact, Sub(ar)
                                                        Try
                                                            If ar.IsCompleted Then
-                                                               Dim innerGroup = ar.AsyncState
-                                                               Dim lgrp = TryCast(innerGroup, Group)
+                                                               Dim lgrp = TryCast(ar.AsyncState, Group)
                                                                lgrp?.EndAddContact(ar)
                                                            End If
                                                        Catch ex As Exception
@@ -204,8 +203,7 @@ Partial Public Class ContactViewModel
                 myGrp.BeginRemoveContact(LyncContact, Sub(ar)
                                                           Try
                                                               If ar.IsCompleted Then
-                                                                  Dim innerGroup = ar.AsyncState
-                                                                  Dim lgrp = TryCast(innerGroup, Group)
+                                                                  Dim lgrp = TryCast(ar.AsyncState, Group)
                                                                   lgrp?.EndRemoveContact(ar)
                                                               End If
                                                           Catch ex As Exception

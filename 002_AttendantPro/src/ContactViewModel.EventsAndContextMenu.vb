@@ -278,14 +278,11 @@ Partial Public Class ContactViewModel
 
         Me._contextMenuItems = New ObservableCollection(Of ContextMenuItemViewModel)()
 
-        Dim cimi_current As ContextMenuItemViewModel
-
         For Each cep In Endpoints
-            cimi_current = New ContextMenuItemViewModel With {.DisplayName = LyncHelpers.ConvertEndpointUriToFriendlyUri(cep),
+            _contextMenuItems.Add(New ContextMenuItemViewModel With {.DisplayName = LyncHelpers.ConvertEndpointUriToFriendlyUri(cep),
                 .Command = StartEndpointCall,
                 .CommandParameter = cep.ContactEndpoint,
-                .IconType = LyncHelpers.GetEndpointIconType(cep)}
-            _contextMenuItems.Add(cimi_current)
+                .IconType = LyncHelpers.GetEndpointIconType(cep)})
         Next
 
         _contextMenuItems.Add(New ContextMenuItemViewModel With {.Command = StartIM, .DisplayName = LocalizedResources.LocalizedStrings._IM, .IconType = ContextMenuIcons.ContactOther_StartIM})

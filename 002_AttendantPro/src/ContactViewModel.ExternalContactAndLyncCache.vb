@@ -425,9 +425,7 @@ Partial Public Class ContactViewModel
         Get
             If _ContactInformation_Immutable(Microsoft.Lync.Model.ContactInformationType.Photo) IsNot Nothing Then
 
-                Dim dataobj = _ContactInformation_Immutable(Microsoft.Lync.Model.ContactInformationType.Photo)
-
-                Return dataobj
+                Return _ContactInformation_Immutable(Microsoft.Lync.Model.ContactInformationType.Photo)
             Else
                 Return Nothing
 
@@ -640,9 +638,7 @@ Partial Public Class ContactViewModel
 
         ews_savecontactnotetask = EWSManager.Current.SaveOutlookContactNote(LyncContact.Uri, _contactNote)
 
-        Dim myresults = Await ews_savecontactnotetask
-
-        EWSContactInSync = myresults
+        EWSContactInSync = Await ews_savecontactnotetask
 
         RaisePropertyChanged("EWSContactNote")
 
@@ -772,7 +768,7 @@ Partial Public Class ContactViewModel
     Public Function Contains(ByVal extension As String) As Boolean
         Dim ContactReachableEndPoints = _ContactInformation_Immutable(Microsoft.Lync.Model.ContactInformationType.ReachableContactEndpoints)
 
-        If DirectCast(ContactReachableEndPoints, Object) IsNot Nothing Then
+        If ContactReachableEndPoints IsNot Nothing Then
             If DirectCast(ContactReachableEndPoints, IEnumerable).OfType(Of ContactEndpoint)().Where(Function(cep As ContactEndpoint) cep.DisplayName.EndsWith(extension)).FirstOrDefault IsNot Nothing Then
                 Return True
             End If

@@ -122,8 +122,7 @@ Partial Public Class ContactViewModel
     ''' <summary>Initializes all properties</summary>
     Private Async Function InitializeContactViewModel(pContact As Task(Of Contact), token As CancellationToken) As Task
 
-        Dim _this As ContactViewModel = Me
-        Await _this.InitializeContactViewModel(Await pContact, token)
+        Await InitializeContactViewModel(Await pContact, token)
 
     End Function
 

@@ -104,9 +104,7 @@ Partial Public Class ContactViewModel
         If _LyncContactInitialization IsNot Nothing Then
             Await _LyncContactInitialization
         End If
-        Dim toot = EWSManager.Current.GetOutlook_EWSContactDBViewModel(LyncContact?.Uri)
-        Dim foot = Await toot
-        Return foot
+        Return Await EWSManager.Current.GetOutlook_EWSContactDBViewModel(LyncContact?.Uri)
 
     End Function
 
@@ -114,9 +112,7 @@ Partial Public Class ContactViewModel
         If _LyncContactInitialization IsNot Nothing Then
             Await _LyncContactInitialization
         End If
-        Dim toot = EWSManager.Current.GetContactAvailability(PrimaryEmail)
-        Dim foot = Await toot
-        Return foot
+        Return Await EWSManager.Current.GetContactAvailability(PrimaryEmail)
     End Function
 
 

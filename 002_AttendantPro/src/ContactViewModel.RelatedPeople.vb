@@ -41,8 +41,7 @@ Partial Public Class ContactViewModel
     End Function
     Private Async Function GetAssistant() As Task(Of List(Of ContactViewModel))
         Dim AssistantString As String = Await GetAssistantName()
-        Dim AssistantList As List(Of ContactViewModel) = Await MainViewModel.Current.GetContactAsList(AssistantString)
-        Return AssistantList
+        Return Await MainViewModel.Current.GetContactAsList(AssistantString)
     End Function
 
     Friend Sub SetListOfManagers(cs As Group.ContactCollection)

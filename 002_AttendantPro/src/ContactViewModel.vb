@@ -253,12 +253,9 @@ Partial Public Class ContactViewModel
         Get
             Try
 
-                Dim contactUri = String.Empty
                 ' Any failure, including LyncContact not yet being set, is logged and reported
                 ' as an empty string.
-                contactUri = Me.LyncContact.Uri
-
-                Return contactUri
+                Return Me.LyncContact.Uri
             Catch ex As Exception
                 LogPropertyException(NameOf([Uri]), ex)
                 Return String.Empty

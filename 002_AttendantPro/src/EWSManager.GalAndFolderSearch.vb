@@ -113,14 +113,14 @@ Partial Public NotInheritable Class EWSManager
                                           ' and work numbers and the assistant are not requested
                                           ' here. GetEWSPersona fills them for one contact at a
                                           ' time.
-                                          additionalprops.Add(CType(New PathToUnindexedFieldType() With {.FieldURI = UnindexedFieldURIType.personaTitle}, BasePathToElementType))
-                                          additionalprops.Add(CType(New PathToUnindexedFieldType() With {.FieldURI = UnindexedFieldURIType.personaDepartments}, BasePathToElementType))
-                                          additionalprops.Add(CType(New PathToUnindexedFieldType() With {.FieldURI = UnindexedFieldURIType.personaGivenName}, BasePathToElementType))
-                                          additionalprops.Add(CType(New PathToUnindexedFieldType() With {.FieldURI = UnindexedFieldURIType.personaSurname}, BasePathToElementType))
-                                          additionalprops.Add(CType(New PathToUnindexedFieldType() With {.FieldURI = UnindexedFieldURIType.personaAttributions}, BasePathToElementType))
-                                          additionalprops.Add(CType(New PathToUnindexedFieldType() With {.FieldURI = UnindexedFieldURIType.personaCompanyName}, BasePathToElementType))
-                                          additionalprops.Add(CType(New PathToUnindexedFieldType() With {.FieldURI = UnindexedFieldURIType.personaOfficeLocations}, BasePathToElementType))
-                                          additionalprops.Add(CType(New PathToUnindexedFieldType() With {.FieldURI = UnindexedFieldURIType.personaWorkCity}, BasePathToElementType))
+                                          additionalprops.Add(New PathToUnindexedFieldType() With {.FieldURI = UnindexedFieldURIType.personaTitle})
+                                          additionalprops.Add(New PathToUnindexedFieldType() With {.FieldURI = UnindexedFieldURIType.personaDepartments})
+                                          additionalprops.Add(New PathToUnindexedFieldType() With {.FieldURI = UnindexedFieldURIType.personaGivenName})
+                                          additionalprops.Add(New PathToUnindexedFieldType() With {.FieldURI = UnindexedFieldURIType.personaSurname})
+                                          additionalprops.Add(New PathToUnindexedFieldType() With {.FieldURI = UnindexedFieldURIType.personaAttributions})
+                                          additionalprops.Add(New PathToUnindexedFieldType() With {.FieldURI = UnindexedFieldURIType.personaCompanyName})
+                                          additionalprops.Add(New PathToUnindexedFieldType() With {.FieldURI = UnindexedFieldURIType.personaOfficeLocations})
+                                          additionalprops.Add(New PathToUnindexedFieldType() With {.FieldURI = UnindexedFieldURIType.personaWorkCity})
 
                                           personaShape.AdditionalProperties = additionalprops.ToArray()
                                           findPeople.PersonaShape = personaShape

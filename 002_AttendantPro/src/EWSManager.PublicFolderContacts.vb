@@ -12,8 +12,7 @@ Partial Public NotInheritable Class EWSManager
     Friend Async Function GetAllPersonalContactFolders() As Task(Of List(Of EWSPersonalContactFolder))
         logger.LogToNLog("Getting all personal contact folders.", String.Empty, NLog.LogLevel.Debug, LoggingHelper.LogSource.[Sub])
         If Initialization IsNot Nothing Then Await Initialization
-        Dim AllPFs = Await Task.Run(AddressOf GetPersonalContactFoldersAsync)
-        Return AllPFs
+        Return Await Task.Run(AddressOf GetPersonalContactFoldersAsync)
     End Function
 
 #End Region
@@ -116,8 +115,7 @@ Partial Public NotInheritable Class EWSManager
             PFFolderList = (Await GetAllPFContactFolders())?.ToImmutableList()
         End If
         ' FindItems blocks, so paging runs on a thread-pool thread instead of the caller's thread.
-        Dim contacts = Await Task.Run(AddressOf GetPublicFolderContactsList)
-        Return contacts
+        Return Await Task.Run(AddressOf GetPublicFolderContactsList)
     End Function
 
     'Create list of Public Folders available to the User

@@ -75,8 +75,7 @@ Partial Public NotInheritable Class EWSManager
 
                     Dim EWSSub As New EWSSubscription() With {.EmailAddress = folderIDGroup.Key, .EwsEventTypes = ewsEvents, .EwsFolderIds = folderIds}
 
-                    Dim rez As EWSSubscription = Await CreateEWSSubscription(EWSSub)
-                    Dim [sub] = rez
+                    Dim [sub] As EWSSubscription = Await CreateEWSSubscription(EWSSub)
 
                     ' The overall result is True if at least one mailbox got a subscription.
                     If [sub].EwsSubscription IsNot Nothing Then subscriptionCreated = True
