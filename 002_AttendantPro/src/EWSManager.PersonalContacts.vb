@@ -64,7 +64,7 @@ Partial Public NotInheritable Class EWSManager
                         If Not My.Settings.Search_PersonalContactFolders_DefaultSelected Then
                             ' On the first run only the folder with this well-known name is
                             ' preselected. The early return skips the saved-list lookup for it.
-                            If cf.WellKnownFolderName = 1 Then
+                            If cf.WellKnownFolderName = WellKnownFolderName.Contacts Then
                                 personalContactFolder.IsSelected = True
                                 Return personalContactFolder
                             End If

@@ -449,8 +449,7 @@ Partial Public NotInheritable Class EWSManager
             If _pfFolderView Is Nothing Then
                 ' Integer.MaxValue as page size returns every folder in a single call.
                 Dim folderview As New FolderView(Integer.MaxValue)
-                Dim extendedProp As ExtendedPropertyDefinition = New ExtendedPropertyDefinition(26264, MapiPropertyType.Binary)
-                folderview.PropertySet = New PropertySet(BasePropertySet.IdOnly, {FolderSchema.DisplayName, FolderSchema.TotalCount, FolderSchema.EffectiveRights, extendedProp})
+                folderview.PropertySet = New PropertySet(BasePropertySet.IdOnly, {FolderSchema.DisplayName, FolderSchema.TotalCount, FolderSchema.EffectiveRights, PFReplicaListProperty})
                 ' The view is built once and reused for every later folder query.
                 _pfFolderView = folderview
             End If
