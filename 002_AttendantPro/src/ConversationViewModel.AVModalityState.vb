@@ -28,9 +28,9 @@ Partial Public Class ConversationViewModel
         If (Not call_toast_suppressed) Then
             If My.Settings.SuppressCallToast Then
                 Try
-                    Dim e1 As New FindWindow(IntPtr.Zero, 0, New Regex("LyncToastWindowClass"), Nothing)
-                    For Each h1 In e1.Handles
-                        Dim ih As IntPtr = h1
+                    Dim toastWindows As New FindWindow(IntPtr.Zero, 0, New Regex("LyncToastWindowClass"), Nothing)
+                    For Each handle In toastWindows.Handles
+                        Dim ih As IntPtr = handle
                         Dim lf1 As New EnumWindowsHelper.EnumWindowsItem(ih)
                         Call ShowWindow(ih, Win32Interop.ShowWindowEnum.Hide)
                         call_toast_suppressed = True

@@ -82,22 +82,22 @@ Partial Public Class ConversationViewModel
     ''' disconnected. Anything unmatched, including a plain disconnect, leaves Invalid.
     ''' </summary>
     Friend Sub SetConversationState()
-        Dim stateStr As CallState = CallState.Invalid
+        Dim newState As CallState = CallState.Invalid
         If AVModality.State <> ModalityState.Disconnected OrElse LyncConversation.State = Microsoft.Lync.Model.Conversation.ConversationState.Parked Then
             If AVModality.State = ModalityState.Connected Then
-                stateStr = CallState.Current
+                newState = CallState.Current
             ElseIf AVModality.State = ModalityState.OnHold OrElse LyncConversation.State = Microsoft.Lync.Model.Conversation.ConversationState.Parked Then
-                stateStr = CallState.Holding
+                newState = CallState.Holding
             ElseIf Me.RetrieveIsChecked = True Then
-                stateStr = CallState.Holding
+                newState = CallState.Holding
             ElseIf AVModality.State = ModalityState.Connecting Then
-                stateStr = CallState.Current
+                newState = CallState.Current
             ElseIf AVModality.State = ModalityState.Notified AndAlso
                 Me.MyCallRoutingRule Is Nothing Then
-                stateStr = CallState.Incoming
+                newState = CallState.Incoming
             End If
         End If
-        _convState = stateStr
+        _convState = newState
         Me.RaisePropertyChanged(NameOf(ConversationState))
     End Sub
 #End Region
@@ -718,10 +718,10 @@ Partial Public Class ConversationViewModel
 
     Public ReadOnly Property ConversationAudioQuality As Integer
         Get
-            Dim vsrv As Integer = 0
+            Dim signalQuality As Integer = 0
             ' 0 when there is no AV modality. A missing property also converts to 0 through CInt.
-            If Me.AVModality IsNot Nothing Then vsrv = CInt(Me.AVModality.Properties(ModalityProperty.SignalQuality))
-            Return vsrv
+            If Me.AVModality IsNot Nothing Then signalQuality = CInt(Me.AVModality.Properties(ModalityProperty.SignalQuality))
+            Return signalQuality
         End Get
     End Property
 

@@ -172,8 +172,8 @@ Partial Public Class ConversationViewModel
             Catch ex As ObjectDisposedException
                 ' When the user hangs up the timer may already be disposed and Timer.Change throws an ObjectDisposedException.
             End Try
-        Catch exx As Exception
-            logger.Error(exx, $"An error in {NameOf(Timer_Callback)}")
+        Catch ex As Exception
+            logger.Error(ex, $"An error in {NameOf(Timer_Callback)}")
         End Try
     End Sub
 
@@ -336,11 +336,11 @@ Partial Public Class ConversationViewModel
         Me.ContactTransferringTo = contact
     End Sub
 
-    Friend Sub SetIMConsultProperties(lContactViewModel As ContactViewModel, iMConsult As TransferFailedType, v As Integer)
+    Friend Sub SetIMConsultProperties(lContactViewModel As ContactViewModel, iMConsult As TransferFailedType, consultNumber As Integer)
         ' The start time is set before the state becomes Waiting, so the timer's timeout check
         ' never measures from an older consult.
         Me._TimeStartIMConsult = Date.Now
-        Me.IMConsultNumber = v
+        Me.IMConsultNumber = consultNumber
         Me.SetTransferor(lContactViewModel, TransferFailedType.IMConsult)
         Me.IMConsultTransferorEndpoint = lContactViewModel.GetContactEndpoint(GetContactDoubleClickCallType(lContactViewModel))
         Me.IMConsultState = IMConsultStates.Waiting

@@ -202,11 +202,11 @@ Partial Public Class ConversationViewModel
                 ' The async state is a two-slot array: the modality at index 0 and the action tag
                 ' at index 1. The Begin* calls for Retrieve, Connect, Disconnect and Forward pass
                 ' the same layout as array literals.
-                Dim o(1) As Object
-                o.SetValue(AVModality, 0)
-                o.SetValue(STR_HOLD, 1)
+                Dim asyncState(1) As Object
+                asyncState.SetValue(AVModality, 0)
+                asyncState.SetValue(STR_HOLD, 1)
 
-                AVModality.BeginHold(New AsyncCallback(AddressOf ModalityCallback), o)
+                AVModality.BeginHold(New AsyncCallback(AddressOf ModalityCallback), asyncState)
             End If
         Catch ex As Exception
             LoggingHelper.HandleConversationExceptions(ex, logger, "HoldExecute")

@@ -216,9 +216,9 @@ Partial Public Class ConversationViewModel
     Private Sub SetCallRetrievedBy(retrievetype As CallRetrieveTypeEnum, retriever As String)
         Try
             ' An empty or missing retriever URI leaves the retrieved-by state unchanged.
-            Dim contact As String = retriever?.ToLower
-            If Not String.IsNullOrEmpty(contact) Then
-                SetCallRetrievedBy(retrievetype, New ContactViewModel(contact, _mvm))
+            Dim retrieverUri As String = retriever?.ToLower
+            If Not String.IsNullOrEmpty(retrieverUri) Then
+                SetCallRetrievedBy(retrievetype, New ContactViewModel(retrieverUri, _mvm))
             End If
         Catch ex As Exception
         End Try

@@ -388,30 +388,30 @@ Partial Public Class ConversationViewModel
     End Sub
 
     Private Sub UpdateMainParticipant()
-        Dim qq = From p In LyncConversation.Participants Where p.IsSelf = False
+        Dim remoteParticipants = From p In LyncConversation.Participants Where p.IsSelf = False
         ' With no remote participants, nothing is changed.
-        If qq IsNot Nothing Then
-            If qq.Count > 0 Then
+        If remoteParticipants IsNot Nothing Then
+            If remoteParticipants.Count > 0 Then
                 ' With more than one remote participant (a conference), the main participant is an
                 ' empty contact and representation info is not refreshed.
-                If qq.Count > 1 Then
+                If remoteParticipants.Count > 1 Then
                     MainParticipant = New ConversationContact
                 Else
                     Try
-                        Dim xx As Participant = qq.FirstOrDefault()
-                        If xx IsNot Nothing Then
-                            Dim transferredByUri As Object = xx.Properties(ParticipantProperty.TransferredBy)
+                        Dim remoteParticipant As Participant = remoteParticipants.FirstOrDefault()
+                        If remoteParticipant IsNot Nothing Then
+                            Dim transferredByUri As Object = remoteParticipant.Properties(ParticipantProperty.TransferredBy)
                             UpdateRepresentationInfo(transferredByUri)
                             logger.Trace("TransferredBy:  {0}", transferredByUri)
 
-                            IsAnonymous = xx.Properties(ParticipantProperty.IsAnonymous)
-                            Dim mycontact As Contact = xx.Contact
+                            IsAnonymous = remoteParticipant.Properties(ParticipantProperty.IsAnonymous)
+                            Dim mycontact As Contact = remoteParticipant.Contact
                             ' The previous contact's handlers are removed before replacement so
                             ' its events stop reaching this view model.
                             MainParticipant?.CVM?.RemoveEventHandlers()
                             MainParticipant = New ConversationContact(mycontact, _mvm)
 
-                            MainParticipantEndpoint = xx?.Modalities?(ModalityTypes.AudioVideo)?.Endpoint?.Uri
+                            MainParticipantEndpoint = remoteParticipant?.Modalities?(ModalityTypes.AudioVideo)?.Endpoint?.Uri
                             Call UpdateTransferAdvisorContacts()
                         End If
                     Catch ex As Exception
