@@ -208,7 +208,7 @@ Public NotInheritable Class CRMManager
                             ' templates. A missing attribute leaves its property Nothing. Email is
                             ' the first non-empty address, with contact addresses tried before
                             ' account ones.
-                            Dim results2 As New CRMEntityViewModel(entity.LogicalName) With {
+                            Dim entityViewModel As New CRMEntityViewModel(entity.LogicalName) With {
                                 .Name = entity.GetAttributeValue(Of AliasedValue)("contact.fullname")?.Value,
                                 .Phone1 = entity.GetAttributeValue(Of AliasedValue)("contact.telephone1")?.Value,
                                 .MobilePhone = entity.GetAttributeValue(Of AliasedValue)("contact.mobile")?.Value,
@@ -225,8 +225,8 @@ Public NotInheritable Class CRMManager
                                 .OtherPartyNumber = phonenumber,
                                 .CallDirection = calldir
                             }
-                            results2.InitializeLyncContact()
-                            newresults.Add(results2)
+                            entityViewModel.InitializeLyncContact()
+                            newresults.Add(entityViewModel)
                         Next
 
                     End If

@@ -29,8 +29,8 @@ Public Class ContactDetailsV2
 
             ' Only half the pointer movement is applied. For example, a 40 px drag changes the
             ' widths by 20 px.
-            Dim heightChange As Double = e.HorizontalChange / 2
-            Dim newHeight As Double = currentItem.ActualWidth + heightChange
+            Dim widthChange As Double = e.HorizontalChange / 2
+            Dim newWidth As Double = currentItem.ActualWidth + widthChange
 
             ' Width is NaN until a drag first sets it, and NaN <= 25 is false, so the 25 px floor
             ' applies only to panels already resized.
@@ -70,21 +70,21 @@ Public Class ContactDetailsV2
 
             ' This is based on ActualWidth, so the first drag turns an automatic width into a
             ' fixed one.
-            currentItem.Width = newHeight
+            currentItem.Width = newWidth
 
             ' Visible tabs keep at least 160 px.
             Dim minWidth As Integer = CInt(IIf(tabControl.Visibility = Visibility.Visible, 160, 0))
             If nextSibilng IsNot Nothing Then
-                Dim newHeightSibling As Double = nextSibilng.ActualWidth - heightChange
-                If gripAreaToScrollAreaWidth - gripAreaToScrollGripAreaWidth - nextSibilng.ActualWidth + newHeightSibling <= minWidth AndAlso minWidth > 0 Then
+                Dim newSiblingWidth As Double = nextSibilng.ActualWidth - widthChange
+                If gripAreaToScrollAreaWidth - gripAreaToScrollGripAreaWidth - nextSibilng.ActualWidth + newSiblingWidth <= minWidth AndAlso minWidth > 0 Then
                     If gripAreaToScrollGripAreaWidth > gripAreaToScrollAreaWidth Then
-                        newHeightSibling = 25
+                        newSiblingWidth = 25
                     Else
-                        newHeightSibling = Math.Abs(gripAreaToScrollAreaWidth - gripAreaToScrollGripAreaWidth - minWidth)
+                        newSiblingWidth = Math.Abs(gripAreaToScrollAreaWidth - gripAreaToScrollGripAreaWidth - minWidth)
                     End If
                 End If
                 ' WPF rejects a negative Width, so 25 is used instead.
-                nextSibilng.Width = CDbl(IIf(newHeightSibling < 0, 25, newHeightSibling))
+                nextSibilng.Width = CDbl(IIf(newSiblingWidth < 0, 25, newSiblingWidth))
                 ResizeTabControl()
             Else
                 ResizeTabControl()

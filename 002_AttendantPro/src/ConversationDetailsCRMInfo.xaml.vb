@@ -20,12 +20,12 @@ Public Class ConversationDetailsCrmInfo
     ''' button's own list item.
     ''' </summary>
     Private Sub ClosePopup(sender As Object, popupname As String)
-        Dim bUTTON = TryCast(sender, Button)
+        Dim button = TryCast(sender, Button)
 
-        If bUTTON IsNot Nothing Then
+        If button IsNot Nothing Then
 
             'sleeze using late bound to grab refernce, better would be to keep popup in codebehind so it's control.
-            Dim p = bUTTON?.FindName(popupname)
+            Dim p = button?.FindName(popupname)
             ' This call is late bound, so a matching element that is not a Popup fails at run
             ' time.
             If p IsNot Nothing Then p.IsOpen = False
