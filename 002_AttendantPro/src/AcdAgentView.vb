@@ -42,9 +42,7 @@ Public Class AcdAgentView
         Me.agent = agent
     End Sub
     Friend Shared Function Create(agent As RGS.AcdAgent) As AcdAgentView
-        Dim av As AcdAgentView
-        av = New AcdAgentView(agent)
-        Return av
+        Return New AcdAgentView(agent)
     End Function
 
     Public Function HasContact() As Boolean

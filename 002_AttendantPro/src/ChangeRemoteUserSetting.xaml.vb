@@ -18,10 +18,9 @@ Public Class ChangeRemoteUserSetting
         CurrentNote = Contact.PersonalNote
         CurrentPresence = Contact.Availability
         NewNote.Text = CurrentNote
-        Dim newPresence As String = CurrentPresence.ToString()
         ' Selects the combo item whose Content equals the availability's enum name; with no
         ' matching item, nothing is selected.
-        Me.NewPresence.SelectedValue = newPresence
+        Me.NewPresence.SelectedValue = CurrentPresence.ToString()
     End Sub
 
     Private Sub OKButton_Click(sender As Object, e As RoutedEventArgs) Handles OKButton.Click

@@ -437,7 +437,7 @@ Public Class ContactSearchListViewModelV2
                 If If(results?.Count, 0) = 0 AndAlso If(unknownContacts?.Count, 0) = 0 Then
                     Dim foundContact As Contact = Nothing
                     Try
-                        foundContact = CType(MainViewModel.Current.client, Microsoft.Lync.Model.Client)?.ContactManager?.GetContactByUri(searchAdvanced.SearchValue)
+                        foundContact = MainViewModel.Current.client?.ContactManager?.GetContactByUri(searchAdvanced.SearchValue)
                         unknownContacts = New List(Of ContactViewModel)(New ContactViewModel() {New ContactViewModel(foundContact, MainViewModel.Current)})
                     Catch ex As Exception
                         logger.Error(ex, String.Format("Advanced Search: Error trying to get contact - {0}", SearchString))

@@ -30,9 +30,7 @@ Partial Public Class ConversationViewModel
                 Try
                     Dim toastWindows As New FindWindow(IntPtr.Zero, 0, New Regex("LyncToastWindowClass"), Nothing)
                     For Each handle In toastWindows.Handles
-                        Dim ih As IntPtr = handle
-                        Dim lf1 As New EnumWindowsHelper.EnumWindowsItem(ih)
-                        Call ShowWindow(ih, Win32Interop.ShowWindowEnum.Hide)
+                        Call ShowWindow(handle, Win32Interop.ShowWindowEnum.Hide)
                         call_toast_suppressed = True
                     Next
                 Catch ex As Exception

@@ -176,7 +176,7 @@ Partial Public Class ConversationViewModel
         Get
             ' A call that isn't inbound and is still Inactive shows the Calling text. Otherwise
             ' the localized conversation state is shown.
-            Dim stateText = If((Direction <> CallDirection.Inbound AndAlso Me.LyncConversation.State = Microsoft.Lync.Model.Conversation.ConversationState.Inactive), LocalizedResources.LocalizedStrings.ConversationState_Calling, ResourceEnumConverter.ConvertToString(CType(Me.LyncConversation.State, [Enum])))
+            Dim stateText = If((Direction <> CallDirection.Inbound AndAlso Me.LyncConversation.State = Microsoft.Lync.Model.Conversation.ConversationState.Inactive), LocalizedResources.LocalizedStrings.ConversationState_Calling, ResourceEnumConverter.ConvertToString(Me.LyncConversation.State))
             Return stateText
         End Get
     End Property

@@ -50,19 +50,19 @@ Partial Public Class ConversationViewModel
             If ar.IsCompleted Then
                 If qobj(1).ToString = STR_RETRIEVE Then
                     logger.Trace("EndRetrieve")
-                    CType(CType(qobj(0), AVModality), Modality).EndRetrieve(ar)
+                    CType(qobj(0), AVModality).EndRetrieve(ar)
                 End If
                 If qobj(1).ToString = STR_HOLD Then
-                    CType(CType(qobj(0), AVModality), Modality).EndHold(ar)
+                    CType(qobj(0), AVModality).EndHold(ar)
                 End If
                 If qobj(1).ToString = STR_CONNECT Then
-                    CType(CType(qobj(0), AVModality), Modality).EndConnect(ar)
+                    CType(qobj(0), AVModality).EndConnect(ar)
                 End If
                 If qobj(1).ToString = STR_FORWARD Then
-                    CType(CType(qobj(0), AVModality), Modality).EndForward(ar)
+                    CType(qobj(0), AVModality).EndForward(ar)
                 End If
                 If qobj(1).ToString = STR_DISCONNECT Then
-                    CType(CType(qobj(0), AVModality), Modality).EndDisconnect(ar)
+                    CType(qobj(0), AVModality).EndDisconnect(ar)
                 End If
             End If
         Catch ex As Exception
@@ -107,7 +107,7 @@ Partial Public Class ConversationViewModel
                 Dim qobj = CType(ar.AsyncState, Object())
                 Dim newstate As ModalityState = CType(qobj(0), ModalityState)
                 Dim actions As IList(Of String) = CType(qobj(1), List(Of String))
-                Dim xfermodality = CType(CType(qobj(2), AVModality), Modality)
+                Dim xfermodality = CType(qobj(2), AVModality)
                 xfermodality.EndTransfer(newstate, actions, ar)
                 ' Reached only if EndTransfer did not throw, so a failed transfer never reports
                 ' completion.
@@ -196,7 +196,7 @@ Partial Public Class ConversationViewModel
         If ConversationState = CallState.Current Then
             ' Recording starts only on a current call with connected audio/video and when the
             ' recording manager allows it.
-            If CType(AVModality, Modality)?.State = ModalityState.Connected AndAlso RecordingManager.Current.CanStartRecording Then
+            If AVModality?.State = ModalityState.Connected AndAlso RecordingManager.Current.CanStartRecording Then
                 Dim cd As New ConversationDetails(Me)
                 cd.LocalCallDetailId = cdr.CallDetailRecordId  'should be whatever is current.
                 RecordingManager.Current.StartRecording(cd)
@@ -220,8 +220,7 @@ Partial Public Class ConversationViewModel
 
     Private Sub SetMeAsForeground()
         Dim forehandle As IntPtr = Win32Interop.GetForegroundWindow()
-        Dim nmwnd = New System.Windows.Interop.WindowInteropHelper(Application.Current.MainWindow)
-        Dim myhandle = nmwnd.Handle
+        Dim myhandle = New System.Windows.Interop.WindowInteropHelper(Application.Current.MainWindow).Handle
         If forehandle <> myhandle Then
             Win32Interop.SetForegroundWindow(myhandle)
             Win32Interop.SetActiveWindow(myhandle)
@@ -455,7 +454,7 @@ Partial Public Class ConversationViewModel
             Dim asyncState = New Object() {ModalityState.Notified, actions, Me.AVModality}
             ' Transfer options 0 means a blind transfer. If contact is Nothing, the log line still
             ' runs but the next line throws; the catch logs this and no transfer starts.
-            CType(Me.AVModality, Modality).BeginTransfer(contact, 0, AddressOf TransferModalityCallback, asyncState)
+            Me.AVModality.BeginTransfer(contact, 0, AddressOf TransferModalityCallback, asyncState)
         Catch ex As Exception
             Call LoggingHelper.HandleConversationExceptions(ex, ConversationViewModel.logger, NameOf(TransferCall))
         End Try
@@ -469,7 +468,7 @@ Partial Public Class ConversationViewModel
             cdr.ActionTargetUri = contactep.Uri
             Dim actions As New List(Of String)
             Dim asyncState = New Object() {ModalityState.Notified, actions, Me.AVModality}
-            CType(Me.AVModality, Modality).BeginTransfer(contactep, 0, AddressOf TransferModalityCallback, asyncState)
+            Me.AVModality.BeginTransfer(contactep, 0, AddressOf TransferModalityCallback, asyncState)
         Catch ex As Exception
             Call LoggingHelper.HandleConversationExceptions(ex, ConversationViewModel.logger, NameOf(TransferCall))
         End Try
@@ -484,7 +483,7 @@ Partial Public Class ConversationViewModel
             Dim actions As New List(Of String)
             Dim asyncState = New Object() {ModalityState.Notified, actions, Me.AVModality}
             ' AttendedTransfer is the only difference from the blind TransferCall overload.
-            CType(Me.AVModality, Modality).BeginTransfer(contactep, TransferOptions.AttendedTransfer, AddressOf TransferModalityCallback, asyncState)
+            Me.AVModality.BeginTransfer(contactep, TransferOptions.AttendedTransfer, AddressOf TransferModalityCallback, asyncState)
         Catch ex As Exception
             Call LoggingHelper.HandleConversationExceptions(ex, ConversationViewModel.logger, NameOf(SafeTransferCall))
         End Try
@@ -501,7 +500,7 @@ Partial Public Class ConversationViewModel
             cdr.ActionTargetUri = tgt
             Dim actions As New List(Of String)
             Dim asyncState = New Object() {ModalityState.Notified, actions, Me.AVModality}
-            CType(Me.AVModality, Modality).BeginConsultativeTransfer(conv, 0, AddressOf TransferModalityCallback, asyncState)
+            Me.AVModality.BeginConsultativeTransfer(conv, 0, AddressOf TransferModalityCallback, asyncState)
         Catch ex As Exception
             Call LoggingHelper.HandleConversationExceptions(ex, ConversationViewModel.logger, NameOf(ConsultTransferCall))
         End Try
