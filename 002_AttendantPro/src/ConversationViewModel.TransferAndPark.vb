@@ -261,9 +261,9 @@ Partial Public Class ConversationViewModel
             Dim cw As ConversationWindow = _mvm.GetConversationWindowFromConversation(LyncConversation)
             If cw IsNot Nothing Then
                 Dim handle = cw.Handle
-                ' 1 is SW_SHOWNORMAL, which restores a minimised window before it is brought
+                ' ShowNormal (SW_SHOWNORMAL) restores a minimised window before it is brought
                 ' forward.
-                Win32Interop.ShowWindow(CInt(handle), 1)
+                Win32Interop.ShowWindow(CInt(handle), Win32Interop.ShowWindowEnum.ShowNormal)
                 Win32Interop.SetForegroundWindow(handle)
                 ' True means a window was found, not that the foreground change succeeded.
                 ret = True
@@ -452,9 +452,9 @@ Partial Public Class ConversationViewModel
             cdr.ActionTargetUri = contact.Uri
             Dim actions As New List(Of String)
             Dim asyncState = New Object() {ModalityState.Notified, actions, Me.AVModality}
-            ' Transfer options 0 means a blind transfer. If contact is Nothing, the log line still
+            ' TransferOptions.None means a blind transfer. If contact is Nothing, the log line still
             ' runs but the next line throws; the catch logs this and no transfer starts.
-            Me.AVModality.BeginTransfer(contact, 0, AddressOf TransferModalityCallback, asyncState)
+            Me.AVModality.BeginTransfer(contact, TransferOptions.None, AddressOf TransferModalityCallback, asyncState)
         Catch ex As Exception
             Call LoggingHelper.HandleConversationExceptions(ex, ConversationViewModel.logger, NameOf(TransferCall))
         End Try
@@ -468,7 +468,7 @@ Partial Public Class ConversationViewModel
             cdr.ActionTargetUri = contactep.Uri
             Dim actions As New List(Of String)
             Dim asyncState = New Object() {ModalityState.Notified, actions, Me.AVModality}
-            Me.AVModality.BeginTransfer(contactep, 0, AddressOf TransferModalityCallback, asyncState)
+            Me.AVModality.BeginTransfer(contactep, TransferOptions.None, AddressOf TransferModalityCallback, asyncState)
         Catch ex As Exception
             Call LoggingHelper.HandleConversationExceptions(ex, ConversationViewModel.logger, NameOf(TransferCall))
         End Try
@@ -500,7 +500,7 @@ Partial Public Class ConversationViewModel
             cdr.ActionTargetUri = tgt
             Dim actions As New List(Of String)
             Dim asyncState = New Object() {ModalityState.Notified, actions, Me.AVModality}
-            Me.AVModality.BeginConsultativeTransfer(conv, 0, AddressOf TransferModalityCallback, asyncState)
+            Me.AVModality.BeginConsultativeTransfer(conv, TransferOptions.None, AddressOf TransferModalityCallback, asyncState)
         Catch ex As Exception
             Call LoggingHelper.HandleConversationExceptions(ex, ConversationViewModel.logger, NameOf(ConsultTransferCall))
         End Try
