@@ -16,7 +16,7 @@ Public Class DelegatorClientViewModel
         Try
             _delegatorClient = dg
             _initialization = InitializeAsync(mvm)
-        Catch lcent As Microsoft.Lync.Model.LyncClientException
+        Catch lyncEx As Microsoft.Lync.Model.LyncClientException
 
         Catch ex As Exception
 
@@ -47,8 +47,8 @@ Public Class DelegatorClientViewModel
 
                            Try
 
-                               Dim delegateClient = mvm.client.ContactManager.GetContactByUri(_delegatorClient.Uri)
-                               Dim cvm = New ContactViewModel(delegateClient, mvm)
+                               Dim delegatorContact = mvm.client.ContactManager.GetContactByUri(_delegatorClient.Uri)
+                               Dim cvm = New ContactViewModel(delegatorContact, mvm)
                                Await cvm.Initialization
                                ' Set only after the contact view model has finished initializing,
                                ' so a partly initialized one is not exposed.
