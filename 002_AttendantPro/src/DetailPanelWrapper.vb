@@ -208,8 +208,7 @@ Public Class DetailPanelWrapper
         detailVm.RefreshViews()
 
         If Pinned = False Then
-            Dim detailpanel As List(Of DetailPanelWrapper) = GetCollection()
-            For Each detail In detailpanel
+            For Each detail In GetCollection()
                 detail.Order -= 1
             Next
         End If
