@@ -119,7 +119,7 @@ Public Class RecordingInfoDetail
 
             ' The timer is one-shot: due time 0 and period -1 give one immediate tick, and each
             ' tick re-arms it, so ticks never overlap.
-            Me.recordTimer = New System.Threading.Timer(New System.Threading.TimerCallback(AddressOf recordTimer_tick), Nothing, 0, -1)
+            Me.recordTimer = New System.Threading.Timer(New System.Threading.TimerCallback(AddressOf recordTimer_tick), Nothing, 0, Timeout.Infinite)
             MainViewModel.Current.RecordingDuration = New Duration(Me.mediaPlayer.NaturalDuration.TimeSpan)
             CurrentState = "Start"
         Catch ex As Exception
@@ -140,7 +140,7 @@ Public Class RecordingInfoDetail
                 Try
                     ' This re-arms the timer for one more tick in 500 ms. After StopMedia has
                     ' disposed the timer, Change throws and the error is logged.
-                    recordTimer.Change(500, -1)
+                    recordTimer.Change(500, Timeout.Infinite)
                 Catch ex As Exception
                     logger.Error(ex, "An error occurred while changing the timer.")
                 End Try

@@ -12,7 +12,7 @@ Public Class CurrentCallPanel
     End Sub
 
     Private Sub TextBox_PreviewKeyDown(sender As Object, e As System.Windows.Input.KeyEventArgs)
-        If e.Key = DirectCast(Key.Enter, System.Windows.Input.Key) Then
+        If e.Key = Key.Enter Then
             ' Enter reuses the Send button's command; ?. skips it when Command is unbound.
             sendButton.Command?.Execute(Nothing)
 
