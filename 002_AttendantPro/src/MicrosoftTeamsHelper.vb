@@ -123,8 +123,7 @@ Public Class MicrosoftTeamsHelper
         ' If the joined-teams call fails, an empty list is returned and no error is raised.
         If response.IsSuccessStatusCode Then
             Dim content = Await response.Content.ReadAsStringAsync()
-            Dim t = client.HttpProvider.Serializer.DeserializeObject(Of TeamsCollection)(content)
-            For Each joinedTeam In t?.value
+            For Each joinedTeam In client.HttpProvider.Serializer.DeserializeObject(Of TeamsCollection)(content)?.value
                 ' Members are fetched one team at a time, so this costs one extra round trip
                 ' per team.
                 Dim membersRequest = New HttpRequestMessage(HttpMethod.Get, New Uri(New Uri(baseurl), String.Format("beta/groups/{0}/members", joinedTeam.id)))
@@ -134,8 +133,7 @@ Public Class MicrosoftTeamsHelper
                 ' A team whose member request fails is left out of the result entirely.
                 If tresponse.IsSuccessStatusCode Then
                     Dim tcontent = Await tresponse.Content.ReadAsStringAsync()
-                    Dim tt = client.HttpProvider.Serializer.DeserializeObject(Of TeamMembers)(tcontent)
-                    joinedTeam.TeamMembers = tt
+                    joinedTeam.TeamMembers = client.HttpProvider.Serializer.DeserializeObject(Of TeamMembers)(tcontent)
                     teams.Add(joinedTeam)
                 End If
             Next

@@ -121,8 +121,7 @@ Friend Class SavedSearchContactGroup
 
         CvsContextMenuItems.Source = _contextMenuItems
         ' Always True, because four entries were just added.
-        Dim rval As Boolean = _contextMenuItems.Count > 0
-        Return rval
+        Return _contextMenuItems.Count > 0
 
     End Function
 

@@ -26,15 +26,13 @@ Public Class SettingsWindow
         ' loading, the stored selection is left untouched. DataContext must be a
         ' SettingsWindowViewModel, or the cast throws.
         If DirectCast(DataContext, SettingsWindowViewModel).PFList.IsCompleted Then
-            Dim sfl = DirectCast(DataContext, SettingsWindowViewModel).PFList.Result
-            EWSManager.Current.SaveSelectedPFFolcers(sfl)
+            EWSManager.Current.SaveSelectedPFFolcers(DirectCast(DataContext, SettingsWindowViewModel).PFList.Result)
         End If
     End Sub
 
     Private Sub SaveCheckedPersonalContactFolders()
         If DirectCast(DataContext, SettingsWindowViewModel).PersonalContactFolderList.IsCompleted Then
-            Dim sfl = DirectCast(DataContext, SettingsWindowViewModel).PersonalContactFolderList.Result
-            EWSManager.Current.SaveSelectedPersonalContactFolders(sfl)
+            EWSManager.Current.SaveSelectedPersonalContactFolders(DirectCast(DataContext, SettingsWindowViewModel).PersonalContactFolderList.Result)
         End If
     End Sub
 

@@ -198,8 +198,7 @@ Public Class SettingsWindowViewModel
             ' The rule list is written to settings only while a rule is selected. Each edit
             ' rewrites the whole list, not just the selected rule.
             If Not value Is Nothing AndAlso Not SelectedCallRoutingRule Is Nothing Then
-                Dim list As List(Of ForwardToUser) = BuildForwardList(value)
-                SelectedCallRoutingRule.ForwardToList = list
+                SelectedCallRoutingRule.ForwardToList = BuildForwardList(value)
                 My.Settings.IntellgentCallRouting_Rules = CallRoutingRuleList.ToList()
             End If
 
@@ -695,8 +694,7 @@ Public Class SettingsWindowViewModel
             Dim setList As IEnumerable(Of XElement) = xml.XPathSelectElements(String.Format("//{0}/setting", exportGroupName))
 
             For Each setting As XElement In setList
-                Dim attr As XAttribute = setting.Attribute("name")
-                Dim settingName As String = attr?.Value
+                Dim settingName As String = setting.Attribute("name")?.Value
 
                 'Replace existing element, if it exists.  Otherwise, add it
                 Dim targetXPath As String = String.Format("//{0}/setting[@name='{1}']", exportGroupName, settingName)

@@ -541,9 +541,8 @@ Public NotInheritable Class ShortcutManager
 
         'To to fix this I've added a Deepcopy method to the shortcut manager.  It uses serialization to os and back to completley copy (unlink)
 
-        Dim item As LyncShortcut_ShortcutMenu = SelectedShortcutMenuTemplate.TemplateShortcut
         ' After this copy, the new shortcut and its Action share no object with the template.
-        Dim clone = DeepCopy(item)
+        Dim clone = DeepCopy(SelectedShortcutMenuTemplate.TemplateShortcut)
         My.Settings.QASCollection.Add(clone)
         ' Selecting the copy makes it the item that RemoveShortcutFromList acts on.
         SelectedShortcut = clone
