@@ -63,20 +63,20 @@ Public Class MainWindow
             ' Set auto start app.
             HelperFunctions.SetAutoStartApplication(My.Settings.AutoStartApp)
 
-            Dim cp As MainWindowGroupContactsPanel = GetGroupContactsPanel()
+            Dim contactsPanel As MainWindowGroupContactsPanel = GetGroupContactsPanel()
 
-            If cp IsNot Nothing Then
-                Dim ci_cd_cc As ColumnDefinition
+            If contactsPanel IsNot Nothing Then
+                Dim infoPanelColumn As ColumnDefinition
                 ' The column names here must match those read back in MainWindow_Closing. If a
                 ' column is not found, it keeps its XAML width.
-                ci_cd_cc = TryCast(cp.PanelContactDetails.FindName("ContactDetails_InfoPanel"), ColumnDefinition)
-                If ci_cd_cc IsNot Nothing Then
-                    ci_cd_cc.Width = My.Settings.ContactDetails_InfoPanelSize
+                infoPanelColumn = TryCast(contactsPanel.PanelContactDetails.FindName("ContactDetails_InfoPanel"), ColumnDefinition)
+                If infoPanelColumn IsNot Nothing Then
+                    infoPanelColumn.Width = My.Settings.ContactDetails_InfoPanelSize
                 End If
-                Dim cd_cd_cc As ColumnDefinition
-                cd_cd_cc = TryCast(cp.PanelContactDetails.FindName("ContactDetails_OrgPanel"), ColumnDefinition)
-                If cd_cd_cc IsNot Nothing Then
-                    cd_cd_cc.Width = My.Settings.ContactDetails_OrgPanelSize
+                Dim orgPanelColumn As ColumnDefinition
+                orgPanelColumn = TryCast(contactsPanel.PanelContactDetails.FindName("ContactDetails_OrgPanel"), ColumnDefinition)
+                If orgPanelColumn IsNot Nothing Then
+                    orgPanelColumn.Width = My.Settings.ContactDetails_OrgPanelSize
                 End If
             End If
             Me.TitleAlignment = Windows.HorizontalAlignment.Center
@@ -411,18 +411,18 @@ Public Class MainWindow
     ''' not held back until ShutDownApp completes.
     ''' </summary>
     Private Async Sub MainWindow_Closing(sender As Object, e As CancelEventArgs) Handles Me.Closing
-        Dim cp As MainWindowGroupContactsPanel = GetGroupContactsPanel()
+        Dim contactsPanel As MainWindowGroupContactsPanel = GetGroupContactsPanel()
 
-        If cp IsNot Nothing Then
-            Dim ci_cd_cc As ColumnDefinition
-            ci_cd_cc = TryCast(cp.PanelContactDetails.FindName("ContactDetails_InfoPanel"), ColumnDefinition)
-            If ci_cd_cc IsNot Nothing Then
-                My.Settings.ContactDetails_InfoPanelSize = ci_cd_cc.Width
+        If contactsPanel IsNot Nothing Then
+            Dim infoPanelColumn As ColumnDefinition
+            infoPanelColumn = TryCast(contactsPanel.PanelContactDetails.FindName("ContactDetails_InfoPanel"), ColumnDefinition)
+            If infoPanelColumn IsNot Nothing Then
+                My.Settings.ContactDetails_InfoPanelSize = infoPanelColumn.Width
             End If
-            Dim cd_cd_cc As ColumnDefinition
-            cd_cd_cc = TryCast(cp.PanelContactDetails.FindName("ContactDetails_OrgPanel"), ColumnDefinition)
-            If cd_cd_cc IsNot Nothing Then
-                My.Settings.ContactDetails_OrgPanelSize = cd_cd_cc.Width
+            Dim orgPanelColumn As ColumnDefinition
+            orgPanelColumn = TryCast(contactsPanel.PanelContactDetails.FindName("ContactDetails_OrgPanel"), ColumnDefinition)
+            If orgPanelColumn IsNot Nothing Then
+                My.Settings.ContactDetails_OrgPanelSize = orgPanelColumn.Width
             End If
         End If
 

@@ -8,8 +8,8 @@ Imports NLog
 
 Public Class TeamsContactGroup
     Inherits ContactGroupBase
-    Public Sub New(ByVal team_id As Team, ByRef mvm As AttendantPro.MainViewModel)
-        Team = team_id
+    Public Sub New(ByVal joinedTeam As Team, ByRef mvm As AttendantPro.MainViewModel)
+        Team = joinedTeam
         _mvm = mvm
         _groupname = Team.displayName
     End Sub

@@ -82,8 +82,8 @@ Public Class O365AuthHelper
                     Dim cachedTokens = authContext.TokenCache.ReadItems()
                     If cachedTokens IsNot Nothing Then
                         log.Trace("    {0} cached tokens listed below:", cachedTokens?.Count)
-                        For Each tmp In cachedTokens
-                            log.Trace("     {0} : {1} : {2} : {3}", tmp.Resource, tmp.DisplayableId, tmp.TenantId, tmp.ExpiresOn)
+                        For Each cachedItem In cachedTokens
+                            log.Trace("     {0} : {1} : {2} : {3}", cachedItem.Resource, cachedItem.DisplayableId, cachedItem.TenantId, cachedItem.ExpiresOn)
                         Next
                     End If
                 End If

@@ -146,9 +146,9 @@ Public NotInheritable Class RGSManager
             End If
             ' Https is prefixed and the suffixes start with a slash, so the URL is expected
             ' without a scheme or trailing slash.
-            Dim ap As New RGSClient.WebTicketAuthLib.WebTicketAuthProvider($"https://{LyncWSURL}{WebTicketSuffix}", nc)
-            Dim cp = New RGSClient.WebTicketAuthLib.ServiceClient(Of RGS.RgsAgentServiceClient, RGS.RgsAgentService)($"https://{LyncWSURL}{RGSServiceSuffix}", ap)
-            service = cp.GetWcfClient
+            Dim authProvider As New RGSClient.WebTicketAuthLib.WebTicketAuthProvider($"https://{LyncWSURL}{WebTicketSuffix}", nc)
+            Dim serviceClient = New RGSClient.WebTicketAuthLib.ServiceClient(Of RGS.RgsAgentServiceClient, RGS.RgsAgentService)($"https://{LyncWSURL}{RGSServiceSuffix}", authProvider)
+            service = serviceClient.GetWcfClient
             If service IsNot Nothing Then
                 Trace("Open Service.", NameOf(Initialize))
                 service.Open()

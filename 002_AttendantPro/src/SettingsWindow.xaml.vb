@@ -250,15 +250,15 @@ Public Class SettingsWindow
     Private Sub Set_hkshortcuthotkey(ByVal sender As Object, ByVal e As HotKeyIsSetEventArgs)
 
         Dim hkc = DirectCast(sender, HotKeyControl)
-        Dim a = DirectCast(hkc.DataContext, APHotkeyControl)
-        Dim ss = DirectCast(a.DataContext, LyncShortcut_ShortcutMenu)
+        Dim hotkeyEditor = DirectCast(hkc.DataContext, APHotkeyControl)
+        Dim shortcut = DirectCast(hotkeyEditor.DataContext, LyncShortcut_ShortcutMenu)
 
-        If ss IsNot Nothing Then
+        If shortcut IsNot Nothing Then
             ' The new shortcut is written to the item itself, not through APHotkeyManager.
             ' Shortcut menu hotkeys are kept per item.
-            ss.Hotkey = e.Shortcut
-            ShortcutManager.Current.UnregisterShortcutHotkey(ss)
-            e.Cancel = Not ShortcutManager.Current.RegisterShortcutHotkey(ss)
+            shortcut.Hotkey = e.Shortcut
+            ShortcutManager.Current.UnregisterShortcutHotkey(shortcut)
+            e.Cancel = Not ShortcutManager.Current.RegisterShortcutHotkey(shortcut)
         End If
 
     End Sub
@@ -329,11 +329,11 @@ Public Class SettingsWindow
         If String.IsNullOrWhiteSpace(sender.Text) Then
 
             Dim hkc = DirectCast(sender, HotKeyControl)
-            Dim a = DirectCast(hkc.DataContext, APHotkeyControl)
-            Dim ss = DirectCast(a.DataContext, LyncShortcut_ShortcutMenu)
-            If ss IsNot Nothing Then
-                ss.Hotkey = String.Empty
-                ShortcutManager.Current.UnregisterShortcutHotkey(ss)
+            Dim hotkeyEditor = DirectCast(hkc.DataContext, APHotkeyControl)
+            Dim shortcut = DirectCast(hotkeyEditor.DataContext, LyncShortcut_ShortcutMenu)
+            If shortcut IsNot Nothing Then
+                shortcut.Hotkey = String.Empty
+                ShortcutManager.Current.UnregisterShortcutHotkey(shortcut)
             End If
 
         End If
@@ -439,12 +439,12 @@ Public Class SettingsWindow
     ''' shortcut item is taken from that control's DataContext, which is the list's selection.
     ''' </summary>
     Private Sub hkshortcuthotkey_Checked(sender As Object, e As RoutedEventArgs)
-        Dim a = DirectCast(DirectCast(sender, CheckBox).DataContext, APHotkeyControl)
-        If Not String.IsNullOrEmpty(a.HKC.Text) Then
-            Dim ss = DirectCast(a.DataContext, LyncShortcut_ShortcutMenu)
-            If ss IsNot Nothing Then
-                ShortcutManager.Current.UnregisterShortcutHotkey(ss)
-                ShortcutManager.Current.RegisterShortcutHotkey(ss)
+        Dim hotkeyEditor = DirectCast(DirectCast(sender, CheckBox).DataContext, APHotkeyControl)
+        If Not String.IsNullOrEmpty(hotkeyEditor.HKC.Text) Then
+            Dim shortcut = DirectCast(hotkeyEditor.DataContext, LyncShortcut_ShortcutMenu)
+            If shortcut IsNot Nothing Then
+                ShortcutManager.Current.UnregisterShortcutHotkey(shortcut)
+                ShortcutManager.Current.RegisterShortcutHotkey(shortcut)
             End If
         End If
     End Sub
@@ -531,10 +531,10 @@ Public Class SettingsWindow
     ''' through its Tag "QASM", because the TabControl's SelectedValuePath is Tag. Renaming that
     ''' Tag in the markup breaks this lookup.
     ''' </summary>
-    Friend Sub EditQASMShortcut(ss As LyncShortcut_ShortcutMenu)
+    Friend Sub EditQASMShortcut(shortcut As LyncShortcut_ShortcutMenu)
         tbctrl_Settings.SelectedValue = "QASM"
         ShortcutMenuListView.Focus()
-        ShortcutMenuListView.SelectedItem = ss
+        ShortcutMenuListView.SelectedItem = shortcut
         ' The selected tab's content is laid out before the name box gets focus. Focus can
         ' fail on an element that is not yet loaded and visible, so this call has to stay
         ' ahead of txbShortcutName.Focus.

@@ -360,9 +360,9 @@ Public Class SettingsWindowViewModel
     ''' prefixed with "/" and sorted. The prefix match ignores case.
     ''' </summary>
     Public Shared Function GetResourceImageNames() As List(Of String)
-        Dim a As Assembly = Assembly.GetEntryAssembly()
-        Dim rsrcName As String = a.GetName().Name + ".g.resources"
-        Using resourceStream As Stream = a.GetManifestResourceStream(rsrcName)
+        Dim entryAssembly As Assembly = Assembly.GetEntryAssembly()
+        Dim rsrcName As String = entryAssembly.GetName().Name + ".g.resources"
+        Using resourceStream As Stream = entryAssembly.GetManifestResourceStream(rsrcName)
             Using reader As New ResourceReader(resourceStream)
                 Return (From entry As DictionaryEntry In reader
                         Select name = String.Format("/{0}", CStr(entry.Key))
@@ -571,11 +571,11 @@ Public Class SettingsWindowViewModel
         Try
             Dim userConfig As Configuration = ConfigurationManager.OpenExeConfiguration(ConfigurationUserLevel.PerUserRoamingAndLocal)
             Dim dialog As OpenFileDialog = New OpenFileDialog() With {.Filter = String.Format(filedialogfilter, Path.GetExtension(userConfig.FilePath)), .FileName = String.Format("{0}Settings.config", "AttendantPro"), .InitialDirectory = Environment.GetFolderPath(Environment.SpecialFolder.Personal)}
-            Dim v As Boolean? = dialog.ShowDialog()
+            Dim dialogResult As Boolean? = dialog.ShowDialog()
 
-            ' v is a nullable Boolean, and a Nothing result is treated as False, so no import
+            ' dialogResult is a nullable Boolean, and a Nothing result is treated as False, so no import
             ' runs.
-            If v Then HelperFunctions.ImportXMLToConfig(dialog.FileName)
+            If dialogResult Then HelperFunctions.ImportXMLToConfig(dialog.FileName)
 
         Catch ex As Exception
             ' Any failure reloads the settings from disk, which discards values that a partial
@@ -616,11 +616,11 @@ Public Class SettingsWindowViewModel
             .InitialDirectory = Environment.GetFolderPath(Environment.SpecialFolder.Personal)
         }
 
-        Dim v As Boolean? = dialog.ShowDialog()
+        Dim dialogResult As Boolean? = dialog.ShowDialog()
 
         ' ShowDialog returns a nullable Boolean, and both Nothing and False mean cancel. Nothing
         ' has been copied or saved yet, so returning here leaves no temp files.
-        If Not v.GetValueOrDefault() Then
+        If Not dialogResult.GetValueOrDefault() Then
             Return
         End If
 

@@ -438,16 +438,16 @@ Public NotInheritable Class ShortcutManager
 
                 ' Same root type as SaveShortcutsToXML. The XmlInclude attributes on LyncShortcuts
                 ' let derived shortcut types round-trip.
-                Dim jobsSerializer As New XmlSerializer(GetType(ObservableCollection(Of LyncShortcuts)))
+                Dim serializer As New XmlSerializer(GetType(ObservableCollection(Of LyncShortcuts)))
 
                 ' Deserialization happens before Clear. A parse error jumps to the Catch with
                 ' QASCollection still holding its old items.
-                Dim originalObservableCollection = CType(jobsSerializer.Deserialize(New StringReader(CustomShortcutXML)), ObservableCollection(Of LyncShortcuts))
+                Dim loadedShortcuts = CType(serializer.Deserialize(New StringReader(CustomShortcutXML)), ObservableCollection(Of LyncShortcuts))
 
                 ' The collection is cleared and refilled rather than replaced, so the four views
                 ' and the synchronization lock stay attached to the same instance.
                 My.Settings.QASCollection.Clear()
-                For Each shortcut In originalObservableCollection
+                For Each shortcut In loadedShortcuts
                     My.Settings.QASCollection.Add(shortcut)
                 Next
                 ' Registers hotkeys from the newly loaded set.

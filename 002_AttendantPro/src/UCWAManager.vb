@@ -98,13 +98,13 @@ Public NotInheritable Class UCWAManager
     End Sub
     Private Sub InitializeSipAddressAndCreds(sipaddress As String)
         logger.Trace($"{NameOf(UCWAManager)}-Initialize SipAddress and Credentials")
-        Using m_credential = SavedCredsManager.Current.RetrieveCredential(SavedCredsManager.CredType.UCWA)
+        Using credential = SavedCredsManager.Current.RetrieveCredential(SavedCredsManager.CredType.UCWA)
             ' Password auth needs both an alternate SIP address and saved UCWA credentials; if
             ' either is missing, Windows auth is used.
-            If Not String.IsNullOrEmpty(My.Settings.UCWA_AlternateSipAddress) AndAlso m_credential IsNot Nothing Then
+            If Not String.IsNullOrEmpty(My.Settings.UCWA_AlternateSipAddress) AndAlso credential IsNot Nothing Then
                 'If we got UCWA-specific credentials and user set a different SipAddress, they want to connect with password auth
                 UserSipAddress = HelperFunctions.RemoveSipProtocolFromString(My.Settings.UCWA_AlternateSipAddress)
-                UserCredentials = New Net.NetworkCredential(m_credential.Username, m_credential.SecurePassword)
+                UserCredentials = New Net.NetworkCredential(credential.Username, credential.SecurePassword)
                 AuthType = UcwaAppAuthenticationTypes.Password
             Else
                 'Otherwise use windows auth
@@ -168,13 +168,13 @@ Public NotInheritable Class UCWAManager
     ''' even a failed one.
     ''' </summary>
     Public Async Function SetMyCallForwarding(ForwardingType As ForwardingTypeEnum, Optional CustomDestination As String = "") As Task(Of UcwaAppOperationResult)
-        Dim udr As UcwaAppOperationResult
-        udr = Nothing
+        Dim result As UcwaAppOperationResult
+        result = Nothing
         ' Waiting here keeps a call made during startup from reading UCWAInitialized before
         ' sign-in finishes.
         If Initialization IsNot Nothing Then Await Initialization
         logger.Debug($"Changing Forwarding: {ForwardingType}; Custom Destination: {CustomDestination}")
-        If Not UCWAInitialized Then Return udr
+        If Not UCWAInitialized Then Return result
         Dim tries = 0
         ' At most two attempts. A failed result signs in again before the retry. A Nothing result
         ' also gets a second try, without a sign-in.
@@ -182,17 +182,17 @@ Public NotInheritable Class UCWAManager
             tries += 1
             Select Case ForwardingType
                 Case ForwardingTypeEnum.Off
-                    udr = Await UcwaApp?.Me?.SetForwarding_TurnOff()
+                    result = Await UcwaApp?.Me?.SetForwarding_TurnOff()
                 Case ForwardingTypeEnum.Voicemail
-                    udr = Await UcwaApp?.Me?.SetForwarding_Voicemail()
+                    result = Await UcwaApp?.Me?.SetForwarding_Voicemail()
                 Case ForwardingTypeEnum.Custom
-                    udr = Await UcwaApp?.Me?.SetForwarding_Custom(CustomDestination)
+                    result = Await UcwaApp?.Me?.SetForwarding_Custom(CustomDestination)
                 Case Else
             End Select
 
-            If udr IsNot Nothing AndAlso Not udr.IsSuccessStatus Then Await Signin()
-        Loop Until tries = 2 OrElse udr?.IsSuccessStatus
-        Return udr
+            If result IsNot Nothing AndAlso Not result.IsSuccessStatus Then Await Signin()
+        Loop Until tries = 2 OrElse result?.IsSuccessStatus
+        Return result
     End Function
 
 

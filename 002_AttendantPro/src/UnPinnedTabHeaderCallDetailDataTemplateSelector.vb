@@ -24,27 +24,27 @@ Public Class UnPinnedTabHeaderCallDetailDataTemplateSelector
     Public Overrides Function SelectTemplate(item As Object, container As DependencyObject) As DataTemplate
         ' A non-wrapper item throws InvalidCastException here. A Nothing item fails on the
         ' next line.
-        Dim lvm As DetailPanelWrapper = CType(item, DetailPanelWrapper)
+        Dim detailPanel As DetailPanelWrapper = CType(item, DetailPanelWrapper)
 
-        If lvm.DetailInfoType = DetailPanelType.Company Then
+        If detailPanel.DetailInfoType = DetailPanelType.Company Then
             Return CompanyTemplate
-        ElseIf lvm.DetailInfoType = DetailPanelType.CallInfo Then
+        ElseIf detailPanel.DetailInfoType = DetailPanelType.CallInfo Then
             Return CallInfoTemplate
-        ElseIf lvm.DetailInfoType = DetailPanelType.RecordingInfo Then
+        ElseIf detailPanel.DetailInfoType = DetailPanelType.RecordingInfo Then
             Return RecordingInfoTemplate
-        ElseIf lvm.DetailInfoType = DetailPanelType.CrmInfo Then
+        ElseIf detailPanel.DetailInfoType = DetailPanelType.CrmInfo Then
             Return CrmInfoTemplate
-        ElseIf lvm.DetailInfoType = DetailPanelType.RelatedPeople Then
+        ElseIf detailPanel.DetailInfoType = DetailPanelType.RelatedPeople Then
             Return RelatedPeopleTemplate
-        ElseIf lvm.DetailInfoType = DetailPanelType.ContactCompanyInfo Then
+        ElseIf detailPanel.DetailInfoType = DetailPanelType.ContactCompanyInfo Then
             Return CompanyContactTemplate
-        ElseIf lvm.DetailInfoType = DetailPanelType.Calendar Then
+        ElseIf detailPanel.DetailInfoType = DetailPanelType.Calendar Then
             Return CalendarContactTemplate
         End If
 
         ' A DetailPanelType with no branch stops here instead of showing an empty panel. A new
         ' panel type needs both a template property and a branch.
-        Throw New NotImplementedException($"Please handle the type - {lvm.DetailInfoType}")
+        Throw New NotImplementedException($"Please handle the type - {detailPanel.DetailInfoType}")
 
     End Function
 End Class
