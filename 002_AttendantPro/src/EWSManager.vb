@@ -428,7 +428,7 @@ Partial Public NotInheritable Class EWSManager
 
 #Region "Public Folders"
 
-    Friend Sub SaveSelectedPFFolcers(pflist As List(Of EWSContactPublicFolder))
+    Friend Sub SaveSelectedPFFolders(pflist As List(Of EWSContactPublicFolder))
         If pflist IsNot Nothing AndAlso pflist.Count > 0 Then
             With My.MySettings.Default
                 ' Same rule as for personal folders: only selected ids are stored, and the

@@ -26,7 +26,7 @@ Public Class SettingsWindow
         ' loading, the stored selection is left untouched. DataContext must be a
         ' SettingsWindowViewModel, or the cast throws.
         If DirectCast(DataContext, SettingsWindowViewModel).PFList.IsCompleted Then
-            EWSManager.Current.SaveSelectedPFFolcers(DirectCast(DataContext, SettingsWindowViewModel).PFList.Result)
+            EWSManager.Current.SaveSelectedPFFolders(DirectCast(DataContext, SettingsWindowViewModel).PFList.Result)
         End If
     End Sub
 
