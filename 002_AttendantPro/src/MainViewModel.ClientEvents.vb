@@ -271,7 +271,6 @@ Partial Public NotInheritable Class MainViewModel
                 IncomingCalls.Remove(conv)
                 HoldingCalls.Remove(conv)
                 CurrentCalls.Remove(conv)
-                RaisePropertyChanged(NameOf(CurrentConversation))
             End If
             ' Views are refreshed even when the conversation stays listed.
             RefreshConversationViews()
@@ -534,8 +533,6 @@ Partial Public NotInheritable Class MainViewModel
                 CurrentCalls.Remove(cvm)
                 IncomingCalls.Remove(cvm)
             End If
-            ' The main window's call panel reads the current call through CurrentConversation.
-            RaisePropertyChanged(NameOf(CurrentConversation))
         End If
 
     End Sub

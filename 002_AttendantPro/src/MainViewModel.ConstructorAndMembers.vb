@@ -32,6 +32,8 @@ Partial Public NotInheritable Class MainViewModel
         ManagedContactList = ImmutableDictionary.Create(Of String, ContactViewModel)()
         IncomingCalls = New ObservableCollection(Of ConversationViewModel)
         CurrentCalls = New ObservableCollection(Of ConversationViewModel)
+        ' The main window's call panel reads the current call through CurrentConversation, the first of this list.
+        AddHandler CurrentCalls.CollectionChanged, Sub() RaisePropertyChanged(NameOf(CurrentConversation))
         HoldingCalls = New ObservableCollection(Of ConversationViewModel)
         _contactgroups = New ObservableCollection(Of ContactGroupBase)
         CvsContactGroups = New CollectionViewSource With {.Source = _contactgroups}
