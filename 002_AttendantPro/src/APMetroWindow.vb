@@ -28,7 +28,11 @@ Public Class APMetroWindow
     End Sub
     Private Sub APMetroWindow_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
         HelperFunctions.SetAppTheme(Me)
+        RemoveHandler My.Settings.PropertyChanged, AddressOf MySettingsPropertyChanged
         AddHandler My.Settings.PropertyChanged, AddressOf MySettingsPropertyChanged
+    End Sub
+    Private Sub APMetroWindow_Closed(sender As Object, e As EventArgs) Handles Me.Closed
+        RemoveHandler My.Settings.PropertyChanged, AddressOf MySettingsPropertyChanged
     End Sub
     ''' <summary>
     ''' Only these three settings affect the theme; any other settings change is ignored.
