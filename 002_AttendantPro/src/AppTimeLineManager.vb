@@ -151,7 +151,7 @@ Public NotInheritable Class AppTimeLineManager
                 UpdateAppEndTime(DateTime.Now)
 
                 'timeout in 3 seconds if user presses Exit button before app has time to process current timeline
-                Await Policy.TimeoutAsync(3).WrapAsync(Policy.HandleResult(Of Boolean)(Function(result As Boolean) result = False).RetryForeverAsync).ExecuteAsync(Async Function() Await WriteToCsvAndRemoveFromDbAsync(CurrentAppTimeline))
+                Await Policy.TimeoutAsync(3).WrapAsync(Policy.HandleResult(Of Boolean)(Function(result As Boolean) result = False).WaitAndRetryForeverAsync(Function(count) TimeSpan.FromSeconds(1))).ExecuteAsync(Async Function() Await WriteToCsvAndRemoveFromDbAsync(CurrentAppTimeline))
 
                 logger.Info($"AppTimeLine: ShutDownApp {CurrentAppTimeline}")
             End If
