@@ -124,7 +124,9 @@ Public NotInheritable Class CRMManager
     Private Function BuildOpenFormURL(ByVal entityid As AliasedValue) As String
         Dim formurl As String = String.Empty
         Dim entityguid As String = entityid?.Value?.ToString
-        Dim serverDeployUri As String = mgr?.ConnectedOrgPublishedEndpoints.Item(EndpointType.WebApplication)
+        Dim endpoints = mgr?.ConnectedOrgPublishedEndpoints
+        Dim serverDeployUri As String = Nothing
+        If endpoints IsNot Nothing Then endpoints.TryGetValue(EndpointType.WebApplication, serverDeployUri)
         If Not String.IsNullOrEmpty(entityguid) AndAlso Not String.IsNullOrEmpty(serverDeployUri) Then
             Try
                 Dim crmserver As New Uri(serverDeployUri)
@@ -318,7 +320,7 @@ Public NotInheritable Class CRMManager
                         ' The call is closed as completed only when Create returned an ID, so it
                         ' is recorded as a finished activity rather than an open one.
                         If newPhoneCallActivityID.HasValue Then _
-                        mgr?.CrmSvc?.CloseActivity("phonecall", newPhoneCallActivityID, "completed", "made")
+                        mgr?.CrmSvc?.CloseActivity("phonecall", newPhoneCallActivityID, "completed", If(calldir = CallDirection.Inbound, "received", "made"))
                     Catch ex As Exception
                         logger.Error(ex, "Error creating CRM phone call.")
                     End Try

@@ -141,7 +141,7 @@ Public Class IntegrationTests
                                     End Function)
             Assert.Equal("Asked about the invoice", Assert.Single(Fetch(crm, "annotation", "objectid", contactId))("notetext"))
             Dim logged = Assert.Single(Fetch(crm, "phonecall", "regardingobjectid", contactId))
-            Assert.Equal({"Call back after three", "+442079460817", "completed"}, {logged("subject"), logged("phonenumber"), logged("statecode")})
+            Assert.Equal({"Call back after three", "+442079460817", "completed", "received"}, {logged("subject"), logged("phonenumber"), logged("statecode"), logged("statuscode")})
             Assert.Equal({False, True}, {logged("directioncode"), logged("leftvoicemail")})
             Assert.Equal(contactId, CType(logged("from"), Entity())(0).GetAttributeValue(Of EntityReference)("partyid").Id)
             Assert.Equal(svc.GetMyCrmUserId(), CType(logged("to"), Entity())(0).GetAttributeValue(Of EntityReference)("partyid").Id)
