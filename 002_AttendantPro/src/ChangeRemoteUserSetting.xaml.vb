@@ -6,6 +6,10 @@ Public Class ChangeRemoteUserSetting
     Friend Contact As ContactViewModel
     Private CurrentNote As String
     Private CurrentPresence As ContactAvailability
+    Private Sub ChangeRemoteUserSetting_Closed(sender As Object, e As EventArgs) Handles Me.Closed
+        RemoveHandler My.Settings.PropertyChanged, AddressOf MyPropertyChanged
+    End Sub
+
     Private Sub ChangeRemoteUserSetting_Closing(sender As Object, e As CancelEventArgs) Handles Me.Closing
         ' Whatever closes the dialog, including Cancel, ShowDialog reports True.
         DialogResult = True
@@ -29,7 +33,7 @@ Public Class ChangeRemoteUserSetting
             RemoteCommandManager.Current.ChangeRemoteUsersNote(Contact.Uri, NewNote.Text)
         End If
         ' Compares with the contact's availability at click time, not the value captured on load.
-        If Not NewPresence.SelectedValue.Equals(Contact.Availability.ToString()) Then
+        If NewPresence.SelectedValue IsNot Nothing AndAlso Not NewPresence.SelectedValue.Equals(Contact.Availability.ToString()) Then
             ' Reset is not a ContactAvailability name, so it uses PresenceOptions.Reset rather
             ' than Enum.Parse.
             If NewPresence.SelectedValue.Equals("Reset") Then
