@@ -170,11 +170,15 @@ Public MustInherit Class ContactGroupBase
         Dim cvmList = ContactListNoRefresh.ListofContactViewModels
 
         ' Every member's Initialization must finish before its contact information is read; a
-        ' faulted task makes the Await throw.
+        ' faulted task is logged and the members are still checked one by one below.
         Dim tlist As List(Of Task) = (From cvm As ContactViewModel In cvmList
                                       Select cvm.Initialization).ToList
 
-        Await Task.WhenAll(tlist)
+        Try
+            Await Task.WhenAll(tlist)
+        Catch ex As Exception
+            logger.Error(ex, "GetGroupCallorIM_ContactList Initialization Exception: ")
+        End Try
 
         For Each cvm In cvmList
             Try

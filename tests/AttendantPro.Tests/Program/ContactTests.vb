@@ -46,6 +46,25 @@ Public Class ContactTests
         End Try
     End Function
 
+    Private Shared ReadOnly ContactFileSettings As String() = {"Search_SearchType", "Search_SearchPrefilter", "SearchSource_CSVTextFileImport", "SearchSource_CSVNetworkPath",
+        "SearchSource_EWSAddressBookDownload", "SearchSource_EWSPersonalContactsDownload", "SearchSource_EWSPublicFolderDownload", "EWSGALLastDownloaded", "LoadBlankCustomAttributes"}
+
+    ''' <summary>Writes one contact file to the store's folder (as the network contacts folder) and runs the program's import of
+    ''' the outside contacts with that file as their only source and the advanced search on (the settings of ContactFileSettings).</summary>
+    Private Shared Async Function ImportContactFile(store As TempStore, ParamArray lines() As String) As Task
+        Dim s = AttendantPro.My.Settings
+        IO.File.WriteAllLines(IO.Path.Combine(store.Folder, "contacts.csv"), lines)
+        s.Search_SearchType = "Advanced"
+        s.Search_SearchPrefilter = ""
+        s.SearchSource_CSVTextFileImport = True
+        s.SearchSource_CSVNetworkPath = store.Folder
+        s.SearchSource_EWSAddressBookDownload = False
+        s.SearchSource_EWSPersonalContactsDownload = False
+        s.SearchSource_EWSPublicFolderDownload = False
+        s.EWSGALLastDownloaded = Date.UtcNow
+        Await CType(GetType(MainViewModel).GetMethod("InitializeAndImportExternalContacts", Flags).Invoke(store.Main, {Task.CompletedTask}), Task)
+    End Function
+
     ' The address-book cache loads only the contacts a saved search filter takes (fields of one filter together, any of the
     ' filters); the advanced search then matches each word in any field and each field:(value) in its field, ignoring case,
     ' with the search prefilter added to what is typed.
@@ -167,6 +186,25 @@ Public Class ContactTests
                 shortcuts.Remove(search)
             End Try
             Await TempStore.WaitFor(Function() Not listed())
+        End Using
+    End Function
+
+    ' A saved search's group IM goes to its members with a Lync address; a member of a contact file known only by name (the
+    ' Lync client has no contact to look up for it) is left out, not the whole IM.
+    <Fact>
+    Public Async Function SavedSearchGroupIM_GoesToTheMembersWithALyncAddress() As Task
+        Dim amy = $"sip:amy.{Guid.NewGuid():N}@example.test"
+        Using store As New TempStore(), kept As New KeptSettings(ContactFileSettings)
+            Dim was = ExternalList.GetValue(store.Main)
+            Try
+                Await ImportContactFile(store, "DisplayName,SipAddress,Department", "Zed Name,,Desk", $"Amy Lee,{amy},Desk")
+                Dim group As New SavedSearchContactGroup(New LyncShortcut_ShortcutMenu With {.Name = "Desk", .Action = New SavedSearch With {.SearchString = "department:(desk)"}}, store.Main)
+                Dim members = CType(group.ContactList, ContactSearchListViewModelV2)
+                Await TempStore.WaitFor(Function() Not members.IsSearching AndAlso members.ListofContactViewModels.Count = 2)
+                Assert.Equal({amy}, Await group.GetGroupIM_URIList())
+            Finally
+                ExternalList.SetValue(store.Main, was)
+            End Try
         End Using
     End Function
 
