@@ -20,6 +20,8 @@ Public Class ContactListViewModel
 
     Public Property TryFillAgain As Boolean = False
 
+    Private _fillgeneration As Integer = 0
+
     Private _mySelectedContact As ContactViewModel
     Public Property MySelectedContact As ContactViewModel
         Get
@@ -89,6 +91,7 @@ Public Class ContactListViewModel
 
         _mvm = parentviewmodel
         _lynccontactgroup = group
+        Dim _generation As Integer = _fillgeneration
 
         ' For distribution groups the list is still empty when Fill returns. Members are added
         ' by DGGetAllMembersCallback.
@@ -102,16 +105,17 @@ Public Class ContactListViewModel
             If Not _dg.IsExpanded Then
                 _dg.BeginExpand(
                         Sub(t)
-                            ' This runs on a Lync callback thread. A failed expand is only
-                            ' logged: the list stays empty and TryFillAgain is not set.
+                            ' This runs on a Lync callback thread. A failed expand is
+                            ' logged and sets TryFillAgain.
                             Try
                                 _dg.EndExpand(t)
                                 logger.trace("{0}: DG Expanded After: {1}", "Fill", _dg.IsExpanded)
                                 ' once expanded, try to add contacts to contactlist
-                                Dim asyncstate = New Object() {_dg}
+                                Dim asyncstate = New Object() {_dg, _generation}
                                 _dg.BeginGetAllMembers(AddressOf DGGetAllMembersCallback, asyncstate)
                             Catch ex As Exception
                                 logger.Error(ex, "{0}: Error while expanding distribution group.", "Fill")
+                                TryFillAgain = True
                                 Exit Sub
                             End Try
                         End Sub, Nothing)
@@ -120,7 +124,7 @@ Public Class ContactListViewModel
                 logger.trace("{0}: DG Expanded After: {1}", "Fill", _dg.IsExpanded)
             Else
                 ' Dg is already expanded. Add contacts to contactlist
-                Dim asyncstate = New Object() {_dg}
+                Dim asyncstate = New Object() {_dg, _generation}
                 _dg.BeginGetAllMembers(AddressOf DGGetAllMembersCallback, asyncstate)
             End If
 
@@ -165,12 +169,14 @@ End Sub
                                                           Dim _policywrap As Polly.Wrap.PolicyWrap = _fallback.Wrap(_retry)
                                                           _policywrap.Execute(Sub()
                                                                                   logger.Trace("{0}: Before get all members.", "DGGetAllMembersCallback")
-                                                                                  ' AsyncState is the one-element array built in Fill.
+                                                                                  ' AsyncState is the array built in Fill.
                                                                                   ' Element 0 is the group that started
                                                                                   ' BeginGetAllMembers.
                                                                                   Dim _groupmems As Lync.Group.ContactCollection = CType(DirectCast(ar.AsyncState, Object())(0), Lync.Group.DistributionGroup).EndGetAllMembers(ar)
                                                                                   logger.Trace("{0}: After get all members.", "DGGetAllMembersCallback")
-                                                                                  FillContactList(_groupmems)
+                                                                                  If CInt(DirectCast(ar.AsyncState, Object())(1)) = _fillgeneration Then
+                                                                                      FillContactList(_groupmems)
+                                                                                  End If
                                                                                   logger.Trace("{0}: After fill contact list.", "DGGetAllMembersCallback")
 
                                                                               End Sub)
@@ -210,6 +216,7 @@ End Sub
             ctc.RemoveEventHandlers()
         Next
 
+        _fillgeneration += 1
         _contactlist.Clear()
         _lynccontactgroup = Nothing
     End Sub
@@ -219,30 +226,35 @@ End Sub
 #Region " Private methods "
 
     Private Sub group_ContactAdded(sender As Object, e As Lync.Group.GroupMemberChangedEventArgs)
-        ' No duplicate check: a contact already in the list gets a second entry.
-        Dim ctc As New ContactViewModel(e.Contact, _mvm)
+        Application.Current.Dispatcher.Invoke(Sub()
+                                                  ' No duplicate check: a contact already in the list gets a second entry.
+                                                  Dim ctc As New ContactViewModel(e.Contact, _mvm)
 
-        _contactlist.Add(ctc)
-        _mvm.RefreshContactSubscription()
+                                                  _contactlist.Add(ctc)
+                                                  _mvm.RefreshContactSubscription()
+                                              End Sub)
 
     End Sub
 
     Private Sub group_ContactRemoved(sender As Object, e As Lync.Group.GroupMemberChangedEventArgs)
 
-        Dim ctc As ContactViewModel = Nothing
-        ' Only the first entry with a matching URI is removed.
-        For Each x In _contactlist
-            ' This is an ordinal, case-sensitive string comparison of the URIs.
-            If x.LyncContact.Uri.Equals(e.Contact.Uri) Then
-                ctc = x
-                Exit For
-            End If
-        Next
-        If ctc IsNot Nothing Then
-            _contactlist.Remove(ctc)
-        End If
-        ' The subscription is refreshed even when no entry matched.
-        _mvm.RefreshContactSubscription()
+        Application.Current.Dispatcher.Invoke(Sub()
+                                                  Dim ctc As ContactViewModel = Nothing
+                                                  ' Only the first entry with a matching URI is removed.
+                                                  For Each x In _contactlist
+                                                      ' This is an ordinal, case-sensitive string comparison of the URIs.
+                                                      If x.LyncContact.Uri.Equals(e.Contact.Uri) Then
+                                                          ctc = x
+                                                          Exit For
+                                                      End If
+                                                  Next
+                                                  If ctc IsNot Nothing Then
+                                                      ctc.RemoveEventHandlers()
+                                                      _contactlist.Remove(ctc)
+                                                  End If
+                                                  ' The subscription is refreshed even when no entry matched.
+                                                  _mvm.RefreshContactSubscription()
+                                              End Sub)
 
     End Sub
 
