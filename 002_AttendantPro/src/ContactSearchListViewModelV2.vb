@@ -145,7 +145,7 @@ Public Class ContactSearchListViewModelV2
             Dim temp As List(Of Contact) = New List(Of Contact)
             For Each c In searchResult.Contacts
                 ' Contacts whose setting equals source type 0 are kept without checking any
-                ' filter. Every other contact is added once for each filter it matches.
+                ' filter. Every other contact is added once if it matches any filter.
                 If If(c?.Settings?(CType(805306371, ContactSetting)), Nothing) = CType(0, ContactSourceTypes) Then
                     temp.Add(c)
                 Else
@@ -154,6 +154,7 @@ Public Class ContactSearchListViewModelV2
                         If infoValue IsNot Nothing AndAlso
                             (infoValue.ToString().IndexOf(filter.Value, StringComparison.OrdinalIgnoreCase) >= 0) Then
                             temp.Add(c)
+                            Exit For
                         End If
                     Next
                 End If
@@ -475,6 +476,9 @@ Public Class ContactSearchListViewModelV2
             End If
         Catch ex As OperationCanceledException
             logger.Info(String.Format("Advanced Search 1: Search Canceled: {0}", SearchString))
+        Catch ex As Exception
+            logger.Error(ex, String.Format("SearchForContact: Error - {0}", SearchString))
+            ClearSearchStatus()
         Finally
             logger.Trace("SearchForContact: Exit   {0}", SearchString)
         End Try
