@@ -503,7 +503,7 @@ Partial Public Class ContactViewModel
             timeZoneInfo = TimeZoneInfo.FindSystemTimeZoneById(TimeZoneNameConverter.myMapTimeZoneId(contactTimeZoneName))
 
             If timeZoneInfo IsNot Nothing Then
-                Return TimeZoneInfo.ConvertTime(mydateTime, mytimezoneinfo, timeZoneInfo)
+                Return TimeZoneInfo.ConvertTime(DateTime.SpecifyKind(mydateTime, DateTimeKind.Unspecified), mytimezoneinfo, timeZoneInfo)
 
             Else
                 Return UTCTime.AddHours(-8.0)
@@ -549,7 +549,7 @@ Partial Public Class ContactViewModel
 
     Public Property EWSContactNote_Updated As String
         Get
-            Return _ewsContactNote
+            Return If(_ewsContactNote_Updated, _ewsContactNote)
         End Get
         Set(value As String)
             _ewsContactNote_Updated = value
