@@ -41,6 +41,8 @@ Partial Public Class ContactViewModel
                                                                              End If
                                                                          End If
                                                                      Catch ex As Exception
+                                                                         Me.LogContactToNLog($"Error changing Status Change Alert Tag.", LogLevel.Error, LoggingHelper.LogSource.Sub, ex)
+                                                                         Me.RaisePropertyChanged(NameOf(TaggedForAvailable))
                                                                      End Try
                                                                  End Sub, LyncContact)
             End If
