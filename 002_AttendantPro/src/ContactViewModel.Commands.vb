@@ -72,7 +72,7 @@ Partial Public Class ContactViewModel
                 LogUserAction($"Add/Copy to Group: {mygrp?.Name}", NameOf(AddContactToGroupExecute))
                 ' The group is passed as the async state so the callback can call
                 ' EndAddContact on the same group that began the operation. A failure inside
-                ' the callback is swallowed and is not logged.
+                ' the callback is logged.
                 mygrp.BeginAddContact(LyncContact, Sub(ar)
                                                        Try
                                                            If ar.IsCompleted Then
@@ -80,6 +80,7 @@ Partial Public Class ContactViewModel
                                                                lgrp?.EndAddContact(ar)
                                                            End If
                                                        Catch ex As Exception
+                                                           LogContactToNLog($"{NameOf(AddContactToGroupExecute)} Exception.", NLog.LogLevel.Error, LoggingHelper.LogSource.Sub, ex)
 
                                                        End Try
                                                    End Sub, mygrp)
@@ -199,7 +200,7 @@ Partial Public Class ContactViewModel
             If myGrp IsNot Nothing Then
                 LogUserAction($"Remove from Group: {myGrp?.Name}", NameOf(RemoveContactFromGroupExecute))
                 ' The group travels as the async state so that EndRemoveContact runs on the
-                ' group that began the removal. Exceptions in the callback are swallowed.
+                ' group that began the removal. Exceptions in the callback are logged.
                 myGrp.BeginRemoveContact(LyncContact, Sub(ar)
                                                           Try
                                                               If ar.IsCompleted Then
@@ -207,6 +208,7 @@ Partial Public Class ContactViewModel
                                                                   lgrp?.EndRemoveContact(ar)
                                                               End If
                                                           Catch ex As Exception
+                                                              LogContactToNLog($"{NameOf(RemoveContactFromGroupExecute)} Exception.", NLog.LogLevel.Error, LoggingHelper.LogSource.Sub, ex)
 
                                                           End Try
 
