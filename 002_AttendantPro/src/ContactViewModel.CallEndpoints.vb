@@ -103,7 +103,7 @@ Partial Public Class ContactViewModel
             End If
 
         Catch ex As Exception
-
+            LogContactToNLog($"{NameOf(StartCall)} Exception.", LogLevel.Error, LoggingHelper.LogSource.Sub, ex)
         End Try
     End Sub
 
