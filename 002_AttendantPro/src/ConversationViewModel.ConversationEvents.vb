@@ -261,6 +261,7 @@ Partial Public Class ConversationViewModel
             ' The period of -1 ms makes this a one-shot timer that fires once after
             ' InactiveWindowCloseSeconds. Keeping it in a field holds a reference to it while it
             ' waits. The callback runs on a thread-pool thread, not the UI thread.
+            convclosetimer?.Dispose()
             convclosetimer = New System.Threading.Timer(New System.Threading.TimerCallback(AddressOf ConvCloseTimer_Callback), Nothing, TimeSpan.FromSeconds(My.Settings.InactiveWindowCloseSeconds), TimeSpan.FromMilliseconds(-1))
         End If
     End Sub
@@ -326,10 +327,10 @@ Partial Public Class ConversationViewModel
         UpdateMainParticipant()
     End Sub
     Public Sub RegisterParticipantEvents(part As Participant)
-        AddHandler part.PropertyChanged, AddressOf Participant_PropertyChanged
         ' The membership check stops the IM handlers from being attached twice when the same
         ' participant is registered again.
         If Not _participantList.Contains(part) Then
+            AddHandler part.PropertyChanged, AddressOf Participant_PropertyChanged
             _participantList = _participantList.Add(part)
             Dim imMod As InstantMessageModality = part.Modalities?(ModalityTypes.InstantMessage)
             If imMod IsNot Nothing Then
