@@ -227,7 +227,7 @@ Partial Public Class ConversationViewModel
                 Await VideoChannel.StopAsync()
             End If
         Catch ex As Exception
-
+            logger.Error(ex, "Error starting, resuming, pausing or stopping the video channel.")
         End Try
     End Sub
 
