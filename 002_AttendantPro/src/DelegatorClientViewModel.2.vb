@@ -232,7 +232,7 @@ Public Class DelegatorClientViewModel
         Set(ByVal value As DelegatorClientViewModel)
 
             _delegatorClient = value
-            RaisePropertyChanged("ReceptionistView")
+            RaisePropertyChanged("RegisteredDelegator")
 
         End Set
     End Property
