@@ -73,9 +73,8 @@ Partial Public NotInheritable Class EWSManager
                 Dim ewServ As ExchangeService = Await GetExchangeService()
                 If ewServ IsNot Nothing Then
                     Dim view As New ItemView(1) With {.PropertySet = New PropertySet(BasePropertySet.IdOnly, ContactSchema.DisplayName)}
-                    ' This is a substring match, so a shorter name also matches a longer display
-                    ' name; only the first result is used.
-                    Dim filter As New SearchFilter.ContainsSubstring(ContactSchema.DisplayName, contactdisplayname)
+                    ' This is an exact display name match; only the first result is used.
+                    Dim filter As New SearchFilter.IsEqualTo(ContactSchema.DisplayName, contactdisplayname)
                     SetClientRequestGuid(ewServ)
                     Dim folderResults As FindItemsResults(Of Item) = ewServ.FindItems(APContactsFolder.Id, filter, view)
                     ' An item that is not a Contact makes the cast throw, and the Catch returns
@@ -134,12 +133,13 @@ Partial Public NotInheritable Class EWSManager
             ' The SIP URI is used as the display-name search text.
             Dim result = Await GetOutlook_EWSContactDB(contacturi)
             ' When no contact is found, Item2 still holds an empty EWS_Contact_DB, so that caller
-            ' is cached too and not looked up again.
+            ' is cached too and kept current by the folder's item events; one made before the
+            ' contacts folder is known is not cached, so it is looked up again.
             If result?.Item2 IsNot Nothing Then
                 contact = New EWSContactDBViewModel(contacturi)
                 contact.Refresh(result.Item2)
                 ' Add returns a new list, which is assigned back.
-                ListOfEWSContactDBViewModel = ListOfEWSContactDBViewModel.Add(contact)
+                If result.Item1 OrElse APContactsFolder IsNot Nothing Then ListOfEWSContactDBViewModel = ListOfEWSContactDBViewModel.Add(contact)
             End If
         End If
         Return contact

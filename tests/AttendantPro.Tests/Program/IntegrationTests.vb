@@ -195,11 +195,14 @@ Public Class IntegrationTests
             Await ews.Initialization
             Assert.Equal(ConnectionStatus.Success, ews.ConnectionStatus)
             Dim uri = $"sip:{Guid.NewGuid():N}@example.test"
+            ' Records are named by the uri: another contact's, whose uri starts with this one, is not this contact's.
+            Assert.True(Await ews.SaveOutlookContactNote(uri & ".uk", "Prefers post"))
             Assert.Equal(Tuple.Create(False, CStr(Nothing)), Await ews.GetOutlookContactNotes(uri))
             For Each note In {"Prefers e-mail", "Call after three"}
                 Assert.True(Await ews.SaveOutlookContactNote(uri, note))
                 Assert.Equal(Tuple.Create(True, note), Await ews.GetOutlookContactNotes(uri))
             Next
+            Assert.Equal(Tuple.Create(True, "Prefers post"), Await ews.GetOutlookContactNotes(uri & ".uk"))
 
             Dim mailbox = $"{Guid.NewGuid():N}@example.test"
             Dim exchange As New ExchangeService(ExchangeVersion.Exchange2013) With {.Url = New Uri("https://example.test/EWS/Exchange.asmx")}
