@@ -578,10 +578,10 @@ Partial Public NotInheritable Class EWSManager
         Dim firstDay As Integer = 0
         Dim dayRanges As IEnumerable(Of Tuple(Of Date, Date))
         ' One second is taken off the end so a range ending at midnight does not produce an
-        ' empty extra day. For example, 10:00 Monday to 15:00 Wednesday gives 2 days 4:59:59,
-        ' so Days + 1 = 3 pieces. 00:00 Monday to 00:00 Wednesday gives 1 day 23:59:59, so 2
-        ' pieces.
-        Dim span As TimeSpan = itemEnd.AddSeconds(-1) - itemStart
+        ' empty extra day. The span is measured from midnight of the start day. For example,
+        ' 10:00 Monday to 15:00 Wednesday gives 2 days 14:59:59, so Days + 1 = 3 pieces.
+        ' 00:00 Monday to 00:00 Wednesday gives 1 day 23:59:59, so 2 pieces.
+        Dim span As TimeSpan = itemEnd.AddSeconds(-1) - itemStart.Date
 
         ' Each calendar day is clipped to the item. The first piece starts at the item start,
         ' the last piece ends at the item end, and the days between run from midnight to

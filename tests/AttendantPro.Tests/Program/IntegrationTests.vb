@@ -215,6 +215,20 @@ Public Class IntegrationTests
         End Function)
     End Function
 
+    ' A contact's agenda is the calendar the availability service gives, one piece a day: an item past midnight goes on the next day.
+    <Fact>
+    Public Async Function Exchange_ContactAvailability_SplitsAnItemIntoItsDays() As Task
+        Await WithExchangeAsync(True, "", Async Function()
+            Dim ews = Fresh(Of EWSManager)()
+            ews.Initialize("attendant@example.test")
+            Dim mailbox = $"{Guid.NewGuid():N}@example.test", day = Date.Today
+            Dim exchange As New ExchangeService(ExchangeVersion.Exchange2013) With {.Url = New Uri("https://example.test/EWS/Exchange.asmx")}
+            Call New Appointment(exchange) With {.Subject = "Late shift", .Start = day.AddHours(22), .End = day.AddHours(26)}.Save(New FolderId(WellKnownFolderName.Calendar, mailbox))
+            Assert.Equal({(day.AddHours(22), day.AddDays(1)), (day.AddDays(1), day.AddHours(26))},
+                         (Await ews.GetContactAvailability(mailbox)).Select(Function(a) (a.Start, a.End)))
+        End Function)
+    End Function
+
     ' An address autodiscover refuses leaves the manager Errored, integration switched off leaves it unconfigured;
     ' either way no note is kept and no voicemail counted.
     <Theory>
