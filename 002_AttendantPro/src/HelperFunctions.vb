@@ -81,7 +81,7 @@ Module HelperFunctions
             appLogger.Error(ex, "Error normalizing phone number.")
             ' If the configured pattern is invalid, the fallback only strips a leading plus, so
             ' +4412345 becomes 4412345.
-            Return Regex.Replace(number, "^\+(.*)$", "$1")
+            Return If(number Is Nothing, String.Empty, Regex.Replace(number, "^\+(.*)$", "$1"))
         End Try
     End Function
 
@@ -122,8 +122,8 @@ Module HelperFunctions
 
     Friend Sub GenerateEmail(emailaddress As String, subject As String, body As String, cc As String, bcc As String)
         Try
-            ' Only the address is URL-encoded. Subject, cc and bcc go in as given, and the body
-            ' only has line breaks turned into %0A.
+            ' The address, subject and body are URL-encoded. Cc and bcc go in as given. Line
+            ' breaks in the body, and the %0A that callers already put for them, become %0A.
             Dim sbemailrequest = New StringBuilder(String.Format("mailto:{0}", WebUtility.UrlEncode(emailaddress)))
 
             ' This check ignores whitespace, but the checks below only skip empty strings. A
@@ -135,10 +135,10 @@ Module HelperFunctions
             Then
                 Dim paramlist As New List(Of String)
                 If Not String.IsNullOrEmpty(subject) Then
-                    paramlist.Add(String.Format("subject={0}", subject))
+                    paramlist.Add(String.Format("subject={0}", Uri.EscapeDataString(subject)))
                 End If
                 If Not String.IsNullOrEmpty(body) Then
-                    paramlist.Add(String.Format("body={0}", body.Replace(Environment.NewLine, "%0A")))
+                    paramlist.Add(String.Format("body={0}", Uri.EscapeDataString(body.Replace(Environment.NewLine, vbLf)).Replace("%250A", "%0A")))
                 End If
                 If Not String.IsNullOrEmpty(cc) Then
                     paramlist.Add(String.Format("cc={0}", cc))
@@ -978,10 +978,10 @@ Module HelperFunctions
                 Dim searchFilters As New Dictionary(Of String, String)
 
                 For Each filterMatch As Match In matches
-                    ' A field that repeats with the same spelling makes Add throw, and nothing
-                    ' here catches it. Keys are case-sensitive, so title and Title are both kept.
-                    searchFilters.Add(filterMatch.Groups("searchField").Value,
-                                      filterMatch.Groups("searchTerm").Value)
+                    ' A field that repeats with the same spelling keeps its last term. Keys
+                    ' are case-sensitive, so title and Title are both kept.
+                    searchFilters(filterMatch.Groups("searchField").Value) =
+                                      filterMatch.Groups("searchTerm").Value
                 Next
 
                 returnValue.Item2 = searchFilters
@@ -1017,9 +1017,9 @@ Module HelperFunctions
 
                 If [Enum].TryParse(key, True, csf) Then
                     appLogger.Trace($"Add to Known Search Fields: {csf} - {kvp.Value}")
-                    ' Two inputs that map to the same field, such as title and JobTitle, make Add
-                    ' throw.
-                    knownSearchFilters.Add(csf, kvp.Value)
+                    ' Two inputs that map to the same field, such as title and JobTitle, keep
+                    ' the later term.
+                    knownSearchFilters(csf) = kvp.Value
                 Else
                     appLogger.Trace($"Add to Unknown Search Fields: {csf} - {kvp.Value}")
                     unknownSearchFilters.Add(key, kvp.Value)

@@ -66,11 +66,13 @@ Public Class ContactTests
     End Function
 
     ' The address-book cache loads only the contacts a saved search filter takes (fields of one filter together, any of the
-    ' filters); the advanced search then matches each word in any field and each field:(value) in its field, ignoring case,
-    ' with the search prefilter added to what is typed.
+    ' filters); the advanced search then matches each word in any field and each field:(value) in its field, ignoring case
+    ' (a field given twice, under either of its names, takes the last value), with the search prefilter added to what is typed.
     <Theory>
     <InlineData("smith", "", "Ann Smith")>
     <InlineData("title:(LEAD)", "", "Ann Smith")>
+    <InlineData("title:(engineer) title:(LEAD)", "", "Ann Smith")>
+    <InlineData("jobtitle:(engineer) title:(LEAD)", "", "Ann Smith")>
     <InlineData("hq", "department:(support)", "Bob Jones")>
     <InlineData("young", "", "")>
     Public Async Function AdvancedSearch_FindsTheCachedContactsTheSavedFiltersLoad(text As String, prefilter As String, found As String) As Task

@@ -56,6 +56,7 @@ Public Class SettingsTests
     <InlineData("^\+1(\d{10})$", "$1", "tel:+4412345", "+4412345")>
     <InlineData("^\+(.*)$", "$1", "sip:reception@example.test", "reception@example.test")>
     <InlineData("^\+(", "$1", "tel:+4412345", "4412345")>
+    <InlineData("^\+(.*)$", "$1", Nothing, "")>
     Public Sub CallerNumber_FollowsThePhoneNumberRule(pattern As String, translation As String, uri As String, expected As String)
         Dim settings = AttendantPro.My.MySettings.Default
         Dim savedPattern = settings.PhoneNumberPattern, savedTranslation = settings.PhoneNumberTranslation
