@@ -166,7 +166,8 @@ Partial Public NotInheritable Class MainViewModel : Inherits ObservableObject
             ' thread free.
             Await Task.Run(Sub() rgs.Initialize(SfBWebServicesHostName, creds))
         Catch ex As Exception
-            ' Ignored
+            ' Logged, not rethrown
+            logger.Error(ex, "InitializeRGSClient - unable to initialize RGS client")
         End Try
 
     End Function
