@@ -176,9 +176,12 @@ Partial Public NotInheritable Class MainViewModel
             _galDownloadTimer = New Timer(AddressOf StartEWSGalContactImportAndSyncThreadsCallback, Nothing, TimeSpan.FromHours(My.Settings.EWSDownloadIntervalInHours), Timeout.InfiniteTimeSpan)
 
         Catch ex As Exception
-            ' If an exception reaches here, the timer above may not have been restarted. The
-            ' returned flag reflects only block failures recorded before the exception.
+            ' If an exception reaches here, the timer is restarted and the returned flag
+            ' marks the download as not successful.
             logger.Error(ex, "Error: ImportEWSGalContacts")
+            FailedToDownloadAllGAL = True
+            _galDownloadTimer?.Dispose()
+            _galDownloadTimer = New Timer(AddressOf StartEWSGalContactImportAndSyncThreadsCallback, Nothing, TimeSpan.FromHours(My.Settings.EWSDownloadIntervalInHours), Timeout.InfiniteTimeSpan)
         End Try
 
         Return Tuple.Create(ContactsToSave, Not FailedToDownloadAllGAL)
