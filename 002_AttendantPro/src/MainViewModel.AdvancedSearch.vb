@@ -208,7 +208,7 @@ Partial Public NotInheritable Class MainViewModel
                                                             ' PropertyBag fails any such filter.
                                                             Return If(ce?.ContactExternal?.PropertyBag IsNot Nothing,
                                                                    ce.ContactExternal.PropertyBag.Any(Function(pb) pb.Key.Equals(searchFilter.Key, StringComparison.OrdinalIgnoreCase) AndAlso
-                                                                                                              (pb.Value.IndexOf(searchFilter.Value, StringComparison.OrdinalIgnoreCase) >= 0)),
+                                                                                                              (pb.Value IsNot Nothing AndAlso pb.Value.IndexOf(searchFilter.Value, StringComparison.OrdinalIgnoreCase) >= 0)),
                                                                 False)
                                                         End Function)
 

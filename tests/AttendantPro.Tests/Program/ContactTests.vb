@@ -102,6 +102,22 @@ Public Class ContactTests
         End Using
     End Function
 
+    ' A contact file's own columns are searched as field:(value); a short row leaves its contact's column without a value
+    ' (blank columns loaded too), and only that contact is not found.
+    <Fact>
+    Public Async Function AdvancedSearch_FindsAContactFilesOwnColumn() As Task
+        Using store As New TempStore(), kept As New KeptSettings(ContactFileSettings)
+            Dim was = ExternalList.GetValue(store.Main)
+            Try
+                AttendantPro.My.Settings.LoadBlankCustomAttributes = True
+                Await ImportContactFile(store, "DisplayName,SipAddress,Floor", "Ann Smith,sip:ann@example.test", "Bob Jones,sip:bob@example.test,3")
+                Assert.Equal({"Bob Jones"}, Await Search(store.Main, "floor:(3)"))
+            Finally
+                ExternalList.SetValue(store.Main, was)
+            End Try
+        End Using
+    End Function
+
     ' The basic search asks the Lync client, which searches the contacts it knows; a typed phone number finds the client's
     ' contact for that number.
     <Theory>
