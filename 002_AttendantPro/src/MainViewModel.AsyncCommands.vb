@@ -87,6 +87,7 @@ Partial Public NotInheritable Class MainViewModel
         Try
             Await Help.ShowHelp()
         Catch ex As Exception
+            logger.Error(ex, "Could not show help.  {0}", ex.Message)
         End Try
     End Sub
 
