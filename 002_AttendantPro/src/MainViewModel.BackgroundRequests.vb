@@ -154,9 +154,9 @@ Partial Public Class MainViewModel
         For Each locpath In {LyncHelpers.GetFolderPath_Contacts(LyncHelpers.FolderType.CurrentUser), LyncHelpers.GetFolderPath_Contacts(LyncHelpers.FolderType.AllUsers)}
             If My.Computer.FileSystem.DirectoryExists(locpath) Then
 
-                ' Any path containing ".txt" matches, so a name like "list.txt.bak" is imported
-                ' too.
-                For Each file In My.Computer.FileSystem.GetFiles(locpath).Where(Function(f) f.Contains(".txt"))
+                ' Only files whose name ends in ".txt" match, so a name like "list.txt.bak" is
+                ' skipped.
+                For Each file In My.Computer.FileSystem.GetFiles(locpath).Where(Function(f) f.EndsWith(".txt"))
                     tasks.Add(ImportTextFileContacts(file))
                 Next
 
