@@ -161,8 +161,8 @@ Partial Public NotInheritable Class MainViewModel
                     UCCertificationCount = _lccertificationservice.Credentials.Count
                     ADCertificationCount = _adcertificationservice.Credentials.Count
 
-                    UCCertificationInfo = GetADCertCounts()
-                    ADCertificationInfo = GetLyncCertCounts()
+                    UCCertificationInfo = GetLyncCertCounts()
+                    ADCertificationInfo = GetADCertCounts()
 
                 End Sub)
 
@@ -229,26 +229,29 @@ Partial Public NotInheritable Class MainViewModel
 
     Private Sub ConversationManager_ConversationRemoved(sender As Object, e As ConversationManagerEventArgs)
         Try
-            For Each cvm As ConversationViewModel In _conversations
+            Application.Current.Dispatcher.Invoke(
+                Sub()
+                    For Each cvm As ConversationViewModel In _conversations
 
-                    If cvm.LyncConversation.Equals(e.Conversation) Then
+                        If cvm.LyncConversation.Equals(e.Conversation) Then
 
-                        ' Handlers are detached first so a removed call no longer feeds status
-                        ' updates back into the lists.
-                        RemoveHandler cvm.PropertyChanged, AddressOf UpdateConversationStatus
-                        RemoveHandler cvm.TransferModeChanged, AddressOf TransferModeChanged
-                        RemoveHandler cvm.ViewStatusChanged, AddressOf Conversation_ViewStatusChanged
+                            ' Handlers are detached first so a removed call no longer feeds status
+                            ' updates back into the lists.
+                            RemoveHandler cvm.PropertyChanged, AddressOf UpdateConversationStatus
+                            RemoveHandler cvm.TransferModeChanged, AddressOf TransferModeChanged
+                            RemoveHandler cvm.ViewStatusChanged, AddressOf Conversation_ViewStatusChanged
 
-                        ' Removal happens only when AllowedToBeRemoved is also set. Otherwise the
-                        ' call stays listed and FinishRemoveConversation must be called again
-                        ' later.
-                        cvm.MarkedForRemoval = True
+                            ' Removal happens only when AllowedToBeRemoved is also set. Otherwise the
+                            ' call stays listed and FinishRemoveConversation must be called again
+                            ' later.
+                            cvm.MarkedForRemoval = True
 
-                        FinishRemoveConversation(cvm)
-                        Exit For
-                    End If
+                            FinishRemoveConversation(cvm)
+                            Exit For
+                        End If
 
-            Next
+                    Next
+                End Sub)
             Application.Current.Dispatcher.Invoke(Sub()
                                                       SetKeypadMode()
                                                   End Sub)
