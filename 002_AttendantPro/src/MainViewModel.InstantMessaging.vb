@@ -293,9 +293,9 @@ Partial Public NotInheritable Class MainViewModel
                         Return Tuple.Create(lbIsIMConsult, replacedstring)
                     End If
                 End If
-                If lIMConsults.Count = 1 OrElse Not IsNumeric(strCallNumber) Then
+                If lIMConsults.Count = 1 Then
                     lIMConsult = lIMConsults.FirstOrDefault
-                Else
+                ElseIf IsNumeric(strCallNumber) Then
                     'it must be a specific number and there's more than one IMConsult up. 
                     'look for specific IMConsult based upon the call id (which is the index of the iconsult + 1
                     lIMConsult = lIMConsults.FirstOrDefault(Function(c) c.IMConsultNumber = CInt(strCallNumber))

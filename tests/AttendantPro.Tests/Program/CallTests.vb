@@ -350,6 +350,37 @@ Public Class CallTests
         End Using
     End Function
 
+    ' With two calls in IM consult to one colleague, a bare 1 names no call and accepts neither (the consult message then
+    ' offers 1 and 3 only after a call number); "21" accepts call 2.
+    <Fact>
+    Public Async Function IMConsultReply_WithSeveralConsults_NeedsTheCallNumber() As Task
+        Dim s = AttendantPro.My.Settings, automatic = s.IMConsult_EnableAutomaticTransfer
+        Using calls As New Calls()
+            Try
+                s.IMConsult_EnableAutomaticTransfer = False
+                Dim colleague = Await calls.Contact("sip:colleague@example.test")
+                Dim held As New List(Of ConversationViewModel)
+                For Each caller In {"sip:first@example.test", "sip:second@example.test"}
+                    Dim c = calls.Answer(caller)
+                    Await calls.HoldAsync(c)
+                    c.IMConsultTransferIsChecked = True
+                    calls.Main.ContactDblClickOREnter(colleague)
+                    held.Add(c)
+                Next
+                Assert.Equal({1, 2}, held.Select(Function(c) c.IMConsultNumber))
+                Dim chats = Function() calls.Main._conversations.Where(Function(c) c.LyncConversation.Participants.Any(Function(p) p.Contact Is colleague.LyncContact)).ToList()
+                Await TempStore.WaitFor(Function() chats().Count = 2)
+                Dim reply = CType(chats().Last().LyncConversation.Participants.Single(Function(p) Not p.IsSelf).Modalities(ModalityTypes.InstantMessage), InstantMessageModality)
+                reply.ReceiveFromParticipant("1")
+                Assert.Equal({"Waiting", "Waiting"}, held.Select(Function(c) c.IMConsultState.ToString()))
+                reply.ReceiveFromParticipant("21")
+                Assert.Equal({"Waiting", "Accepted"}, held.Select(Function(c) c.IMConsultState.ToString()))
+            Finally
+                s.IMConsult_EnableAutomaticTransfer = automatic
+            End Try
+        End Using
+    End Function
+
     ' What the call panel offers follows the call's state; a parked call is retrieved from its orbit, and a transfer mode
     ' reads as off where the call cannot be transferred.
     <Theory>
