@@ -702,6 +702,7 @@ Partial Public NotInheritable Class MainViewModel
             End If
 
         Catch ex As Exception
+            logger.Error(ex, String.Format("{0} Exception: ", "StartStopRecordingExecute"))
         End Try
     End Sub
 
