@@ -56,14 +56,14 @@ Public Class MainWindowConversationHistoryPanel
                 Dim nextNewHeight = nextSibling.ActualHeight - heightChangeAmount
                 ' Example: grid 800, pinned 600, sibling 200, change +10 gives nextNewHeight 190.
                 ' The space left is 800 - (600 - 200 + 190) = 210, which is <= 280, so
-                ' nextNewHeight becomes |800 - 600 - 190| = 10.
+                ' nextNewHeight stays 190, since it is not below the 25 px floor.
                 If topGridHeight - (pinnedHeight - nextSibling.ActualHeight + nextNewHeight) <= nextSiblingMinHeight Then
                     ' When the pinned row already overflows the grid, the sibling drops to the 25
                     ' px floor.
                     If pinnedHeight > topGridHeight Then
                         nextNewHeight = 25
                     Else
-                        nextNewHeight = Math.Abs(topGridHeight - pinnedHeight - nextNewHeight)
+                        nextNewHeight = Math.Max(25, nextNewHeight)
                     End If
                 End If
                 nextSibling.Height = CDbl(IIf(nextNewHeight < 0, 25, nextNewHeight))
@@ -115,13 +115,15 @@ Public Class MainWindowConversationHistoryPanel
             Dim nextSiblingMinWidth As Integer = CInt(IIf(tabControlH.Visibility = Visibility.Visible, 200, 0))
             If nextSibling IsNot Nothing Then
                 Dim nextNewWidth = nextSibling.ActualWidth - widthChangeAmount
-                ' The sibling width comes from the free space minus the reserved width, not from
-                ' the drag amount. Example: viewport 1000, pinned 700, tab shown gives |1000 - 700
-                ' - 200| = 100.
-                If pinnedWidth > topGridWidth Then
-                    nextNewWidth = 25
-                Else
-                    nextNewWidth = Math.Abs(topGridWidth - pinnedWidth - nextSiblingMinWidth)
+                ' When the space left falls to the reserved width, the sibling width comes from the
+                ' free space minus the reserved width. Example: viewport 1000, pinned 700, tab
+                ' shown gives |1000 - 700 - 200| = 100.
+                If topGridWidth - (pinnedWidth - nextSibling.ActualWidth + nextNewWidth) <= nextSiblingMinWidth Then
+                    If pinnedWidth > topGridWidth Then
+                        nextNewWidth = 25
+                    Else
+                        nextNewWidth = Math.Abs(topGridWidth - pinnedWidth - nextSiblingMinWidth)
+                    End If
                 End If
                 logger.Trace($"nextNewWidth: {nextNewWidth}; changeAmount: {widthChangeAmount}; nextSiblingCurrentWidth: {nextSibling.ActualWidth}")
                 nextSibling.Width = CDbl(IIf(nextNewWidth < 0, 25, nextNewWidth))
