@@ -98,7 +98,7 @@ Public Class O365AuthHelper
                 Dim identifierType As UserIdentifierType = UserIdentifierType.OptionalDisplayableId
                 ' A True result means retry. That only happens when the match setting is on
                 ' and the signed-in name differs from the requested one.
-                authResult = Policy.HandleResult(Of AuthenticationResult)(Function(response)
+                Dim attempt = Policy.HandleResult(Of AuthenticationResult)(Function(response)
                                                                               Dim result As Boolean? = False
                                                                               If My.Settings.EWS_EnforceOAuthTokenUsernameMatch Then
                                                                                   result = response?.UserInfo?.DisplayableId.Equals(searchUsername, StringComparison.OrdinalIgnoreCase)
@@ -111,7 +111,11 @@ Public Class O365AuthHelper
                     Retry(Sub(d, c)
                               log.Trace("    Retry token acquisition with Prompt Behavior set to Always.")
                               behavior = PromptBehavior.Always
-                          End Sub).Execute(Function() authContext.AcquireToken(resourceUrl, clientId, New Uri(redirectUri), behavior, New UserIdentifier(searchUsername, identifierType)))
+                          End Sub).ExecuteAndCapture(Function() authContext.AcquireToken(resourceUrl, clientId, New Uri(redirectUri), behavior, New UserIdentifier(searchUsername, identifierType)))
+                ' A name that still differs after the retry gives no token; an error thrown while
+                ' signing in goes on to the Catch below.
+                If attempt.FinalException IsNot Nothing Then Throw attempt.FinalException
+                authResult = attempt.Result
             Else
                 log.Debug(" Acquire token for resource-{0}", resourceUrl)
                 ' With no username there is no cache lookup and no username check, just one
