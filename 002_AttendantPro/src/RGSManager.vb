@@ -41,8 +41,8 @@ Public NotInheritable Class RGSManager
         Dim m = AcdGroupManager.Current
     End Sub
     Private Sub DispatchWorkItem(command As Action)
-        ' Invoke blocks the calling thread until the UI thread has run the command.
-        Application.Current.Dispatcher.Invoke(command)
+        ' BeginInvoke queues the command on the UI thread and returns without waiting.
+        Application.Current.Dispatcher.BeginInvoke(command)
     End Sub
     ''' <summary>
     ''' Runs a service call under mutex, so only one call at a time touches the client. On exception
@@ -182,8 +182,8 @@ Public NotInheritable Class RGSManager
                                                RGSActions.GetWorkflows,
                                                 success)
         If success AndAlso cqResponseGroups IsNot Nothing Then
-            ' BeginInvoke does not wait, so ActionCompleted below may be raised before the message
-            ' box appears.
+            ' BeginInvoke does not wait; the message box and ActionCompleted below are both queued
+            ' on the UI thread.
             Application.Current?.Dispatcher?.BeginInvoke(
                 Sub()
                     Dim sb As New StringBuilder
