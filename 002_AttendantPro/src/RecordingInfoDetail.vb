@@ -73,7 +73,7 @@ Public Class RecordingInfoDetail
         End Get
     End Property
     Private Sub OpenRecordingMethod()
-        If Not String.IsNullOrWhiteSpace(MVM.MySelectedContactHistory.CallDetail?.RecordingFileName) Then
+        If Not String.IsNullOrWhiteSpace(MVM.MySelectedContactHistory?.CallDetail?.RecordingFileName) Then
             ' The old player's handlers are detached so its MediaOpened or MediaEnded events
             ' cannot start a timer or reset the state after the new player takes over.
             If Me.mediaPlayer IsNot Nothing Then
