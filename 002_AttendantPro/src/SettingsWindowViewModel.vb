@@ -580,6 +580,8 @@ Public Class SettingsWindowViewModel
         Catch ex As Exception
             ' Any failure reloads the settings from disk, which discards values that a partial
             ' import had already applied in memory.
+            logger.Error(ex, "Error importing config.")
+            MsgBox(ex.Message)
             My.Settings.Reload()
         End Try
     End Sub
@@ -638,119 +640,124 @@ Public Class SettingsWindowViewModel
             File.Copy(currRoamingLevelPath, bakRoamingSettings, True)
         End If
 
-        'Save all settings
-        For Each setting As SettingsPropertyValue In My.Settings.PropertyValues()
-            ' Marking every value dirty makes Save write all settings, including ones still at
-            ' their defaults. Without this the export would hold only the settings the user has
-            ' changed.
-            setting.IsDirty = True
-        Next
-        My.Settings.Save()
+        Dim bakExportConfigFile As String = Nothing
+        Dim updatedFile As String = Nothing
+        Try
+            'Save all settings
+            For Each setting As SettingsPropertyValue In My.Settings.PropertyValues()
+                ' Marking every value dirty makes Save write all settings, including ones still at
+                ' their defaults. Without this the export would hold only the settings the user has
+                ' changed.
+                setting.IsDirty = True
+            Next
+            My.Settings.Save()
 
-        ' The group name is the XML element name under which this settings class stores its
-        ' values, and every XPath below is built from it.
-        Dim exportGroupName As String = My.Settings.Context("GroupName").ToString()
+            ' The group name is the XML element name under which this settings class stores its
+            ' values, and every XPath below is built from it.
+            Dim exportGroupName As String = My.Settings.Context("GroupName").ToString()
 
-        'Load the config file, get all setting sections not equal to collection base name, remove collection base.
-        Dim currentUserExport As Configuration = ConfigurationManager.OpenExeConfiguration(ConfigurationUserLevel.PerUserRoamingAndLocal)
-        ' The roaming configuration is reopened after Save so that HasFile and FilePath describe
-        ' the file just written. The earlier object was read before saving.
-        currRoamingLevel = ConfigurationManager.OpenExeConfiguration(ConfigurationUserLevel.PerUserRoaming)
+            'Load the config file, get all setting sections not equal to collection base name, remove collection base.
+            Dim currentUserExport As Configuration = ConfigurationManager.OpenExeConfiguration(ConfigurationUserLevel.PerUserRoamingAndLocal)
+            ' The roaming configuration is reopened after Save so that HasFile and FilePath describe
+            ' the file just written. The earlier object was read before saving.
+            currRoamingLevel = ConfigurationManager.OpenExeConfiguration(ConfigurationUserLevel.PerUserRoaming)
 
-        Dim bakExportConfigFile As String = Path.GetTempFileName()
-        ' The XML is edited on a temp copy, so the live user config file is only read here.
-        File.Copy(currentUserExport.FilePath, bakExportConfigFile, True)
+            bakExportConfigFile = Path.GetTempFileName()
+            ' The XML is edited on a temp copy, so the live user config file is only read here.
+            File.Copy(currentUserExport.FilePath, bakExportConfigFile, True)
 
-        Dim configFile As XDocument = XDocument.Load(bakExportConfigFile)
-        ' This selects the section declarations of every settings group except this application's
-        ' own. Each pass removes the group's settings element and then its declaration, so only
-        ' one group is left in the export.
-        Dim otherCollections As List(Of XElement) = configFile.XPathSelectElements(String.Format("//sectionGroup/section[@name!='{0}']", exportGroupName)).ToList()
+            Dim configFile As XDocument = XDocument.Load(bakExportConfigFile)
+            ' This selects the section declarations of every settings group except this application's
+            ' own. Each pass removes the group's settings element and then its declaration, so only
+            ' one group is left in the export.
+            Dim otherCollections As List(Of XElement) = configFile.XPathSelectElements(String.Format("//sectionGroup/section[@name!='{0}']", exportGroupName)).ToList()
 
-        For Each collection As XElement In otherCollections
-            Dim collectionName As String = collection.Attribute("name").Value
-            configFile.XPathSelectElement(String.Format("//{0}", collectionName)).Remove()
-            collection.Remove()
-        Next
+            For Each collection As XElement In otherCollections
+                Dim collectionName As String = collection.Attribute("name").Value
+                configFile.XPathSelectElement(String.Format("//{0}", collectionName)).Remove()
+                collection.Remove()
+            Next
 
-        'Write out the updated file temporarily
-        'Then load in the current user settings from roaming to ensure they are passed
-        'Then remove from the XMLDoc all settings flagged as "Don't Export"
-        'Save the updated config file
+            'Write out the updated file temporarily
+            'Then load in the current user settings from roaming to ensure they are passed
+            'Then remove from the XMLDoc all settings flagged as "Don't Export"
+            'Save the updated config file
 
-        'Write updated file to temp
-        Dim updatedFile As String = Path.GetTempFileName()
+            'Write updated file to temp
+            updatedFile = Path.GetTempFileName()
 
-        ' Values from the roaming file are merged into the export. A setting with the same name
-        ' replaces the existing one, and any other setting is appended to the group. Roaming
-        ' values therefore win over the merged user-level values.
-        If Not currRoamingLevel Is Nothing AndAlso currRoamingLevel.HasFile Then
-            File.Copy(currRoamingLevel.FilePath, updatedFile, True)
+            ' Values from the roaming file are merged into the export. A setting with the same name
+            ' replaces the existing one, and any other setting is appended to the group. Roaming
+            ' values therefore win over the merged user-level values.
+            If Not currRoamingLevel Is Nothing AndAlso currRoamingLevel.HasFile Then
+                File.Copy(currRoamingLevel.FilePath, updatedFile, True)
 
-            'Load current settings
-            Dim xml As XDocument = XDocument.Load(updatedFile)
+                'Load current settings
+                Dim xml As XDocument = XDocument.Load(updatedFile)
 
-            'Load selected settings
-            Dim setList As IEnumerable(Of XElement) = xml.XPathSelectElements(String.Format("//{0}/setting", exportGroupName))
+                'Load selected settings
+                Dim setList As IEnumerable(Of XElement) = xml.XPathSelectElements(String.Format("//{0}/setting", exportGroupName))
 
-            For Each setting As XElement In setList
-                Dim settingName As String = setting.Attribute("name")?.Value
+                For Each setting As XElement In setList
+                    Dim settingName As String = setting.Attribute("name")?.Value
 
-                'Replace existing element, if it exists.  Otherwise, add it
-                Dim targetXPath As String = String.Format("//{0}/setting[@name='{1}']", exportGroupName, settingName)
-                Dim target As XElement = configFile.XPathSelectElement(targetXPath)
-                If Not target Is Nothing Then
-                    target.ReplaceWith(setting)
-                Else
-                    Dim targetGroup As XElement = configFile.XPathSelectElement(String.Format("//{0}", exportGroupName))
-                    If Not targetGroup Is Nothing Then
-                        targetGroup.Add(setting)
+                    'Replace existing element, if it exists.  Otherwise, add it
+                    Dim targetXPath As String = String.Format("//{0}/setting[@name='{1}']", exportGroupName, settingName)
+                    Dim target As XElement = configFile.XPathSelectElement(targetXPath)
+                    If Not target Is Nothing Then
+                        target.ReplaceWith(setting)
+                    Else
+                        Dim targetGroup As XElement = configFile.XPathSelectElement(String.Format("//{0}", exportGroupName))
+                        If Not targetGroup Is Nothing Then
+                            targetGroup.Add(setting)
+                        End If
+                    End If
+                Next
+            End If
+
+            'Remove "Don't Export Settings"
+            For Each setting As SettingsPropertyValue In My.Settings.PropertyValues()
+                ' Settings marked DoNotExportSetting are removed after the merge, so neither config
+                ' level can bring them back into the exported file.
+                If setting.Property.Attributes.ContainsKey(GetType(DoNotExportSettingAttribute)) Then
+                    Dim targetString = String.Format("//{0}/setting[@name='{1}']", exportGroupName, setting.Name)
+                    Dim target As XElement = configFile.XPathSelectElement(targetString)
+                    If Not target Is Nothing Then
+                        target.Remove()
                     End If
                 End If
             Next
-        End If
 
-        'Remove "Don't Export Settings"
-        For Each setting As SettingsPropertyValue In My.Settings.PropertyValues()
-            ' Settings marked DoNotExportSetting are removed after the merge, so neither config
-            ' level can bring them back into the exported file.
-            If setting.Property.Attributes.ContainsKey(GetType(DoNotExportSettingAttribute)) Then
-                Dim targetString = String.Format("//{0}/setting[@name='{1}']", exportGroupName, setting.Name)
-                Dim target As XElement = configFile.XPathSelectElement(targetString)
-                If Not target Is Nothing Then
-                    target.Remove()
-                End If
+            'Save the XML to the export location
+            configFile.Save(dialog.FileName)
+        Finally
+
+            'Replace files
+            'Delete current
+            'Move new
+            If currUserSettingsHasFile Then
+                ' This deletes the file Save just wrote and moves the backup into its place, so the
+                ' export leaves stored settings unchanged. When no file existed before the export, the
+                ' file written by Save stays.
+                If File.Exists(currUserSettingsPath) Then File.Delete(currUserSettingsPath)
+                If IO.Directory.Exists(Path.GetDirectoryName(currUserSettingsPath)) Then File.Move(bakUserSettings, currUserSettingsPath)
             End If
-        Next
+            If currRoamingLevelHasFile Then
+                If File.Exists(currRoamingLevelPath) Then File.Delete(currRoamingLevelPath)
+                If IO.Directory.Exists(Path.GetDirectoryName(currRoamingLevelPath)) Then File.Move(bakRoamingSettings, currRoamingLevelPath)
+            End If
 
-        'Save the XML to the export location
-        configFile.Save(dialog.FileName)
+            'Delete temp files
+            If File.Exists(bakUserSettings) Then File.Delete(bakUserSettings)
+            If File.Exists(bakExportConfigFile) Then File.Delete(bakExportConfigFile)
+            If File.Exists(bakRoamingSettings) Then File.Delete(bakRoamingSettings)
+            If File.Exists(updatedFile) Then File.Delete(updatedFile)
 
-        'Replace files
-        'Delete current
-        'Move new
-        If currUserSettingsHasFile Then
-            ' This deletes the file Save just wrote and moves the backup into its place, so the
-            ' export leaves stored settings unchanged. When no file existed before the export, the
-            ' file written by Save stays.
-            If File.Exists(currUserSettingsPath) Then File.Delete(currUserSettingsPath)
-            If IO.Directory.Exists(Path.GetDirectoryName(currUserSettingsPath)) Then File.Move(bakUserSettings, currUserSettingsPath)
-        End If
-        If currRoamingLevelHasFile Then
-            If File.Exists(currRoamingLevelPath) Then File.Delete(currRoamingLevelPath)
-            If IO.Directory.Exists(Path.GetDirectoryName(currRoamingLevelPath)) Then File.Move(bakRoamingSettings, currRoamingLevelPath)
-        End If
-
-        'Delete temp files
-        If File.Exists(bakUserSettings) Then File.Delete(bakUserSettings)
-        If File.Exists(bakExportConfigFile) Then File.Delete(bakExportConfigFile)
-        If File.Exists(bakRoamingSettings) Then File.Delete(bakRoamingSettings)
-        If File.Exists(updatedFile) Then File.Delete(updatedFile)
-
-        ' Refreshing the section and reloading makes the in-memory settings re-read the restored
-        ' files. This drops the values the forced save had written.
-        ConfigurationManager.RefreshSection("userSettings")
-        My.Settings.Reload()
+            ' Refreshing the section and reloading makes the in-memory settings re-read the restored
+            ' files. This drops the values the forced save had written.
+            ConfigurationManager.RefreshSection("userSettings")
+            My.Settings.Reload()
+        End Try
     End Sub
 
     Private Function CanExportConfigExecute() As Boolean

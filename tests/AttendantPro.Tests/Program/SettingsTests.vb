@@ -50,6 +50,29 @@ Public Class SettingsTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub Export_ThatCannotBeWritten_StillLeavesTheStoredSettingsAsTheyWere()
+        Dim settings = AttendantPro.My.MySettings.Default
+        Dim savedPattern = settings.PhoneNumberPattern
+        ' A folder where the export file should go makes the last save fail.
+        Dim target = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.Personal), "AttendantProSettings.config")
+        If File.Exists(target) Then File.Delete(target)
+        Directory.CreateDirectory(target)
+        Try
+            settings.PhoneNumberPattern = "^00(\d+)$"
+            JoinUserConfigs()
+            Dim stored = {Environment.SpecialFolder.ApplicationData, Environment.SpecialFolder.LocalApplicationData}.
+                SelectMany(Function(f) Directory.GetFiles(Environment.GetFolderPath(f), "user.config", SearchOption.AllDirectories)).ToArray()
+            Dim before = stored.Select(AddressOf File.ReadAllText).ToArray()
+            Dim vm = CType(FormatterServices.GetUninitializedObject(GetType(AttendantPro.SettingsWindowViewModel)), AttendantPro.SettingsWindowViewModel)
+            Assert.Throws(Of UnauthorizedAccessException)(Sub() vm.ExportConfig.Execute(Nothing))
+            Assert.Equal(before, stored.Select(AddressOf File.ReadAllText))
+        Finally
+            Directory.Delete(target)
+            settings.PhoneNumberPattern = savedPattern
+        End Try
+    End Sub
+
     <Theory>
     <InlineData("^\+(.*)$", "$1", "tel:+4412345", "4412345")>
     <InlineData("^\+44(\d+)$", "0$1", "tel:+442071234567", "02071234567")>
