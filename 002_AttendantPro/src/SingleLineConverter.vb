@@ -11,7 +11,7 @@ Public Class SingleLineConverter
                 ' Keeps only the text before the first carriage return or line feed. For example,
                 ' "Call back" + CrLf + "ext 12" displays as "Call back".
                 Dim i As Integer = str.IndexOfAny(New Char() {ControlChars.Cr, ControlChars.Cr, ControlChars.Lf})
-                If i > 0 Then
+                If i >= 0 Then
                     Return str.Substring(0, i)
                 End If
             End If
