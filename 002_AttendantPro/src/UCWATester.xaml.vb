@@ -66,6 +66,8 @@ Public Class UCWATester
 
         ReportProgress($"SignIn Status: IsSignedIn={UcwaApp.IsSignedIn}", ret)
 
+        If UcwaApp?.Me Is Nothing Then Return
+
         ' Settings are read before and after SetForwarding so the log shows what the change did.
         Dim forwarding = Await UcwaApp?.Me?.GetForwardingSetting(Nothing)
 
