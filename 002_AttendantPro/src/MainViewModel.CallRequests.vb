@@ -336,7 +336,7 @@ Partial Public NotInheritable Class MainViewModel
             If cm IsNot Nothing Then
 
                 ' The ContactManager goes in as the async state and is cast back in the callback
-                ' to end the call. Callback errors are swallowed, so a failed removal is silent.
+                ' to end the call. Callback errors are logged.
                 cm.BeginRemoveContactFromAllGroups(
                         contact,
                         Sub(ar As IAsyncResult)
@@ -348,6 +348,7 @@ Partial Public NotInheritable Class MainViewModel
                                     End If
                                 End If
                             Catch callbackEx As Exception
+                                logger.Error(callbackEx, $"{NameOf(RemoveContactFromAllGroups)} Exception.")
                             End Try
                         End Sub,
                         cm
