@@ -156,8 +156,10 @@ Public NotInheritable Class RGSManager
                 StartTimer()
             End If
         Catch ex As RGSClient.WebTicketAuthLib.WebTicketException
+            logger.Error(ex, "Initialize - unable to connect to the RGS service")
             RaiseActionCompleted(RGSActions.Connect, False)
         Catch ex As Exception
+            logger.Error(ex, "Initialize - unable to connect to the RGS service")
             RaiseActionCompleted(RGSActions.Connect, False)
         Finally
             ' The flag is cleared even after a failure, so later reconnects can run.
