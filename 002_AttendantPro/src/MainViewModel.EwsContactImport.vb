@@ -168,19 +168,17 @@ Partial Public NotInheritable Class MainViewModel
                 End If
             End If
 
+        Catch ex As Exception
+            ' If an exception reaches here, the returned flag marks the download as not
+            ' successful.
+            logger.Error(ex, "Error: ImportEWSGalContacts")
+            FailedToDownloadAllGAL = True
+        Finally
             logger.Trace($"ImportEWSGalContacts: start timer for next dowload of GAL contacts in {My.Settings.EWSDownloadIntervalInHours} hours.")
 
             _galDownloadTimer?.Dispose()
             ' The next download is scheduled whether or not the address list download fully
-            ' succeeded.
-            _galDownloadTimer = New Timer(AddressOf StartEWSGalContactImportAndSyncThreadsCallback, Nothing, TimeSpan.FromHours(My.Settings.EWSDownloadIntervalInHours), Timeout.InfiniteTimeSpan)
-
-        Catch ex As Exception
-            ' If an exception reaches here, the timer is restarted and the returned flag
-            ' marks the download as not successful.
-            logger.Error(ex, "Error: ImportEWSGalContacts")
-            FailedToDownloadAllGAL = True
-            _galDownloadTimer?.Dispose()
+            ' succeeded, also after an exception.
             _galDownloadTimer = New Timer(AddressOf StartEWSGalContactImportAndSyncThreadsCallback, Nothing, TimeSpan.FromHours(My.Settings.EWSDownloadIntervalInHours), Timeout.InfiniteTimeSpan)
         End Try
 
