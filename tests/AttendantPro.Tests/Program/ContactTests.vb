@@ -232,7 +232,8 @@ Public Class ContactTests
     Public Async Function GroupMenu_AddsRenamesAndRemovesAGroup() As Task
         Using store As New TempStore()
             Dim main = store.Main, cm = LyncClient.GetClient().ContactManager, before = cm.Groups.ToList(), selected = main.SelectedGroup
-            Dim shown = Function() main.ContactGroups.OfType(Of LyncContactGroup)().Where(Function(g) Not before.Contains(g.Group)).ToList()
+            ' The group list changes on the dispatcher's thread, so it is read there, as the window reads it.
+            Dim shown = Function() System.Windows.Application.Current.Dispatcher.Invoke(Function() main.ContactGroups.OfType(Of LyncContactGroup)().Where(Function(g) Not before.Contains(g.Group)).ToList())
             Try
                 Dim existing As New LyncContactGroup(before(0), main)
                 existing.AddGroup.Execute(Nothing)
