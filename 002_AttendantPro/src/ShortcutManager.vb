@@ -432,17 +432,17 @@ Public NotInheritable Class ShortcutManager
         ' A null or empty XML string leaves the current shortcuts and hotkeys untouched.
         Try
             If Not String.IsNullOrEmpty(CustomShortcutXML) Then
-                ' Must run before Clear. Afterwards CustomShortcutsListWithHotkeys would be empty,
-                ' and the old registrations could no longer be found by name.
-                UnregisterShortcutHotkeys()
-
                 ' Same root type as SaveShortcutsToXML. The XmlInclude attributes on LyncShortcuts
                 ' let derived shortcut types round-trip.
                 Dim serializer As New XmlSerializer(GetType(ObservableCollection(Of LyncShortcuts)))
 
                 ' Deserialization happens before Clear. A parse error jumps to the Catch with
-                ' QASCollection still holding its old items.
+                ' QASCollection still holding its old items and their hotkeys.
                 Dim loadedShortcuts = CType(serializer.Deserialize(New StringReader(CustomShortcutXML)), ObservableCollection(Of LyncShortcuts))
+
+                ' Must run before Clear. Afterwards CustomShortcutsListWithHotkeys would be empty,
+                ' and the old registrations could no longer be found by name.
+                UnregisterShortcutHotkeys()
 
                 ' The collection is cleared and refilled rather than replaced, so the four views
                 ' and the synchronization lock stay attached to the same instance.
@@ -454,7 +454,7 @@ Public NotInheritable Class ShortcutManager
                 RegisterShortcutHotkeys()
             End If
         Catch ex As Exception
-            MsgBox(ex.Message & vbCrLf & ex.InnerException.Message)
+            MsgBox(ex.Message & vbCrLf & ex.InnerException?.Message)
         End Try
     End Sub
 
@@ -469,7 +469,7 @@ Public NotInheritable Class ShortcutManager
                 CustomShortcutXML = writer.ToString()
             End Using
         Catch ex As Exception
-            MsgBox(ex.Message & vbCrLf & ex.InnerException.Message)
+            MsgBox(ex.Message & vbCrLf & ex.InnerException?.Message)
         End Try
     End Sub
 
