@@ -112,7 +112,7 @@ Public Class DetailPanelWrapper
         End Get
         Set
             _conversationvm = Value
-            RaisePropertyChanged("CVM")
+            RaisePropertyChanged("ConversationVm")
         End Set
     End Property
 
@@ -234,36 +234,40 @@ Public Class DetailPanelWrapper
 
         Dim otherPartyPhoneNumber As String
         Dim direction As CallDirection
-        Try
-            _crmContacts.Clear()
-            otherPartyPhoneNumber = HelperFunctions.GetOtherPartyPhoneNumber(MVM.MySelectedContactHistory.OtherPartyUri)
-            If Not String.IsNullOrWhiteSpace(otherPartyPhoneNumber) Then
-                ' Only the exact value "IN" counts as inbound. Anything else, including empty, is
-                ' treated as outbound.
-                If MVM.MySelectedContactHistory.CallDetail.CallDirection = "IN" Then
-                    direction = CallDirection.Inbound
-                Else
-                    direction = CallDirection.Outbound
-                End If
-                Dim existingCrmEntities As IEnumerable(Of CRMEntityViewModel) =
-                        Await CRMManager.Current.LookupPhoneNumber(otherPartyPhoneNumber, direction)
+        ' One lookup at a time, so a later selection's lookup clears and fills the collection
+        ' only after the earlier one has finished filling it.
+        Using Await _mutex.LockAsync()
+            Try
+                _crmContacts.Clear()
+                otherPartyPhoneNumber = HelperFunctions.GetOtherPartyPhoneNumber(MVM.MySelectedContactHistory.OtherPartyUri)
+                If Not String.IsNullOrWhiteSpace(otherPartyPhoneNumber) Then
+                    ' Only the exact value "IN" counts as inbound. Anything else, including empty,
+                    ' is treated as outbound.
+                    If MVM.MySelectedContactHistory.CallDetail.CallDirection = "IN" Then
+                        direction = CallDirection.Inbound
+                    Else
+                        direction = CallDirection.Outbound
+                    End If
+                    Dim existingCrmEntities As IEnumerable(Of CRMEntityViewModel) =
+                            Await CRMManager.Current.LookupPhoneNumber(otherPartyPhoneNumber, direction)
 
-                For Each crmentity In existingCrmEntities
-                    _crmContacts.Add(crmentity)
-                Next
-                logger.Trace("Got CRM Contacts")
-                If _crmContacts.Count > 0 Then
-                    HasCrmRecords = True
+                    For Each crmentity In existingCrmEntities
+                        _crmContacts.Add(crmentity)
+                    Next
+                    logger.Trace("Got CRM Contacts")
+                    If _crmContacts.Count > 0 Then
+                        HasCrmRecords = True
+                    Else
+                        HasCrmRecords = False
+                    End If
+                    Return _crmContacts
                 Else
-                    HasCrmRecords = False
+                    Return _crmContacts
                 End If
-                Return _crmContacts
-            Else
-                Return _crmContacts
-            End If
-        Catch ex As Exception
-            logger.Error(ex, "An error getting crm contacts")
-        End Try
+            Catch ex As Exception
+                logger.Error(ex, "An error getting crm contacts")
+            End Try
+        End Using
 
         Return _crmContacts
     End Function
