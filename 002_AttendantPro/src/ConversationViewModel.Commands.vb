@@ -382,15 +382,16 @@ Partial Public Class ConversationViewModel
         ' retrieved.
         If tmpCurrentConv Is Nothing Then Exit Sub
         logger.Trace("CurrentConv = {0}", tmpCurrentConv.MainParticipantDisplayName)
-        ' Polls every 50 ms and returns only once this conversation is Active. The previous call
-        ' is not touched until then.
-        While LyncConversation.State <> Microsoft.Lync.Model.Conversation.ConversationState.Active
+        ' Polls every 50 ms and goes on only once this conversation is Active. The previous call
+        ' is not touched until then, nor at all when this call ends first.
+        While LyncConversation.State <> Microsoft.Lync.Model.Conversation.ConversationState.Active AndAlso LyncConversation.State <> Microsoft.Lync.Model.Conversation.ConversationState.Terminated
             System.Threading.Thread.Sleep(50)
         End While
+        If LyncConversation.State <> Microsoft.Lync.Model.Conversation.ConversationState.Active Then Exit Sub
         logger.Trace("CurrentConv = {0}", tmpCurrentConv.MainParticipantDisplayName)
         ' Polls every 50 ms until the earlier call reports that Retrieve is possible, either from
-        ' a park orbit or through the modality's Retrieve action.
-        While tmpCurrentConv?.CanRetrieveExecute = False
+        ' a park orbit or through the modality's Retrieve action, or until that call ends.
+        While tmpCurrentConv?.CanRetrieveExecute = False AndAlso tmpCurrentConv.LyncConversation.State <> Microsoft.Lync.Model.Conversation.ConversationState.Terminated
             System.Threading.Thread.Sleep(50)
         End While
         ' Two fixed pauses of 200 ms, 400 ms in all, come between retrieve becoming possible and
