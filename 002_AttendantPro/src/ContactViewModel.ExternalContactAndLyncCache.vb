@@ -393,6 +393,11 @@ Partial Public Class ContactViewModel
         ' Overwrites the Activity value that the constructor stored just before.
         _ContactInformation_Immutable = _ContactInformation_Immutable.SetItem(Microsoft.Lync.Model.ContactInformationType.Activity, LyncContact.GetContactInformation(Microsoft.Lync.Model.ContactInformationType.Activity))
         _ContactInformation_Immutable = _ContactInformation_Immutable.SetItem(Microsoft.Lync.Model.ContactInformationType.ContactEndpoints, LyncContact.GetContactInformation(Microsoft.Lync.Model.ContactInformationType.ContactEndpoints))
+        ' Read from the cache by ContactPhotoImage, CorrectTimeForContact, Contains and AutomaticLocation.
+        _ContactInformation_Immutable = _ContactInformation_Immutable.SetItem(Microsoft.Lync.Model.ContactInformationType.Photo, LyncContact.GetContactInformation(Microsoft.Lync.Model.ContactInformationType.Photo))
+        _ContactInformation_Immutable = _ContactInformation_Immutable.SetItem(Microsoft.Lync.Model.ContactInformationType.Country, LyncContact.GetContactInformation(Microsoft.Lync.Model.ContactInformationType.Country))
+        _ContactInformation_Immutable = _ContactInformation_Immutable.SetItem(Microsoft.Lync.Model.ContactInformationType.ReachableContactEndpoints, LyncContact.GetContactInformation(Microsoft.Lync.Model.ContactInformationType.ReachableContactEndpoints))
+        _ContactInformation_Immutable = _ContactInformation_Immutable.SetItem(Microsoft.Lync.Model.ContactInformationType.AutomaticLocation, LyncContact.GetContactInformation(Microsoft.Lync.Model.ContactInformationType.AutomaticLocation))
 
     End Function
 
