@@ -222,14 +222,14 @@ Public Class DelegatorClientViewModel
 #End Region
 
 #Region "Sub-Object Properties"
-    Private _delegatorClient As DelegatorClientViewModel
+    Private _delegatorClient As Microsoft.Lync.Model.DelegatorClient
 
-    Public Property RegisteredDelegator As DelegatorClientViewModel
+    Public Property RegisteredDelegator As Microsoft.Lync.Model.DelegatorClient
         Get
             Return _delegatorClient
         End Get
 
-        Set(ByVal value As DelegatorClientViewModel)
+        Set(ByVal value As Microsoft.Lync.Model.DelegatorClient)
 
             _delegatorClient = value
             RaisePropertyChanged("RegisteredDelegator")
@@ -279,7 +279,7 @@ Public Class DelegatorClientViewModel
     Public Sub New(dc As DelegatorClientViewModel, FrameworkClient As Framework, AttendantContextProxy As AttendantContextProxy)
 
         client = DirectCast(AttendantContextProxy.client, ClientDualStackMixin)
-
+        RegisteredDelegator = dc.RegisteredDelegator
 
         Initialization = InitializeClientAsync()
 
