@@ -80,7 +80,7 @@ Public Class ContactDetailsV2
                     If gripAreaToScrollGripAreaWidth > gripAreaToScrollAreaWidth Then
                         newSiblingWidth = 25
                     Else
-                        newSiblingWidth = Math.Abs(gripAreaToScrollAreaWidth - gripAreaToScrollGripAreaWidth - minWidth)
+                        newSiblingWidth = nextSibilng.ActualWidth - Math.Abs(gripAreaToScrollAreaWidth - gripAreaToScrollGripAreaWidth - minWidth)
                     End If
                 End If
                 ' WPF rejects a negative Width, so 25 is used instead.
