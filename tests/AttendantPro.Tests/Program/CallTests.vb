@@ -237,6 +237,20 @@ Public Class CallTests
         End Using
     End Function
 
+    ' Answering to hold waits for the earlier call to allow Retrieve; that call ending unheld ends the wait.
+    <Fact>
+    Public Async Function AnswerToHold_EndsWhenTheEarlierCallEndsUnheld() As Task
+        Using calls As New Calls()
+            Dim earlier = calls.Answer("sip:first@example.test")
+            Await TempStore.WaitFor(Function() calls.Main.CurrentConversation Is earlier)
+            Dim ringing = calls.Ring("sip:second@example.test")
+            Dim answering = Task.Run(Sub() ringing.InvokeAnswerToHold())
+            Await TempStore.WaitFor(Function() ringing.LyncConversation.State = ConversationState.Active)
+            earlier.Disconnect.Execute(Nothing)
+            Assert.Same(answering, Await Task.WhenAny(answering, Task.Delay(5000)))
+        End Using
+    End Function
+
     ' The held call joins the current one: merged into one call with both callers, or transferred to it (both calls leave).
     <Theory>
     <InlineData(True)>
