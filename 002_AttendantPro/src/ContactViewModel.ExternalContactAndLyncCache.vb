@@ -43,7 +43,7 @@ Partial Public Class ContactViewModel
 
         'Start filling in the data on a separate thread.  Otherwise we can fetch everything up front at the beginning
         'of the program which does complicated integrations and that makes it slow to start up.
-        _lyncContactInitialization = InitializeLyncPropertiesAsync()
+        _LyncPropertyInitialization = InitializeLyncPropertiesAsync()
 
 
         ' Only False is ever assigned here, so the setter's branch that clears OCSContact and
@@ -343,7 +343,7 @@ Partial Public Class ContactViewModel
     Public ReadOnly Property InitializationComplete As Boolean
         Get
             ' True also when no load was ever started.
-            Return (_lyncContactInitialization Is Nothing OrElse _lyncContactInitialization.IsCompleted)
+            Return (_LyncPropertyInitialization Is Nothing OrElse _LyncPropertyInitialization.IsCompleted)
         End Get
     End Property
 
@@ -354,12 +354,12 @@ Partial Public Class ContactViewModel
     ''' </summary>
     Public ReadOnly Property LyncInitialization As Task
         Get
-            If _lyncContactInitialization Is Nothing Then
+            If _LyncPropertyInitialization Is Nothing Then
                 ' Starts the load on first access only; later reads return the same task, finished
                 ' or not.
-                _lyncContactInitialization = InitializeLyncPropertiesAsync()
+                _LyncPropertyInitialization = InitializeLyncPropertiesAsync()
             End If
-            Return _lyncContactInitialization
+            Return _LyncPropertyInitialization
 
         End Get
 

@@ -257,4 +257,13 @@ Public Class ContactTests
             End Try
         End Using
     End Function
+
+    ' A contact view model made from a dispatcher and a Lync contact reads from its cache what its load stored there.
+    <Fact>
+    Public Sub ContactFromTheDispatcher_ReadsItsCachedExtensionsAndLocation()
+        Dim contact = TheProgram.Main.client.ContactManager.GetContactByUri("sip:someone@example.test")
+        Dim cvm As New ContactViewModel(System.Windows.Application.Current.Dispatcher, contact)
+        Assert.False(cvm.Contains("1234"))
+        Assert.Null(cvm.AutomaticLocation)
+    End Sub
 End Class
