@@ -167,6 +167,37 @@ Public Class IntegrationTests
         End Using
     End Function
 
+    ' The history panel's CRM list, when a second entry is selected before the first one's lookup ends, holds only the second's contact.
+    <Fact>
+    Public Async Function CrmPanel_SecondHistoryEntrySelectedDuringTheFirstLookup_ShowsOnlyItsContact() As Task
+        Using store As New TempStore(), kept As New KeptSettings("ConversationDetailLayouts")
+            Dim crm = Await ConnectCrmAsync(), main = store.Main, ui = System.Windows.Application.Current.Dispatcher
+            Dim numbers = {"+31205550101", "+31205550202"}, names = numbers.Select(Function(n) "Caller " & Guid.NewGuid().ToString("N")).ToArray()
+            For i = 0 To 1
+                Dim contact As New Entity("contact")
+                contact("fullname") = names(i)
+                contact("telephone1") = numbers(i)
+                crm.CRMConnMgr.CrmSvc.Create(contact)
+            Next
+            Dim details = main.SelectedConversationWrapper ' the panels LoadDetailPanels made
+            Dim panel = ui.Invoke(Function() {details.PinnedCallDetails, details.UnPinnedCallDetails}.SelectMany(Function(v) v.OfType(Of CrmInfoDetail)()).Single())
+            Dim raised As New List(Of String)
+            AddHandler panel.PropertyChanged, Sub(o, e) raised.Add(e.PropertyName)
+            Try
+                ' Selects X, reads GetCrmTask as the binding does, then at once selects Y and reads it again.
+                Dim lookups = ui.Invoke(Function() numbers.Select(Function(n)
+                                                                      main.MySelectedContactHistory = New ConversationHistoryViewModel("tel:" & n, main, New TalsaRen.Model.CallDetailRecord With {.CallDirection = "IN"})
+                                                                      Return panel.GetCrmTask
+                                                                  End Function).ToArray())
+                Await Task.WhenAll(lookups.Select(Function(l) l.TaskCompleted))
+                Assert.Equal({names(1)}, lookups(1).Result.Select(Function(c) c.Name))
+                Assert.Contains("ConversationVm", raised)
+            Finally
+                ui.Invoke(Sub() main.MySelectedContactHistory = Nothing)
+            End Try
+        End Using
+    End Function
+
     ''' <summary>Runs an Exchange test with the settings EWSManager reads and no alternate credentials saved, so its sign-in asks
     ''' the directory for the user, which knows none here, and falls back to the mail address; the program's other web requests (the POX
     ''' autodiscover of public folder mailboxes) go to a proxy on this machine where nothing answers.</summary>
