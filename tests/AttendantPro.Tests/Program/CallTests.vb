@@ -248,6 +248,7 @@ Public Class CallTests
             Await TempStore.WaitFor(Function() ringing.LyncConversation.State = ConversationState.Active)
             earlier.Disconnect.Execute(Nothing)
             Assert.Same(answering, Await Task.WhenAny(answering, Task.Delay(5000)))
+            Await answering ' an error while answering fails the test
         End Using
     End Function
 
